@@ -55,7 +55,7 @@ Public Structure Flip3D
     End Sub
 
     Public Shared ReadOnly [False] As Flip3D
-    Public Shared ReadOnly [True] As Flip3D
+    Public Shared ReadOnly [True] As New Flip3D(True, True, True)
 
     Public Overloads Shared Operator =(ByVal A As Flip3D, ByVal B As Flip3D) As Boolean
         If A.X <> B.X Then Return False

@@ -13,10 +13,10 @@ Public Structure Matrix4
     Public M4_30, M4_31, M4_32, M4_33 As Single
 
     Public Shared ReadOnly GetDefault As Matrix4
-    Public Shared ReadOnly GetIdentity As Matrix4
+    Public Shared ReadOnly GetIdentity As New Matrix4(True)
 
     Public Sub NEW(ByVal bIdentity As Boolean)
-        Me = New Matrix4()
+        Me.New()
         If bIdentity Then Identity()
     End Sub
     Public Overloads Shared Operator *(ByVal A As Matrix4, ByVal B As Matrix4) As Matrix4

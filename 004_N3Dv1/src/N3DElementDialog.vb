@@ -277,6 +277,14 @@ Partial Public Class N3DElementDialog
 
     Partial Private Class ElementValidator
         Inherits N3DXML
+        ''' <summary>
+        ''' The file type is the one named by the FileSchema attribute of v_Type or of its nearest
+        ''' base class, so ValidateXml accepts the files saved from that family of classes.
+        ''' </summary>
+        Public Sub New(ByVal v_Type As Type)
+            Dim v_FileSchema As FileSchema = CType(Attribute.GetCustomAttribute(v_Type, GetType(FileSchema), True), FileSchema)
+            m_FileTypeSchema = New N3DFileType(New N3DSchemaType(v_FileSchema.TypeFullName, "Schemas/" & v_FileSchema.TypeFullName & ".xsd"), v_Type.FullName)
+        End Sub
         Public Overrides Function SetFileTypeSchema() As N3DXML.N3DFileType
             Return m_FileTypeSchema
         End Function

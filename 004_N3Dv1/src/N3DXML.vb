@@ -222,7 +222,7 @@ Partial Public MustInherit Class N3DXML
         Public InnerSchemas As List(Of N3DSchemaType)
 
 
-        Public Sub New(ByVal v_SchemaName As String, ByVal v_FilePath As String, ByVal v_ResourceManager As ResourceManager, ByVal v_Version As Single, Optional ByVal v_PrefixForWriter As String = "")
+        Public Sub New(ByVal v_SchemaName As String, ByVal v_FilePath As String, Optional ByVal v_ResourceManager As ResourceManager = Nothing, Optional ByVal v_Version As Single = 1.0F, Optional ByVal v_PrefixForWriter As String = "")
             SchemaName = v_SchemaName
             FilePath = v_FilePath
             ResourceManager = v_ResourceManager

@@ -15,7 +15,7 @@ Public Structure Point2D
     ''' <param name="v_X">X coordinate.</param>
     ''' <param name="v_Y">Y coordinate.</param>
     Public Sub New(ByVal v_X As Integer, ByVal v_Y As Integer)
-        Me = New Point2D
+        Me.New()
         Me.X = v_X
         Me.Y = v_Y
     End Sub
@@ -103,7 +103,7 @@ Public Structure Point2D
     ''' No field of this instance is read, so any instance can parse. Splitting on single spaces
     ''' must give exactly two parts: "3 4" works, but "3  4" gives three parts and fails.
     ''' </summary>
-    Public Function Parse(ByVal Value As String, ByVal formatProvider As System.IFormatProvider) As Point2D Implements N3Dv1.IParseable(Of Point2D).Parse
+    Public Overloads Function Parse(ByVal Value As String, ByVal formatProvider As System.IFormatProvider) As Point2D Implements N3Dv1.IParseable(Of Point2D).Parse
         Dim ro() As String
 
         Try

@@ -12,8 +12,8 @@ Public Structure Point3D
     Implements IParseable(Of Point3D)
     Implements IFormattable
 
-    Public Shared ReadOnly MinValue As Point3D
-    Public Shared ReadOnly MaxValue As Point3D
+    Public Shared ReadOnly MinValue As New Point3D(Single.MinValue, Single.MinValue, Single.MinValue)
+    Public Shared ReadOnly MaxValue As New Point3D(Single.MaxValue, Single.MaxValue, Single.MaxValue)
 
     ''' <summary>
     ''' Degrees per radian (180/π); a radian value times this gives degrees, so π/2 becomes 90.
@@ -80,7 +80,7 @@ Public Structure Point3D
     End Function
 
     Public Shared ReadOnly Zero As Point3D
-    Public Shared ReadOnly One As Point3D
+    Public Shared ReadOnly One As New Point3D(1, 1, 1)
 
     Public Shared Function Get_UVector(ByRef N As Point3D, Optional ByVal sAngZ As Single = 0.0F) As Point3D
         Dim Angolo As Single

@@ -116,7 +116,7 @@ Public NotInheritable Class Primitive
             If m_PrObject3D Is Nothing Then m_PrObject3D = New N3Dv1.N3DInstance.Object
             m_PrObject3D.Shape = SphereMesh(Details)
             m_PrObject3D.Name = "Sphere"
-            m_PrObject3D.Color = System.Drawing.Color.FromArgb(0, 255, 0)
+            m_PrObject3D.Color = New N3DColor.ColorF(System.Drawing.Color.FromArgb(0, 255, 0))
             Return m_PrObject3D
         Catch ex As Exception
             Throw New N3DException.Exception(ex)
@@ -303,7 +303,7 @@ Public NotInheritable Class Primitive
             If m_PrObject3D Is Nothing Then m_PrObject3D = New N3Dv1.N3DInstance.Object
             m_PrObject3D.Shape = CubeMesh()
             m_PrObject3D.Name = "Cube"
-            m_PrObject3D.Color = System.Drawing.Color.FromArgb(255, 128, 192)
+            m_PrObject3D.Color = New N3DColor.ColorF(System.Drawing.Color.FromArgb(255, 128, 192))
             Return m_PrObject3D
         Catch ex As Exception
             Throw New N3DException.Exception(ex)
@@ -344,7 +344,7 @@ Public NotInheritable Class Primitive
             If m_PrObject3D Is Nothing Then m_PrObject3D = New N3Dv1.N3DInstance.Object
             m_PrObject3D.Shape = TorusMesh(Details, Details, RadiusInner, RadiusSection)
             m_PrObject3D.Name = "Torus"
-            m_PrObject3D.Color = System.Drawing.Color.FromArgb(255, 128, 64)
+            m_PrObject3D.Color = New N3DColor.ColorF(System.Drawing.Color.FromArgb(255, 128, 64))
             Return m_PrObject3D
         Catch ex As Exception
             Throw New N3DException.Exception(ex)
@@ -489,9 +489,9 @@ Public NotInheritable Class Primitive
     Public Function SpherePerfect(Optional ByRef m_PrObject3D As N3DInstance.Object = Nothing) As N3Dv1.N3DInstance.Object
         Try
             If m_PrObject3D Is Nothing Then m_PrObject3D = New N3Dv1.N3DInstance.Object
-            m_PrObject3D.Shape = New N3DShape.SpherePerfect
+            m_PrObject3D.Shape = New N3DShape.Primitive.SpherePerfect
             m_PrObject3D.Name = "PerfectSphere"
-            m_PrObject3D.Color = System.Drawing.Color.FromArgb(128, 128, 64)
+            m_PrObject3D.Color = New N3DColor.ColorF(System.Drawing.Color.FromArgb(128, 128, 64))
             Return m_PrObject3D
         Catch ex As Exception
             Throw New N3DException.Exception(ex)
@@ -530,7 +530,7 @@ Public NotInheritable Class Primitive
                 myPoints(3, 0), myPoints(3, 1), myPoints(3, 2), myPoints(3, 3))
             m_PrObject3D.Shape = myNurbs
             m_PrObject3D.Name = "Nurbs"
-            m_PrObject3D.Color = System.Drawing.Color.Coral
+            m_PrObject3D.Color = New N3DColor.ColorF(System.Drawing.Color.Coral)
             Return m_PrObject3D
         Catch ex As Exception
             Throw New N3DException.Exception(ex)
@@ -548,7 +548,7 @@ Public NotInheritable Class Primitive
             myNurbs.Load(strFileName)
             m_PrObject3D.Shape = myNurbs
             m_PrObject3D.Name = "LoadNurbs"
-            m_PrObject3D.Color = System.Drawing.Color.DarkKhaki
+            m_PrObject3D.Color = New N3DColor.ColorF(System.Drawing.Color.DarkKhaki)
             Return m_PrObject3D
         Catch ex As Exception
             Throw New N3DException.Exception(ex)
@@ -564,7 +564,7 @@ Public NotInheritable Class Primitive
             If m_PrObject3D Is Nothing Then m_PrObject3D = New N3Dv1.N3DInstance.Object
             m_PrObject3D.Shape = GeoSphereMesh(Details, GeoType)
             m_PrObject3D.Name = "GeoSphere"
-            m_PrObject3D.Color = System.Drawing.Color.FromArgb(128, 255, 128)
+            m_PrObject3D.Color = New N3DColor.ColorF(System.Drawing.Color.FromArgb(128, 255, 128))
             Return m_PrObject3D
         Catch ex As Exception
             Throw New N3DException.Exception(ex)
@@ -939,7 +939,7 @@ Public NotInheritable Class Primitive
             If m_PrObject3D Is Nothing Then m_PrObject3D = New N3Dv1.N3DInstance.Object
             m_PrObject3D.Shape = ConeMesh(Details)
             m_PrObject3D.Name = "Cone"
-            m_PrObject3D.Color = System.Drawing.Color.FromArgb(128, 128, 192)
+            m_PrObject3D.Color = New N3DColor.ColorF(System.Drawing.Color.FromArgb(128, 128, 192))
             Return m_PrObject3D
         Catch ex As Exception
             Throw New N3DException.Exception(ex)
@@ -1056,7 +1056,7 @@ Public NotInheritable Class Primitive
             If m_PrObject3D Is Nothing Then m_PrObject3D = New N3Dv1.N3DInstance.Object
             m_PrObject3D.Shape = CylinderMesh(Details)
             m_PrObject3D.Name = "Cylinder"
-            m_PrObject3D.Color = System.Drawing.Color.FromArgb(0, 128, 192)
+            m_PrObject3D.Color = New N3DColor.ColorF(System.Drawing.Color.FromArgb(0, 128, 192))
             Return m_PrObject3D
 
         Catch ex As Exception
@@ -1208,7 +1208,7 @@ Public NotInheritable Class Primitive
             If m_PrObject3D Is Nothing Then m_PrObject3D = New N3Dv1.N3DInstance.Object
             m_PrObject3D.Shape = DiscMesh(Details)
             m_PrObject3D.Name = "Disc"
-            m_PrObject3D.Color = System.Drawing.Color.FromArgb(160, 160, 50)
+            m_PrObject3D.Color = New N3DColor.ColorF(System.Drawing.Color.FromArgb(160, 160, 50))
             Return m_PrObject3D
         Catch ex As Exception
             Throw New N3DException.Exception(ex)

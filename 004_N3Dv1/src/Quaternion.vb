@@ -12,7 +12,7 @@ Public Structure Quaternion
     Public X, Y, Z, W As Single
 
     Public Sub New(ByVal v_X As Single, ByVal v_Y As Single, ByVal v_Z As Single, ByVal v_W As Single)
-        Me = New Quaternion
+        Me.New()
         X = v_X : Y = v_Y : Z = v_Z : W = v_W
     End Sub
     Public Sub set_Values(ByVal v_X As Single, ByVal v_Y As Single, ByVal v_Z As Single, ByVal v_W As Single)
@@ -156,7 +156,7 @@ Public Structure Quaternion
     ''' and any failure, in the count or in a number, is rethrown as "Quaternion type mismatch" with
     ''' the cause as InnerException.
     ''' </summary>
-    Public Function Parse(ByVal Value As String, ByVal formatProvider As System.IFormatProvider) As Quaternion Implements N3Dv1.IParseable(Of Quaternion).Parse
+    Public Overloads Function Parse(ByVal Value As String, ByVal formatProvider As System.IFormatProvider) As Quaternion Implements N3Dv1.IParseable(Of Quaternion).Parse
         Dim ro() As String
 
         Try

@@ -139,7 +139,7 @@ Partial Public NotInheritable Class Scene
                                 If .CanRenderScanline Then
                                     If .PrecalcShape IsNot Nothing Then
                                         .PrecalcShape.Precalc(m_RTParameters)
-                                        Dim objMesh As N3DShape.Mesh = modNow3D.MeshShape(Instance)
+                                        Dim objMesh As N3DShape.Mesh = modNow3D.get_MeshShape(Instance)
                                         If objMesh IsNot Nothing Then NumVertexRayTracing += objMesh.Octree.NodesCount
                                         numProcessedVertex += 1
 

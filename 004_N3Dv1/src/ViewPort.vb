@@ -65,7 +65,7 @@ Partial Public NotInheritable Class ViewPort
         End Set
     End Property
 
-    <ComponentModel.Browsable(False)> Property EventControl() As Control
+    <System.ComponentModel.Browsable(False)> Property EventControl() As Control
         Get
             Return m_EventControl
         End Get
@@ -238,6 +238,26 @@ Partial Public NotInheritable Class ViewPort
         modNow3D.Initialize()
 
         Initialize()
+    End Sub
+
+    ''' <summary>
+    ''' Render flags off, a white background at full A-buffer weight and an empty triangle buffer
+    ''' for the external engine. SetScreen creates the screen buffers.
+    ''' </summary>
+    Private Sub Initialize()
+        m_ScanLineType = RenderScanLineType.Gouraud
+        m_bUseExternalEngine = False
+        m_bUseExternalEngineZBuffer = False
+        m_bSimpleMaterial = False
+        m_bFastShade = False
+        m_bFlatColor = False
+        m_AntiAliasing = False
+        m_ABufferAA = False
+        m_bGetBuffer = True
+        m_byteBackGround = 255
+        m_sWeightABuffer = 1.0F
+        m_sOffSet2D = New PointF2D(0.0F, 0.0F)
+        Gouraud2DTrianglesBuffer = New Gouraud2DTriangle() {}
     End Sub
 
     Public Sub Clear()
@@ -686,7 +706,7 @@ Partial Public NotInheritable Class ViewPort
                                             ' Trasparent, and only objects with CanRenderScanline.
                                             If Not .Material Is Nothing Then
                                                 If .Material.Trasparent Then
-                                                    transparent_children_exists = Not modNow3D.MeshShape(objInstance) Is Nothing
+                                                    transparent_children_exists = Not modNow3D.get_MeshShape(objInstance) Is Nothing
                                                 End If
                                             End If
                                             If transparent_children_exists = False Then
@@ -800,9 +820,9 @@ Partial Public NotInheritable Class ViewPort
                                 If Not .Material Is Nothing Then
                                     If .Material.OpacityMap.Intensity < 1 Then
                                         'Ho un oggetto trasparente
-                                        objMesh = modNow3D.MeshShape(objInstance)
+                                        objMesh = modNow3D.get_MeshShape(objInstance)
                                         If Not objMesh Is Nothing Then
-                                            objMesh.PolygonsToRender(objInstance, m_Camera, iThisIndex, MinZ, MaxZ, dblArray, Array_To_Sort)
+                                            objMesh.get_PolygonsToRender(objInstance, m_Camera, iThisIndex, MinZ, MaxZ, dblArray, Array_To_Sort)
                                         End If
                                         objMesh = Nothing
                                     End If
@@ -864,7 +884,7 @@ Partial Public NotInheritable Class ViewPort
             'Per ogni CAMBIO DI OGGETTO che avviene nella lista allora devo renderizzare l'oggetto...
 
             If Not Instance.Equals(oldInstance) And Not oldInstance Is Nothing Then
-                oldMesh = modNow3D.MeshShape(oldInstance)
+                oldMesh = modNow3D.get_MeshShape(oldInstance)
                 ReDim Preserve intArray2(iThisObject)
                 oldMesh.PhongTransparent(intArray2, oldInstance, m_Camera, Me)
                 oldMesh = Nothing
@@ -889,7 +909,7 @@ Partial Public NotInheritable Class ViewPort
         ' se la lista è Nothing allora non ho renderizzato nulla
 
         If Not oldInstance Is Nothing Then
-            oldMesh = modNow3D.MeshShape(oldInstance)
+            oldMesh = modNow3D.get_MeshShape(oldInstance)
             ReDim Preserve intArray2(iThisObject)
             oldMesh.PhongTransparent(intArray2, oldInstance, m_Camera, Me)
             oldMesh = Nothing

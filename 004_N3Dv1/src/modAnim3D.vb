@@ -24,11 +24,11 @@ Public Structure TrasformList
     Public UseRotation As Boolean
     Public Quaternion As Quaternion
 
-    Public Shared ReadOnly [Default] As TrasformList
+    Public Shared ReadOnly [Default] As New TrasformList(True)
     Public Sub New(ByVal bGetDefault As Boolean)
         ' Every field is cleared first. With bGetDefault False the matrices keep the plain
         ' default value and ScaleX, ScaleY, ScaleZ and Scale stay 0.
-        Me = New TrasformList()
+        Me.New()
         If bGetDefault Then Initialize()
     End Sub
     Public Sub Initialize()

@@ -207,7 +207,7 @@ Friend Module modCommons
     Public Function RandFrom(ByVal A As Single, ByVal B As Single) As Single
         ' Rnd with a negative argument reseeds the generator from that number, so every call
         ' reseeds from the previous draw and the timer. The result lies in [A, B).
-        Rnd(-Rnd() * CSng(Timer))
+        Rnd(-Rnd() * CSng(DateAndTime.Timer))
         Return A + (B - A) * Rnd()
     End Function
     ' Permette di scambiare due valori tra loro

@@ -1,4 +1,4 @@
-Imports System.Drawing
+﻿Imports System.Drawing
 Imports System.ComponentModel
 
 #Region "PointF2DConverter"
@@ -314,10 +314,9 @@ Public Structure BoundingBox
         End If
     End Sub
     ''' <summary>
-    ''' Never assigned here, so Default holds all zeros, not the inverted state that Initialize
-    ''' sets.
+    ''' Default holds the inverted state that Initialize sets.
     ''' </summary>
-    Public Shared ReadOnly [Default] As BoundingBox
+    Public Shared ReadOnly [Default] As New BoundingBox(True)
 
     ''' <summary>
     ''' Initialize Bounding Box to Default value
@@ -682,7 +681,7 @@ Public Structure BoundingBox2D
             Me.Initialize()
         End If
     End Sub
-    Public Shared ReadOnly [Default] As BoundingBox2D
+    Public Shared ReadOnly [Default] As New BoundingBox2D(True)
 
     ''' <summary>
     ''' Initialize Bounding Box to Default value

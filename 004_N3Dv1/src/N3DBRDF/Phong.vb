@@ -91,14 +91,14 @@ Namespace N3DBRDF
                         Dim Map As N3DMap.Single = r_RenderSession.Maps("Specular")
                         Dim Vis As Single = -1
                         If Not Map Is Nothing Then
-                            Vis = Map.Value(r_RenderSession)
+                            Vis = Map.Get_Value(r_RenderSession)
                         Else
                             ' Without a "Specular" map the highlight is not scaled, because Vis =
                             ' 1.
                             Vis = 1.0
                         End If
 
-                        Dim specularCoefficent As Single = m_GlossyMap.Value(r_RenderSession)
+                        Dim specularCoefficent As Single = m_GlossyMap.Get_Value(r_RenderSession)
                         ' Glossiness clamped to 0..1 gives the first index 0..100, and R gives the
                         ' second index 0..10000. For example, glossiness 0.45 and R = 0.9 read
                         ' N3DGlossyTable(45, 9000), and that result is then scaled by Vis.

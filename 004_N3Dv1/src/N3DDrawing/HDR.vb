@@ -119,19 +119,9 @@ Partial Public Class HDR : Inherits ImageBase
 
             If Me.m_arHDR.Length > 0 Then
 
-                ' Both branches map 0..Width-1 onto indices 1..Width; the flipped branch reverses
-                ' the order.
-                If Me.m_Flip.X Then
-                    TX = m_PicSize.Width - TX
-                Else
-                    TX += 1
-                End If
-
-                If Me.m_Flip.Y Then
-                    TY = m_PicSize.Height - TY
-                Else
-                    TY += 1
-                End If
+                ' The flipped branches reverse the order of 0..Width-1 and 0..Height-1.
+                If Me.m_Flip.X Then TX = m_PicSize.Width - 1 - TX
+                If Me.m_Flip.Y Then TY = m_PicSize.Height - 1 - TY
 
                 B0 = Me.m_arHDR(TX, TY, 0)
                 B1 = Me.m_arHDR(TX, TY, 1)

@@ -146,6 +146,20 @@ Public MustInherit Class BaseElement
     Protected m_strKey As String
     Protected m_OldKey As String
     Protected m As BaseElements
+    ''' <summary>
+    ''' The element's position in an indexed collection, -1 when it has none.
+    ''' </summary>
+    Protected m_Index As Integer
+
+    <ComponentModel.Browsable(False)> _
+    Property Index() As Integer
+        Get
+            Return m_Index
+        End Get
+        Set(ByVal Value As Integer)
+            m_Index = Value
+        End Set
+    End Property
 
 #End Region
 
@@ -673,7 +687,7 @@ Public Class BaseElements
 
     End Property
 
-    Default Public Overridable Shadows ReadOnly Property Item(ByVal iIndex As Integer) As BaseElement
+    Default Public Overridable Overloads ReadOnly Property Item(ByVal iIndex As Integer) As BaseElement
 
         Get
 
@@ -694,7 +708,7 @@ Public Class BaseElements
 
     End Property
 
-    Default Public Overridable Shadows ReadOnly Property Item(ByVal strKey As String) As BaseElement
+    Default Public Overridable Overloads ReadOnly Property Item(ByVal strKey As String) As BaseElement
 
         Get
             Dim i As Integer
@@ -817,7 +831,7 @@ Public Class BaseElements
         Call RefreshArrays()
     End Sub
 
-    Public Function Contains(ByVal Key As String) As Boolean
+    Public Overloads Function Contains(ByVal Key As String) As Boolean
 
         Return m_colElement.Contains(Key)
 

@@ -60,7 +60,7 @@ Namespace N3DFilter
 
 #Region "Methods"
 
-        Public Overrides Sub GetElaboration(ByVal v_objParameter As Object)
+        Public Overloads Sub GetElaboration(ByVal v_objParameter As Object)
 
             ' Only an object whose exact type is RenderSession is forwarded; derived types and
             ' anything else return without work.

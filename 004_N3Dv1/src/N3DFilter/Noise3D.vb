@@ -140,7 +140,7 @@ Namespace N3DFilter
         Public Property Resolution() As Integer
             Get
 
-                Return CInt(m_InResolution.GetValue(Nothing))
+                Return CInt(m_InResolution.GetValue())
 
             End Get
             Set(ByVal Value As Integer)

@@ -108,6 +108,30 @@ Partial Public MustInherit Class BaseCamera
     End Sub
 
     ''' <summary>
+    ''' A 45 degree view that hides what lies behind it, with neutral exposure and gamma. The camera
+    ''' glyph is its shape, drawn in wireframe only.
+    ''' </summary>
+    Private Sub Initialize()
+        m_Name = "Camera"
+        m_Zoom = 45.0F
+        m_HideBehindShapes = True
+        m_Exposure = 0.0F
+        m_Gamma = 1.0F
+        m_CanRenderScanline = False
+        SetShapeNoConnection(New N3DShape.Camera)
+        m_ProjectionMatrix = Me.CreateProjectionMatrix()
+    End Sub
+
+    ''' <summary>
+    ''' Sets the screen the camera projects on and rebuilds the projection for it.
+    ''' </summary>
+    Friend Sub RefreshProjectionMatrix(ByVal v_ScreenSize As Point2D)
+        m_ScreenSize = v_ScreenSize
+        m_HalfScreen = New Point2D(v_ScreenSize.X \ 2, v_ScreenSize.Y \ 2)
+        m_ProjectionMatrix = Me.CreateProjectionMatrix()
+    End Sub
+
+    ''' <summary>
     ''' The base state is cleared first, then Initialize restores the camera defaults. Any failure
     ''' is rethrown wrapped in N3DException.Exception.
     ''' </summary>

@@ -109,6 +109,51 @@ Partial Public MustInherit Class BaseInstance
         Call Initialize()
     End Sub
 
+    ''' <summary>
+    ''' Runs from New and again from Clear, after BaseNode has made new connection collections. The
+    ''' Father, Shape and Material inputs and the Instance output are the connections the properties
+    ''' link through. The instance starts visible, selectable and renderable, with no
+    ''' transformation, and its transform list is built at once.
+    ''' </summary>
+    Private Sub Initialize()
+        Try
+            m_Name = "Instance"
+            m_ConnFather = New N3DNode.N3DConnection.BaseInstance(Me)
+            m_ConnShape = New N3DNode.N3DConnection.BaseShape(Me)
+            m_ConnMaterial = New N3DNode.N3DConnection.BaseMaterial(Me)
+            m_colInConnection.Add(CType(m_ConnFather, N3DNode.N3DConnection.BaseConnection), "Father", False)
+            m_colInConnection.Add(CType(m_ConnShape, N3DNode.N3DConnection.BaseConnection), "Shape", False)
+            m_colInConnection.Add(CType(m_ConnMaterial, N3DNode.N3DConnection.BaseConnection), "Material", False)
+            Dim con As New N3DNode.N3DConnection.BaseInstance(Me)
+            con.SetValue(Me)
+            m_colOutConnection.Add(CType(con, N3DNode.N3DConnection.BaseConnection), "Instance", False)
+
+            m_Children = New Children(Me)
+            m_Constraints = New Constraints(Me)
+
+            m_Position = Point3D.Zero
+            m_Rotation = Point3D.Zero
+            m_RotationAppo = Point3D.Zero
+            m_Scale = Point3D.One
+            m_Quaternion = New Quaternion(0, 0, 0, 1)
+            m_MatrixTrasform = Matrix4.GetIdentity
+            m_MatrixQuaternion = Matrix4.GetIdentity
+            m_Color = ColorF.One
+
+            m_bVisible = True
+            m_bSelected = False
+            m_CanSelect = True
+            m_CanRender = True
+            m_CanRenderWireframe = True
+            m_CanRenderScanline = True
+            m_CanFireEventsMouse = True
+
+            Call Refresh_Trasform()
+        Catch ex As Exception
+            Throw New N3DException.Exception(ex)
+        End Try
+    End Sub
+
     Public Overrides Sub Clear()
         Try
             Call MyBase.Clear()
@@ -1848,7 +1893,7 @@ Partial Public MustInherit Class BaseInstance
     ''' range handling apply again. Rotation was saved in degrees and is restored in degrees.
     ''' </summary>
     Friend Overrides Sub PopUndo(ByRef r_UndoValue As N3DUndo.UndoValue)
-        Select Case CInt(r_UndoValue.ActionEnum)
+        Select Case Convert.ToInt32(r_UndoValue.ActionEnum)
             Case UndoAction.rotation
                 Rotation = New Point3D().Parse(r_UndoValue.Value)
             Case UndoAction.traslation
@@ -2000,7 +2045,7 @@ Partial Public MustInherit Class BaseInstance
         Attributes.Add(New N3DXML.N3DXMLAttribute("visible", m_bVisible.ToString(g_EngCultureInfo).ToLower))
     End Sub
 
-    Public Shadows Function Load(ByVal v_FileName As String) As BaseInstance
+    Public Overloads Function Load(ByVal v_FileName As String) As BaseInstance
         Return CType(MyBase.Load(v_FileName, True), BaseInstance)
     End Function
 

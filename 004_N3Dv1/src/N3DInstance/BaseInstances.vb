@@ -459,7 +459,7 @@ Public Class BaseInstances
         End Get
     End Property
 
-    Public Overloads Overridable Function Add(ByRef objInstance As BaseInstance, Optional ByRef sKey As String = "") As BaseInstance
+    Public Shadows Overridable Function Add(ByRef objInstance As BaseInstance, Optional ByRef sKey As String = "") As BaseInstance
         Try
             Dim vInstanceFather As BaseInstance
             If m_ChildInstances Then

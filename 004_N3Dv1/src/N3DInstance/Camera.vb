@@ -165,6 +165,34 @@ Namespace N3DInstance
         End Function
 
         ''' <summary>
+        ''' The camera-space ray of the points that Get_Perspective maps to (SX, SY): O lies on the
+        ''' camera plane Z = 0 and D points into the view, one unit of Z deep.
+        ''' </summary>
+        Friend Overrides Sub RT_GetPerspectiveRay(ByVal SX As Single, ByVal SY As Single, ByRef D As Point3D, ByRef O As Point3D)
+            O = Get_ScreenRayPoint(SX, SY, 0.0!)
+            D = Get_ScreenRayPoint(SX, SY, -1.0!) - O
+        End Sub
+
+        ''' <summary>
+        ''' Solves X/W = U and Y/W = V of the projection for X and Y at the given Z, where U and V
+        ''' are the screen point less the half screen, scaled back by the orthographic factor.
+        ''' </summary>
+        Private Function Get_ScreenRayPoint(ByVal SX As Single, ByVal SY As Single, ByVal Z As Single) As Point3D
+            Dim F As Single = 1.0!
+            If m_CameraType = N3DCameraType.Orthographic Then F = cstOrthographicFactor
+            Dim U As Single = (SX - m_HalfScreen.X) * F
+            Dim V As Single = (SY - m_HalfScreen.Y) * F
+            With m_ProjectionMatrix
+                Dim A1 As Single = .M4_00 - U * .M4_30, B1 As Single = .M4_01 - U * .M4_31
+                Dim C1 As Single = -((.M4_02 - U * .M4_32) * Z + .M4_03 - U * .M4_33)
+                Dim A2 As Single = .M4_10 - V * .M4_30, B2 As Single = .M4_11 - V * .M4_31
+                Dim C2 As Single = -((.M4_12 - V * .M4_32) * Z + .M4_13 - V * .M4_33)
+                Dim Det As Single = A1 * B2 - A2 * B1
+                Return New Point3D((C1 * B2 - C2 * B1) / Det, (A1 * C2 - A2 * C1) / Det, Z)
+            End With
+        End Function
+
+        ''' <summary>
         ''' Versions are added newest first, and each carries its own list of inner schemas. Version
         ''' 1.0 uses BaseInstance v1.0 and has no node schemas. Only BaseInstance carries the "ins"
         ''' prefix.

@@ -370,7 +370,7 @@ Public Class Instances
             ' 3b. Save the old and the new Key
             aKey(cont).Old = objInstance.Key
             objInstance.Key = Me.Enumerate(objInstance.Key)
-            aKey(cont).New = objInstance.Key
+            aKey(cont).[New] = objInstance.Key
             cont = cont + 1
         Next
 

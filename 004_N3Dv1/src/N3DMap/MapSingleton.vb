@@ -124,6 +124,12 @@ Namespace N3DMap
     Public Class Point3D
         Inherits BaseMap(Of N3Dv1.Point3D)
 
+        Public Sub New()
+            MyBase.New(New N3Dv1.N3DNode.N3DConnection.Point3D(Nothing))
+            modNow3D.Initialize()
+            Initialize()
+        End Sub
+
         Private Sub Initialize()
             Try
                 m_Name = "Point3D"
@@ -155,17 +161,17 @@ Namespace N3DMap
         ''' Two entries are added: the v2.0 Point3D schema with its inner schemas, and a separate
         ''' v1.0 Maps schema.
         ''' </summary>
-        Public Overrides Sub SetSchemas(ByVal Schemas As Global.System.Collections.Generic.List(Of Global.N3DXML.N3DSchemaType))
-            Dim Schema As New Global.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Point3D", "Schemas/N3Dv1.N3DMap.Point3D.v2.0.xsd", Nothing, 2, "")
-            Schema.InnerSchemas = New System.Collections.Generic.List(Of Global.N3DXML.N3DSchemaType)
-            Schema.InnerSchemas.Add(New Global.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Maps", "Schemas/N3Dv1.N3DMap.Maps.v2.0.xsd", Nothing, 2, ""))
-            Schema.InnerSchemas.Add(New Global.N3DXML.N3DSchemaType("N3Dv1.N3DNode.BaseNode", "Schemas/N3Dv1.N3DNode.BaseNode.v1.0.xsd", Nothing, 1, "bn"))
-            Schema.InnerSchemas.Add(New Global.N3DXML.N3DSchemaType("N3Dv1.N3DNode.Connections", "Schemas/N3Dv1.N3DNode.Connections.v1.0.xsd", Nothing, 1, ""))
+        Public Overrides Sub SetSchemas(ByVal Schemas As Global.System.Collections.Generic.List(Of Global.N3Dv1.N3DXML.N3DSchemaType))
+            Dim Schema As New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Point3D", "Schemas/N3Dv1.N3DMap.Point3D.v2.0.xsd", Nothing, 2, "")
+            Schema.InnerSchemas = New System.Collections.Generic.List(Of Global.N3Dv1.N3DXML.N3DSchemaType)
+            Schema.InnerSchemas.Add(New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Maps", "Schemas/N3Dv1.N3DMap.Maps.v2.0.xsd", Nothing, 2, ""))
+            Schema.InnerSchemas.Add(New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DNode.BaseNode", "Schemas/N3Dv1.N3DNode.BaseNode.v1.0.xsd", Nothing, 1, "bn"))
+            Schema.InnerSchemas.Add(New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DNode.Connections", "Schemas/N3Dv1.N3DNode.Connections.v1.0.xsd", Nothing, 1, ""))
             Schemas.Add(Schema)
-            Schema = New Global.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Maps", "Schemas/N3Dv1.N3DMap.Maps.v1.0.xsd", Nothing, 1, "")
-            Schema.InnerSchemas = New System.Collections.Generic.List(Of Global.N3DXML.N3DSchemaType)
-            Schema.InnerSchemas.Add(New Global.N3DXML.N3DSchemaType("N3Dv1.N3DNode.BaseNode", "Schemas/N3Dv1.N3DNode.BaseNode.v1.0.xsd", Nothing, 1, "bn"))
-            Schema.InnerSchemas.Add(New Global.N3DXML.N3DSchemaType("N3Dv1.N3DNode.Connections", "Schemas/N3Dv1.N3DNode.Connections.v1.0.xsd", Nothing, 1, ""))
+            Schema = New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Maps", "Schemas/N3Dv1.N3DMap.Maps.v1.0.xsd", Nothing, 1, "")
+            Schema.InnerSchemas = New System.Collections.Generic.List(Of Global.N3Dv1.N3DXML.N3DSchemaType)
+            Schema.InnerSchemas.Add(New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DNode.BaseNode", "Schemas/N3Dv1.N3DNode.BaseNode.v1.0.xsd", Nothing, 1, "bn"))
+            Schema.InnerSchemas.Add(New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DNode.Connections", "Schemas/N3Dv1.N3DNode.Connections.v1.0.xsd", Nothing, 1, ""))
             Schemas.Add(Schema)
         End Sub
         Public Overrides Function GetXsiTypeAttribute() As String
@@ -177,6 +183,12 @@ Namespace N3DMap
 
     Public Class [Single]
         Inherits BaseMap(Of Single)
+
+        Public Sub New()
+            MyBase.New(New N3Dv1.N3DNode.N3DConnection.Single(Nothing))
+            modNow3D.Initialize()
+            Initialize()
+        End Sub
 
         Private Sub Initialize()
             Try
@@ -210,17 +222,17 @@ Namespace N3DMap
         ''' Two entries are added: the v2.0 Single schema with its inner schemas, and a separate
         ''' v1.0 Maps schema.
         ''' </summary>
-        Public Overrides Sub SetSchemas(ByVal Schemas As Global.System.Collections.Generic.List(Of Global.N3DXML.N3DSchemaType))
-            Dim Schema As New Global.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Single", "Schemas/N3Dv1.N3DMap.Single.v2.0.xsd", Nothing, 2, "")
-            Schema.InnerSchemas = New System.Collections.Generic.List(Of Global.N3DXML.N3DSchemaType)
-            Schema.InnerSchemas.Add(New Global.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Maps", "Schemas/N3Dv1.N3DMap.Maps.v2.0.xsd", Nothing, 2, ""))
-            Schema.InnerSchemas.Add(New Global.N3DXML.N3DSchemaType("N3Dv1.N3DNode.BaseNode", "Schemas/N3Dv1.N3DNode.BaseNode.v1.0.xsd", Nothing, 1, "bn"))
-            Schema.InnerSchemas.Add(New Global.N3DXML.N3DSchemaType("N3Dv1.N3DNode.Connections", "Schemas/N3Dv1.N3DNode.Connections.v1.0.xsd", Nothing, 1, ""))
+        Public Overrides Sub SetSchemas(ByVal Schemas As Global.System.Collections.Generic.List(Of Global.N3Dv1.N3DXML.N3DSchemaType))
+            Dim Schema As New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Single", "Schemas/N3Dv1.N3DMap.Single.v2.0.xsd", Nothing, 2, "")
+            Schema.InnerSchemas = New System.Collections.Generic.List(Of Global.N3Dv1.N3DXML.N3DSchemaType)
+            Schema.InnerSchemas.Add(New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Maps", "Schemas/N3Dv1.N3DMap.Maps.v2.0.xsd", Nothing, 2, ""))
+            Schema.InnerSchemas.Add(New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DNode.BaseNode", "Schemas/N3Dv1.N3DNode.BaseNode.v1.0.xsd", Nothing, 1, "bn"))
+            Schema.InnerSchemas.Add(New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DNode.Connections", "Schemas/N3Dv1.N3DNode.Connections.v1.0.xsd", Nothing, 1, ""))
             Schemas.Add(Schema)
-            Schema = New Global.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Maps", "Schemas/N3Dv1.N3DMap.Maps.v1.0.xsd", Nothing, 1, "")
-            Schema.InnerSchemas = New System.Collections.Generic.List(Of Global.N3DXML.N3DSchemaType)
-            Schema.InnerSchemas.Add(New Global.N3DXML.N3DSchemaType("N3Dv1.N3DNode.BaseNode", "Schemas/N3Dv1.N3DNode.BaseNode.v1.0.xsd", Nothing, 1, "bn"))
-            Schema.InnerSchemas.Add(New Global.N3DXML.N3DSchemaType("N3Dv1.N3DNode.Connections", "Schemas/N3Dv1.N3DNode.Connections.v1.0.xsd", Nothing, 1, ""))
+            Schema = New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DMap.Maps", "Schemas/N3Dv1.N3DMap.Maps.v1.0.xsd", Nothing, 1, "")
+            Schema.InnerSchemas = New System.Collections.Generic.List(Of Global.N3Dv1.N3DXML.N3DSchemaType)
+            Schema.InnerSchemas.Add(New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DNode.BaseNode", "Schemas/N3Dv1.N3DNode.BaseNode.v1.0.xsd", Nothing, 1, "bn"))
+            Schema.InnerSchemas.Add(New Global.N3Dv1.N3DXML.N3DSchemaType("N3Dv1.N3DNode.Connections", "Schemas/N3Dv1.N3DNode.Connections.v1.0.xsd", Nothing, 1, ""))
             Schemas.Add(Schema)
         End Sub
         Public Overrides Function GetXsiTypeAttribute() As String

@@ -3,6 +3,15 @@ Namespace N3DMap
 
         Inherits BaseMap(Of N3DColor.ColorF)
 
+        ''' <summary>
+        ''' The input is a Color connection with no filter node, as Clear installs.
+        ''' </summary>
+        Public Sub New()
+            MyBase.New(New N3DNode.N3DConnection.Color(Nothing))
+            modNow3D.Initialize()
+            Initialize()
+        End Sub
+
 #Region " Private "
         Private Sub Initialize()
             Try

@@ -540,7 +540,7 @@ Namespace N3DMaterial
 
 #Region " Friend Method "
         Friend Overrides Sub PopUndo(ByRef r_UndoValue As N3DUndo.UndoValue)
-            Select Case CInt(r_UndoValue.ActionEnum)
+            Select Case Convert.ToInt32(r_UndoValue.ActionEnum)
                 Case UndoAction.add
                     ' An empty Value means the key was free when the add was recorded, so undo
                     ' just removes it. Otherwise the earlier material is rebuilt from its saved
@@ -597,7 +597,7 @@ Namespace N3DMaterial
                     ' PopUndo reads as undo by removal.
                     If Me.m_colElement.Contains(v_Key) = False Then
                         ReturnValue.Value = ""
-                        ReturnValue.UndoInstances.Add(New N3DUndo.UndoInstance(Nothing), v_Key)
+                        ReturnValue.UndoInstances.Add(New N3DUndo.UndoInstance(), v_Key)
 
                     Else
                         Dim objSurface As BaseMaterial = CType(m_colElement(v_Key), N3DMaterial.BaseMaterial)
@@ -619,7 +619,7 @@ Namespace N3DMaterial
                     ' Without a material under the key, no Value is stored. PopUndo then only
                     ' clears the undo instance.
                     If Me.m_colElement.Contains(v_Key) = False Then
-                        ReturnValue.UndoInstances.Add(New N3DUndo.UndoInstance(Nothing), v_Key)
+                        ReturnValue.UndoInstances.Add(New N3DUndo.UndoInstance(), v_Key)
                     Else
                         Dim objSurface As BaseMaterial = CType(m_colElement(v_Key), N3DMaterial.BaseMaterial)
                         Dim objData As New System.IO.MemoryStream

@@ -485,13 +485,13 @@ Public Class Surface
         If Not m_BRDFD Is Nothing Then
             D = m_BRDFD.BRDF(r_RenderSession)
         Else
-            D.Values = 0.0
+            D.set_Values(0.0)
         End If
 
         If Not m_BRDFS Is Nothing Then
             S = m_BRDFS.BRDF(r_RenderSession)
         Else
-            S.Values = 0.0
+            S.set_Values(0.0)
         End If
     End Sub
 

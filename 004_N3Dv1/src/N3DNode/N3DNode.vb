@@ -246,6 +246,18 @@ Namespace N3DNode
             End If
         End Sub
 
+        ''' <summary>
+        ''' A tag with a prefix is stored as given. An empty one selects the BaseNode tag, "bn" in
+        ''' the BaseNode namespace, as SetWriterMainTag does for the main element.
+        ''' </summary>
+        Protected Overridable Sub SetWriterConnectionsTag(ByVal v_ConnectionsTag As ConnectionsTagType)
+            If (v_ConnectionsTag.Prefix <> "") Then
+                Me.m_ConnectionsTag = v_ConnectionsTag
+            Else
+                Me.m_ConnectionsTag = New ConnectionsTagType("bn", "N3Dv1.N3DNode.BaseNode")
+            End If
+        End Sub
+
         Friend Overridable Sub GetNodes(ByVal NodeList As Collection, Optional ByVal bJumpItSelf As Boolean = False)
             Dim C As BaseConnection
             ' The list is keyed by the node's hash code as a string, so a node reached by two

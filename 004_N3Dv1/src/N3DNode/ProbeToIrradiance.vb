@@ -417,7 +417,7 @@ Namespace N3DNode
             Public Shared ReadOnly [Default] As BoundingBox
 
             Public Sub New(ByVal bGetDefault As Boolean)
-                MyBase.New()
+                Me.New()
                 If bGetDefault Then Me.Initialize()
             End Sub
 
@@ -626,7 +626,7 @@ Namespace N3DNode
                            ByVal v_L1_1 As ColorF, ByVal v_L10 As ColorF, ByVal v_L11 As ColorF, _
                            ByVal v_L2_2 As ColorF, ByVal v_L2_1 As ColorF, ByVal v_L20 As ColorF, ByVal v_L21 As ColorF, ByVal v_L22 As ColorF)
 
-                MyBase.New()
+                Me.New()
 
                 Me.L00 = v_L00
 

@@ -99,7 +99,7 @@ Namespace N3DShader
             Dim v_Out_Point3D As Point3D
             v_Out_Point3D = New Point3D
             Dim p3D As Point3D = m_AppoPoint3D.GetValue
-            Dim v_RenderSession As N3DRender.RenderSession
+            Dim v_RenderSession As RenderSession
             ' This is the finite-difference step; a pattern of 1 gives 0.2.
             Dim v_Dist As Single = CSng(NodeNoise3D.In_Pattern.GetValue * 0.2)
             ' Each read of m_AppoSingle evaluates the noise at the In_P set just before it, so

@@ -22,6 +22,21 @@ Partial Public Class Noise3DCompiled
         Call modNow3D.Initialize()
         Call Initialize()
     End Sub
+    ''' <summary>
+    ''' The defaults of N3DNode.Noise3D: 256 wavelets, its seed and a pattern of 200. Recalc builds
+    ''' the tables that Get_Noise reads.
+    ''' </summary>
+    Private Sub Initialize()
+        Try
+            Me.m_Name = "Noise3DCompiled"
+            Me.m_In_Resolution = 256
+            Me.m_In_Seed = -1515149170
+            Me.m_In_Pattern = 200.0!
+            Call Me.Recalc()
+        Catch ex As System.Exception
+            Throw New N3DException.Exception(ex)
+        End Try
+    End Sub
     Public Overridable Overloads Sub Clear()
         Try
             MyBase.Clear()

@@ -133,18 +133,18 @@ Public Class ImportNurbs
         Schemas.Add(s)
     End Sub
 
-    Friend Overrides Sub WriteAttributes(ByRef Attributes As N3DXML.N3DXML.N3DXMLAttributes)
+    Friend Overrides Sub WriteAttributes(ByRef Attributes As N3DXML.N3DXMLAttributes)
         MyBase.WriteAttributes(Attributes)
 
         Attributes.Add(New N3DXMLAttribute("details", m_sDetail.ToString(g_EngCultureInfo)))
         ' Stored relative to the project file's folder and resolved against the same folder on
         ' reading.
-        Attributes.Add(New N3DXMLAttribute("filename", (Get_RelativePath(m_strFileName, Path.GetDirectoryName(FilePath)))))
+        Attributes.Add(New N3DXMLAttribute("filename", (Get_RelativePath(m_strFileName, IO.Path.GetDirectoryName(FilePath)))))
     End Sub
 
-    Friend Overrides Sub ReadAttributes(ByRef Attributes As N3DXML.N3DXML.N3DXMLAttributes)
+    Friend Overrides Sub ReadAttributes(ByRef Attributes As N3DXML.N3DXMLAttributes)
         Me.Detail = Integer.Parse(Attributes.Read("details", True))
-        Me.FileName = (Get_AbsolutePath(Attributes.Read("filename", True), Path.GetDirectoryName(FilePath)))
+        Me.FileName = (Get_AbsolutePath(Attributes.Read("filename", True), IO.Path.GetDirectoryName(FilePath)))
         MyBase.ReadAttributes(Attributes)
     End Sub
 

@@ -229,7 +229,7 @@ Namespace N3DShape
 			' Without an editor service, the value is returned unchanged.
 			If editorService IsNot Nothing Then
 				' Display the form as a modal dialog box.
-				Dim EditorDialog As New N3DElementDialog("Shape", GetType(BaseShape), GetType(BaseShape))
+				Dim EditorDialog As New N3DElementDialog("Shape", GetType(BaseShape), GetType(BaseShape), Nothing, False)
 				' Whatever the dialog's ReturnElement holds after it closes becomes the new value.
 				EditorDialog.ShowDialog()
 				Dim editedValue As BaseShape = EditorDialog.ReturnElement

@@ -254,6 +254,38 @@ Public MustInherit Class Path
         Fire_UpdateEvent()
     End Sub
 
+    ''' <summary>
+    ''' Adds each path to GP as a line through its projected vertices. A path with a vertex behind
+    ''' the camera is left out, as Mesh leaves out such a polygon.
+    ''' </summary>
+    Public Overrides Sub WireFrame(ByRef objInstance As N3Dv1.N3DInstance.BaseInstance, ByRef objCamera As N3Dv1.N3DInstance.BaseCamera, ByRef objViewPort As ViewPort, Optional ByRef GP As System.Drawing.Drawing2D.GraphicsPath = Nothing)
+        m_CameraRender = CType(objCamera, N3Dv1.N3DInstance.Camera)
+        m_TransformMatrix = objInstance.TransformMatrix
+        m_NormalTransformMatrix = objInstance.NormalTransformMatrix
+        m_WireFramePen = New System.Drawing.Pen(objInstance.Color.ToColor(True))
+        m_Camera_HideBehindShapes = m_CameraRender.HideBehindShapes
+        m_Bound2D = BoundingBox.Default
+        m_VTransformed = -1
+
+        For PT As Integer = 0 To m_PathCount
+            Dim arIndexes As Integer() = m_N3DPath(PT).Indexes
+            Dim INP(arIndexes.Length - 1) As System.Drawing.Point
+            Dim bBehind As Boolean = False
+            For I As Integer = 0 To arIndexes.Length - 1
+                Dim P2D As Point2D = VectorPerspective(arIndexes(I))
+                If Check_Behind() Then
+                    bBehind = True
+                    Exit For
+                End If
+                INP(I).X = NumberInRange(P2D.X, cstMaxClippingRange)
+                INP(I).Y = NumberInRange(P2D.Y, cstMaxClippingRange)
+            Next
+            If Not bBehind Then DrawPath(INP, PT, GP)
+        Next
+
+        m_CameraRender = Nothing
+    End Sub
+
     Private Sub DrawPath(ByVal INP As System.Drawing.Point(), ByVal PT As Integer, ByRef GP As System.Drawing.Drawing2D.GraphicsPath)
         If Not (GP Is Nothing) Then
             GP.AddLines(INP)           'Draws a series of line segments that connect an array of points. 

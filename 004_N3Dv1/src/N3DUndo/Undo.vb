@@ -6,7 +6,7 @@ Namespace N3DUndo
     ''' snapshot its state and PopUndo to restore a snapshot.
     ''' </summary>
     Public MustInherit Class Undo
-        Inherits N3DElement.N3DDispose
+        Inherits N3DDispose
         ''' <summary>
         ''' PopUndo looks for a nested enum named UndoAction on the element's class, walking up base
         ''' classes. It falls back to this one, which defines only OverrideThis.
@@ -111,7 +111,7 @@ Namespace N3DUndo
     ''' truncates them.
     ''' </summary>
     Public Class UndoManager
-        Inherits N3DElement.N3DDispose
+        Inherits N3DDispose
         Implements IEnumerable
         Enum StateEnum
             Ready

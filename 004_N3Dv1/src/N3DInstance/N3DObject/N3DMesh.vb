@@ -40,7 +40,7 @@ Namespace N3DInstance.N3DObject
             Dim lngUndoLevel As Integer = g_UndoManager.LockPush()
 
             Try
-                MyBase.Shape = New Primitive.Cylinder(v_Details)
+                MyBase.Shape = New N3DShape.Primitive.Cylinder(v_Details)
                 Name = "Cylinder"
 
                 Color = ColorF.BuildByColor(System.Drawing.Color.FromArgb(0, 128, 192))
@@ -71,10 +71,10 @@ Namespace N3DInstance.N3DObject
 
         Public Property Details() As Integer
             Get
-                Return CType(Shape, Primitive.Cylinder).Details
+                Return CType(Shape, N3DShape.Primitive.Cylinder).Details
             End Get
             Set(ByVal Value As Integer)
-                CType(Shape, Primitive.Cylinder).Details = Value
+                CType(Shape, N3DShape.Primitive.Cylinder).Details = Value
             End Set
         End Property
 
@@ -100,7 +100,7 @@ Namespace N3DInstance.N3DObject
             Dim lngUndoLevel As Integer = g_UndoManager.LockPush()
 
             Try
-                MyBase.Shape = New Primitive.Disc(v_Details)
+                MyBase.Shape = New N3DShape.Primitive.Disc(v_Details)
                 Name = "Disc"
 
                 Color = ColorF.BuildByColor(System.Drawing.Color.FromArgb(160, 160, 50))
@@ -130,10 +130,10 @@ Namespace N3DInstance.N3DObject
 
         Public Property Details() As Integer
             Get
-                Return CType(Shape, Primitive.Disc).Details
+                Return CType(Shape, N3DShape.Primitive.Disc).Details
             End Get
             Set(ByVal Value As Integer)
-                CType(Shape, Primitive.Disc).Details = Value
+                CType(Shape, N3DShape.Primitive.Disc).Details = Value
             End Set
         End Property
 
@@ -171,10 +171,10 @@ Namespace N3DInstance.N3DObject
 
         Public Property Details() As Integer
             Get
-                Return CType(Shape, Primitive.GeoSphere).Details
+                Return CType(Shape, N3DShape.Primitive.GeoSphere).Details
             End Get
             Set(ByVal Value As Integer)
-                CType(Shape, Primitive.GeoSphere).Details = Value
+                CType(Shape, N3DShape.Primitive.GeoSphere).Details = Value
             End Set
         End Property
 
@@ -182,20 +182,20 @@ Namespace N3DInstance.N3DObject
         ''' Writes through to the existing Primitive.GeoSphere; the shape object itself is not
         ''' replaced.
         ''' </summary>
-        Public Property GeoType() As Primitive.GeoSphere.GeoEnum
+        Public Property GeoType() As N3DShape.Primitive.GeoSphere.GeoEnum
             Get
-                Return CType(Shape, Primitive.GeoSphere).GeoType
+                Return CType(Shape, N3DShape.Primitive.GeoSphere).GeoType
             End Get
-            Set(ByVal Value As Primitive.GeoSphere.GeoEnum)
-                CType(Shape, Primitive.GeoSphere).GeoType = Value
+            Set(ByVal Value As N3DShape.Primitive.GeoSphere.GeoEnum)
+                CType(Shape, N3DShape.Primitive.GeoSphere).GeoType = Value
             End Set
         End Property
 
-        Private Sub Initialize(ByVal v_Details As Integer, ByVal v_GeoType As Primitive.GeoSphere.GeoEnum)
+        Private Sub Initialize(ByVal v_Details As Integer, ByVal v_GeoType As N3DShape.Primitive.GeoSphere.GeoEnum)
             Dim lngUndoLevel As Integer = g_UndoManager.LockPush()
 
             Try
-                MyBase.Shape = New Primitive.GeoSphere(v_Details, v_GeoType)
+                MyBase.Shape = New N3DShape.Primitive.GeoSphere(v_Details, v_GeoType)
                 Name = "GeoSphere"
 
                 Color = ColorF.BuildByColor(System.Drawing.Color.FromArgb(128, 255, 128))
@@ -406,10 +406,9 @@ Namespace N3DInstance.N3DObject
                 AddHandler objPLY.onLoading, AddressOf Handle_onLoading
                 objPLY.FileName = v_FileName
 
-                ' Is compares references, so this branch runs only when BoundNative returns the
-                ' BoundingBox.Default instance itself. The unit scale then avoids dividing by that
-                ' box's diagonal.
-                If objPLY.BoundNative Is BoundingBox.Default Then
+                ' A mesh with no vertices keeps the default box, and the unit scale then avoids
+                ' dividing by that box's diagonal.
+                If objPLY.BoundNative = BoundingBox.Default Then
                     Scale = New Point3D(1, 1, 1)
                 Else
                     Dim sngScale As Single = 4000 / objPLY.BoundNative.Diagonal
@@ -495,7 +494,7 @@ Namespace N3DInstance.N3DObject
             Dim lngUndoLevel As Integer = g_UndoManager.LockPush()
 
             Try
-                MyBase.Shape = New Primitive.PlaneNurbs(v_Details)
+                MyBase.Shape = New N3DShape.Primitive.PlaneNurbs(v_Details)
                 Name = "PlaneNurbs"
 
                 Color = ColorF.BuildByColor(System.Drawing.Color.Coral)
@@ -534,10 +533,10 @@ Namespace N3DInstance.N3DObject
 
         Public Property Seed() As Integer
             Get
-                Return CType(Shape, Primitive.PlaneNurbs).Seed
+                Return CType(Shape, N3DShape.Primitive.PlaneNurbs).Seed
             End Get
             Set(ByVal value As Integer)
-                CType(Shape, Primitive.PlaneNurbs).Seed = value
+                CType(Shape, N3DShape.Primitive.PlaneNurbs).Seed = value
             End Set
         End Property
 
@@ -560,7 +559,7 @@ Namespace N3DInstance.N3DObject
             Dim lngUndoLevel As Integer = g_UndoManager.LockPush()
 
             Try
-                MyBase.Shape = New Primitive.Sphere(v_Details)
+                MyBase.Shape = New N3DShape.Primitive.Sphere(v_Details)
                 Name = "Sphere"
 
                 Color = ColorF.BuildByColor(System.Drawing.Color.FromArgb(0, 255, 0))
@@ -586,10 +585,10 @@ Namespace N3DInstance.N3DObject
 
         Public Property Details() As Integer
             Get
-                Return CType(Shape, Primitive.Sphere).Details
+                Return CType(Shape, N3DShape.Primitive.Sphere).Details
             End Get
             Set(ByVal Value As Integer)
-                CType(Shape, Primitive.Sphere).Details = Value
+                CType(Shape, N3DShape.Primitive.Sphere).Details = Value
             End Set
         End Property
 
@@ -611,7 +610,7 @@ Namespace N3DInstance.N3DObject
             Dim lngUndoLevel As Integer = g_UndoManager.LockPush()
 
             Try
-                MyBase.Shape = New Primitive.SpherePerfect()
+                MyBase.Shape = New N3DShape.Primitive.SpherePerfect()
                 Name = "PerfectSphere"
 
                 Color = ColorF.BuildByColor(System.Drawing.Color.FromArgb(128, 128, 64))
@@ -666,7 +665,7 @@ Namespace N3DInstance.N3DObject
             Dim lngUndoLevel As Integer = g_UndoManager.LockPush()
 
             Try
-                MyBase.Shape = New Primitive.Torus(v_DetailsH, v_DetailsV, v_RadiusInner, v_RadiusSection)
+                MyBase.Shape = New N3DShape.Primitive.Torus(v_DetailsH, v_DetailsV, v_RadiusInner, v_RadiusSection)
                 Name = "Torus"
 
                 Color = ColorF.BuildByColor(System.Drawing.Color.FromArgb(255, 128, 64))
@@ -692,37 +691,37 @@ Namespace N3DInstance.N3DObject
 
         Public Property DetailsH() As Integer
             Get
-                Return CType(Shape, Primitive.Torus).DetailsH
+                Return CType(Shape, N3DShape.Primitive.Torus).DetailsH
             End Get
             Set(ByVal Value As Integer)
-                CType(Shape, Primitive.Torus).DetailsH = Value
+                CType(Shape, N3DShape.Primitive.Torus).DetailsH = Value
             End Set
         End Property
 
         Public Property DetailsV() As Integer
             Get
-                Return CType(Shape, Primitive.Torus).DetailsV
+                Return CType(Shape, N3DShape.Primitive.Torus).DetailsV
             End Get
             Set(ByVal Value As Integer)
-                CType(Shape, Primitive.Torus).DetailsV = Value
+                CType(Shape, N3DShape.Primitive.Torus).DetailsV = Value
             End Set
         End Property
 
         Public Property InnerRadius() As Single
             Get
-                Return CType(Shape, Primitive.Torus).InnerRadius
+                Return CType(Shape, N3DShape.Primitive.Torus).InnerRadius
             End Get
             Set(ByVal Value As Single)
-                CType(Shape, Primitive.Torus).InnerRadius = Value
+                CType(Shape, N3DShape.Primitive.Torus).InnerRadius = Value
             End Set
         End Property
 
         Public Property SectionRadius() As Single
             Get
-                Return CType(Shape, Primitive.Torus).SectionRadius
+                Return CType(Shape, N3DShape.Primitive.Torus).SectionRadius
             End Get
             Set(ByVal Value As Single)
-                CType(Shape, Primitive.Torus).SectionRadius = Value
+                CType(Shape, N3DShape.Primitive.Torus).SectionRadius = Value
             End Set
         End Property
 

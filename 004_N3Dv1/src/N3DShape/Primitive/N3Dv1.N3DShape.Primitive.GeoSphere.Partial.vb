@@ -109,21 +109,21 @@ Namespace N3DShape.Primitive
                     ' The bound is the last index, so 3 means four triangles. NPoly below must
                     ' equal the bound plus one.
                     Call SetPolyNumber(ArrayVertex, 3)
-                    ArrayVertex(0).PT(0).Values(-1, -0.0000000672387) = -0.00140911
-                    ArrayVertex(0).PT(1).Values(0.333333, -0.942809) = -0.00140914
-                    ArrayVertex(0).PT(2).Values(0.333333, 0.471405) = 0.815087
+                    ArrayVertex(0).PT(0).set_Values(-1, -0.0000000672387, -0.00140911)
+                    ArrayVertex(0).PT(1).set_Values(0.333333, -0.942809, -0.00140914)
+                    ArrayVertex(0).PT(2).set_Values(0.333333, 0.471405, 0.815087)
 
-                    ArrayVertex(1).PT(0).Values(-1, -0.0000000672387) = -0.00140911
-                    ArrayVertex(1).PT(1).Values(0.333333, 0.471405) = 0.815087
-                    ArrayVertex(1).PT(2).Values(0.333333, 0.471404) = -0.817906
+                    ArrayVertex(1).PT(0).set_Values(-1, -0.0000000672387, -0.00140911)
+                    ArrayVertex(1).PT(1).set_Values(0.333333, 0.471405, 0.815087)
+                    ArrayVertex(1).PT(2).set_Values(0.333333, 0.471404, -0.817906)
 
-                    ArrayVertex(2).PT(0).Values(-1, -0.0000000672387) = -0.00140911
-                    ArrayVertex(2).PT(1).Values(0.333333, 0.471404) = -0.817906
-                    ArrayVertex(2).PT(2).Values(0.333333, -0.942809) = -0.00140914
+                    ArrayVertex(2).PT(0).set_Values(-1, -0.0000000672387, -0.00140911)
+                    ArrayVertex(2).PT(1).set_Values(0.333333, 0.471404, -0.817906)
+                    ArrayVertex(2).PT(2).set_Values(0.333333, -0.942809, -0.00140914)
 
-                    ArrayVertex(3).PT(0).Values(0.333333, -0.942809) = -0.00140914
-                    ArrayVertex(3).PT(1).Values(0.333333, 0.471404) = -0.817906
-                    ArrayVertex(3).PT(2).Values(0.333333, 0.471405) = 0.815087
+                    ArrayVertex(3).PT(0).set_Values(0.333333, -0.942809, -0.00140914)
+                    ArrayVertex(3).PT(1).set_Values(0.333333, 0.471404, -0.817906)
+                    ArrayVertex(3).PT(2).set_Values(0.333333, 0.471405, 0.815087)
 
                     Call SetPolyNumber(ArrayObject.Poly, 3)
 
@@ -140,37 +140,37 @@ Namespace N3DShape.Primitive
                 Case GeoEnum.Octa
                     Call SetPolyNumber(ArrayVertex, 7)
 
-                    ArrayVertex(0).PT(0).Values(-1, -0.0000000672387) = -0.00140911
-                    ArrayVertex(0).PT(1).Values(0.0000000672981, -1) = -0.00140911
-                    ArrayVertex(0).PT(2).Values(0.0000000672981, 0.0000000673574) = 0.998591
+                    ArrayVertex(0).PT(0).set_Values(-1, -0.0000000672387, -0.00140911)
+                    ArrayVertex(0).PT(1).set_Values(0.0000000672981, -1, -0.00140911)
+                    ArrayVertex(0).PT(2).set_Values(0.0000000672981, 0.0000000673574, 0.998591)
 
-                    ArrayVertex(1).PT(0).Values(-1, -0.0000000672387) = -0.00140911
-                    ArrayVertex(1).PT(1).Values(0.0000000672981, 0.0000000673574) = 0.998591
-                    ArrayVertex(1).PT(2).Values(-0.0000000672981, 1) = -0.00140925
+                    ArrayVertex(1).PT(0).set_Values(-1, -0.0000000672387, -0.00140911)
+                    ArrayVertex(1).PT(1).set_Values(0.0000000672981, 0.0000000673574, 0.998591)
+                    ArrayVertex(1).PT(2).set_Values(-0.0000000672981, 1, -0.00140925)
 
-                    ArrayVertex(2).PT(0).Values(-1, -0.0000000672387) = -0.00140911
-                    ArrayVertex(2).PT(1).Values(-0.0000000672981, 1) = -0.00140925
-                    ArrayVertex(2).PT(2).Values(-0.0000000672981, -0.0000000672387) = -1.00141
+                    ArrayVertex(2).PT(0).set_Values(-1, -0.0000000672387, -0.00140911)
+                    ArrayVertex(2).PT(1).set_Values(-0.0000000672981, 1, -0.00140925)
+                    ArrayVertex(2).PT(2).set_Values(-0.0000000672981, -0.0000000672387, -1.00141)
 
-                    ArrayVertex(3).PT(0).Values(-1, -0.0000000672387) = -0.00140911
-                    ArrayVertex(3).PT(1).Values(-0.0000000672981, -0.0000000672387) = -1.00141
-                    ArrayVertex(3).PT(2).Values(0.0000000672981, -1) = -0.00140911
+                    ArrayVertex(3).PT(0).set_Values(-1, -0.0000000672387, -0.00140911)
+                    ArrayVertex(3).PT(1).set_Values(-0.0000000672981, -0.0000000672387, -1.00141)
+                    ArrayVertex(3).PT(2).set_Values(0.0000000672981, -1, -0.00140911)
 
-                    ArrayVertex(4).PT(0).Values(1, 0.0000000673574) = -0.00140925
-                    ArrayVertex(4).PT(1).Values(0.0000000672981, 0.0000000673574) = 0.998591
-                    ArrayVertex(4).PT(2).Values(0.0000000672981, -1) = -0.00140911
+                    ArrayVertex(4).PT(0).set_Values(1, 0.0000000673574, -0.00140925)
+                    ArrayVertex(4).PT(1).set_Values(0.0000000672981, 0.0000000673574, 0.998591)
+                    ArrayVertex(4).PT(2).set_Values(0.0000000672981, -1, -0.00140911)
 
-                    ArrayVertex(5).PT(0).Values(1, 0.0000000673574) = -0.00140925
-                    ArrayVertex(5).PT(1).Values(-0.0000000672981, 1) = -0.00140925
-                    ArrayVertex(5).PT(2).Values(0.0000000672981, 0.0000000673574) = 0.998591
+                    ArrayVertex(5).PT(0).set_Values(1, 0.0000000673574, -0.00140925)
+                    ArrayVertex(5).PT(1).set_Values(-0.0000000672981, 1, -0.00140925)
+                    ArrayVertex(5).PT(2).set_Values(0.0000000672981, 0.0000000673574, 0.998591)
 
-                    ArrayVertex(6).PT(0).Values(1, 0.0000000673574) = -0.00140925
-                    ArrayVertex(6).PT(1).Values(-0.0000000672981, -0.0000000672387) = -1.00141
-                    ArrayVertex(6).PT(2).Values(-0.0000000672981, 1) = -0.00140925
+                    ArrayVertex(6).PT(0).set_Values(1, 0.0000000673574, -0.00140925)
+                    ArrayVertex(6).PT(1).set_Values(-0.0000000672981, -0.0000000672387, -1.00141)
+                    ArrayVertex(6).PT(2).set_Values(-0.0000000672981, 1, -0.00140925)
 
-                    ArrayVertex(7).PT(0).Values(1, 0.0000000673574) = -0.00140925
-                    ArrayVertex(7).PT(1).Values(0.0000000672981, -1) = -0.00140911
-                    ArrayVertex(7).PT(2).Values(-0.0000000672981, -0.0000000672387) = -1.00141
+                    ArrayVertex(7).PT(0).set_Values(1, 0.0000000673574, -0.00140925)
+                    ArrayVertex(7).PT(1).set_Values(0.0000000672981, -1, -0.00140911)
+                    ArrayVertex(7).PT(2).set_Values(-0.0000000672981, -0.0000000672387, -1.00141)
 
                     Call SetPolyNumber(ArrayObject.Poly, 7)
 
@@ -190,85 +190,85 @@ Namespace N3DShape.Primitive
                     Call SetPolyNumber(ArrayVertex, 19)
 
 
-                    ArrayVertex(0).PT(0).Values(-10.6368, 0) = -0.032807
-                    ArrayVertex(0).PT(1).Values(-4.75693, -9.51386) = -0.032807
-                    ArrayVertex(0).PT(2).Values(-4.75693, -2.93994) = 9.01541
+                    ArrayVertex(0).PT(0).set_Values(-10.6368, 0, -0.032807)
+                    ArrayVertex(0).PT(1).set_Values(-4.75693, -9.51386, -0.032807)
+                    ArrayVertex(0).PT(2).set_Values(-4.75693, -2.93994, 9.01541)
 
-                    ArrayVertex(1).PT(0).Values(-10.6368, 0) = -0.032807
-                    ArrayVertex(1).PT(1).Values(-4.75693, -2.93994) = 9.01541
-                    ArrayVertex(1).PT(2).Values(-4.75693, 7.69687) = 5.5593
+                    ArrayVertex(1).PT(0).set_Values(-10.6368, 0, -0.032807)
+                    ArrayVertex(1).PT(1).set_Values(-4.75693, -2.93994, 9.01541)
+                    ArrayVertex(1).PT(2).set_Values(-4.75693, 7.69687, 5.5593)
 
-                    ArrayVertex(2).PT(0).Values(-10.6368, 0) = -0.032807
-                    ArrayVertex(2).PT(1).Values(-4.75693, 7.69687) = 5.5593
-                    ArrayVertex(2).PT(2).Values(-4.75693, 7.69687) = -5.62491
+                    ArrayVertex(2).PT(0).set_Values(-10.6368, 0, -0.032807)
+                    ArrayVertex(2).PT(1).set_Values(-4.75693, 7.69687, 5.5593)
+                    ArrayVertex(2).PT(2).set_Values(-4.75693, 7.69687, -5.62491)
 
-                    ArrayVertex(3).PT(0).Values(-10.6368, 0) = -0.032807
-                    ArrayVertex(3).PT(1).Values(-4.75693, 7.69687) = -5.62491
-                    ArrayVertex(3).PT(2).Values(-4.75693, -2.93994) = -9.08102
+                    ArrayVertex(3).PT(0).set_Values(-10.6368, 0, -0.032807)
+                    ArrayVertex(3).PT(1).set_Values(-4.75693, 7.69687, -5.62491)
+                    ArrayVertex(3).PT(2).set_Values(-4.75693, -2.93994, -9.08102)
 
-                    ArrayVertex(4).PT(0).Values(-10.6368, 0) = -0.032807
-                    ArrayVertex(4).PT(1).Values(-4.75693, -2.93994) = -9.08102
-                    ArrayVertex(4).PT(2).Values(-4.75693, -9.51386) = -0.032807
+                    ArrayVertex(4).PT(0).set_Values(-10.6368, 0, -0.032807)
+                    ArrayVertex(4).PT(1).set_Values(-4.75693, -2.93994, -9.08102)
+                    ArrayVertex(4).PT(2).set_Values(-4.75693, -9.51386, -0.032807)
 
-                    ArrayVertex(5).PT(0).Values(-4.75693, -9.51386) = -0.032807
-                    ArrayVertex(5).PT(1).Values(4.75693, -7.69688) = -5.62491
-                    ArrayVertex(5).PT(2).Values(4.75693, -7.69687) = 5.5593
+                    ArrayVertex(5).PT(0).set_Values(-4.75693, -9.51386, -0.032807)
+                    ArrayVertex(5).PT(1).set_Values(4.75693, -7.69688, -5.62491)
+                    ArrayVertex(5).PT(2).set_Values(4.75693, -7.69687, 5.5593)
 
-                    ArrayVertex(6).PT(0).Values(-4.75693, -2.93994) = 9.01541
-                    ArrayVertex(6).PT(1).Values(4.75693, -7.69687) = 5.5593
-                    ArrayVertex(6).PT(2).Values(4.75693, 2.93994) = 9.01541
+                    ArrayVertex(6).PT(0).set_Values(-4.75693, -2.93994, 9.01541)
+                    ArrayVertex(6).PT(1).set_Values(4.75693, -7.69687, 5.5593)
+                    ArrayVertex(6).PT(2).set_Values(4.75693, 2.93994, 9.01541)
 
-                    ArrayVertex(7).PT(0).Values(-4.75693, 7.69687) = 5.5593
-                    ArrayVertex(7).PT(1).Values(4.75693, 2.93994) = 9.01541
-                    ArrayVertex(7).PT(2).Values(4.75693, 9.51386) = -0.032808
+                    ArrayVertex(7).PT(0).set_Values(-4.75693, 7.69687, 5.5593)
+                    ArrayVertex(7).PT(1).set_Values(4.75693, 2.93994, 9.01541)
+                    ArrayVertex(7).PT(2).set_Values(4.75693, 9.51386, -0.032808)
 
-                    ArrayVertex(8).PT(0).Values(-4.75693, 7.69687) = -5.62491
-                    ArrayVertex(8).PT(1).Values(4.75693, 9.51386) = -0.032808
-                    ArrayVertex(8).PT(2).Values(4.75693, 2.93994) = -9.08102
+                    ArrayVertex(8).PT(0).set_Values(-4.75693, 7.69687, -5.62491)
+                    ArrayVertex(8).PT(1).set_Values(4.75693, 9.51386, -0.032808)
+                    ArrayVertex(8).PT(2).set_Values(4.75693, 2.93994, -9.08102)
 
-                    ArrayVertex(9).PT(0).Values(-4.75693, -2.93994) = -9.08102
-                    ArrayVertex(9).PT(1).Values(4.75693, 2.93994) = -9.08102
-                    ArrayVertex(9).PT(2).Values(4.75693, -7.69688) = -5.62491
+                    ArrayVertex(9).PT(0).set_Values(-4.75693, -2.93994, -9.08102)
+                    ArrayVertex(9).PT(1).set_Values(4.75693, 2.93994, -9.08102)
+                    ArrayVertex(9).PT(2).set_Values(4.75693, -7.69688, -5.62491)
 
-                    ArrayVertex(10).PT(0).Values(4.75693, -7.69687) = 5.5593
-                    ArrayVertex(10).PT(1).Values(-4.75693, -2.93994) = 9.01541
-                    ArrayVertex(10).PT(2).Values(-4.75693, -9.51386) = -0.032807
+                    ArrayVertex(10).PT(0).set_Values(4.75693, -7.69687, 5.5593)
+                    ArrayVertex(10).PT(1).set_Values(-4.75693, -2.93994, 9.01541)
+                    ArrayVertex(10).PT(2).set_Values(-4.75693, -9.51386, -0.032807)
 
-                    ArrayVertex(11).PT(0).Values(4.75693, 2.93994) = 9.01541
-                    ArrayVertex(11).PT(1).Values(-4.75693, 7.69687) = 5.5593
-                    ArrayVertex(11).PT(2).Values(-4.75693, -2.93994) = 9.01541
+                    ArrayVertex(11).PT(0).set_Values(4.75693, 2.93994, 9.01541)
+                    ArrayVertex(11).PT(1).set_Values(-4.75693, 7.69687, 5.5593)
+                    ArrayVertex(11).PT(2).set_Values(-4.75693, -2.93994, 9.01541)
 
-                    ArrayVertex(12).PT(0).Values(4.75693, 9.51386) = -0.032808
-                    ArrayVertex(12).PT(1).Values(-4.75693, 7.69687) = -5.62491
-                    ArrayVertex(12).PT(2).Values(-4.75693, 7.69687) = 5.5593
+                    ArrayVertex(12).PT(0).set_Values(4.75693, 9.51386, -0.032808)
+                    ArrayVertex(12).PT(1).set_Values(-4.75693, 7.69687, -5.62491)
+                    ArrayVertex(12).PT(2).set_Values(-4.75693, 7.69687, 5.5593)
 
-                    ArrayVertex(13).PT(0).Values(4.75693, 2.93994) = -9.08102
-                    ArrayVertex(13).PT(1).Values(-4.75693, -2.93994) = -9.08102
-                    ArrayVertex(13).PT(2).Values(-4.75693, 7.69687) = -5.62491
+                    ArrayVertex(13).PT(0).set_Values(4.75693, 2.93994, -9.08102)
+                    ArrayVertex(13).PT(1).set_Values(-4.75693, -2.93994, -9.08102)
+                    ArrayVertex(13).PT(2).set_Values(-4.75693, 7.69687, -5.62491)
 
-                    ArrayVertex(14).PT(0).Values(4.75693, -7.69688) = -5.62491
-                    ArrayVertex(14).PT(1).Values(-4.75693, -9.51386) = -0.032807
-                    ArrayVertex(14).PT(2).Values(-4.75693, -2.93994) = -9.08102
+                    ArrayVertex(14).PT(0).set_Values(4.75693, -7.69688, -5.62491)
+                    ArrayVertex(14).PT(1).set_Values(-4.75693, -9.51386, -0.032807)
+                    ArrayVertex(14).PT(2).set_Values(-4.75693, -2.93994, -9.08102)
 
-                    ArrayVertex(15).PT(0).Values(10.6368, 0) = -0.032807
-                    ArrayVertex(15).PT(1).Values(4.75693, 2.93994) = 9.01541
-                    ArrayVertex(15).PT(2).Values(4.75693, -7.69687) = 5.5593
+                    ArrayVertex(15).PT(0).set_Values(10.6368, 0, -0.032807)
+                    ArrayVertex(15).PT(1).set_Values(4.75693, 2.93994, 9.01541)
+                    ArrayVertex(15).PT(2).set_Values(4.75693, -7.69687, 5.5593)
 
-                    ArrayVertex(16).PT(0).Values(10.6368, 0) = -0.032807
-                    ArrayVertex(16).PT(1).Values(4.75693, 9.51386) = -0.032808
-                    ArrayVertex(16).PT(2).Values(4.75693, 2.93994) = 9.01541
+                    ArrayVertex(16).PT(0).set_Values(10.6368, 0, -0.032807)
+                    ArrayVertex(16).PT(1).set_Values(4.75693, 9.51386, -0.032808)
+                    ArrayVertex(16).PT(2).set_Values(4.75693, 2.93994, 9.01541)
 
-                    ArrayVertex(17).PT(0).Values(10.6368, 0) = -0.032807
-                    ArrayVertex(17).PT(1).Values(4.75693, 2.93994) = -9.08102
-                    ArrayVertex(17).PT(2).Values(4.75693, 9.51386) = -0.032808
+                    ArrayVertex(17).PT(0).set_Values(10.6368, 0, -0.032807)
+                    ArrayVertex(17).PT(1).set_Values(4.75693, 2.93994, -9.08102)
+                    ArrayVertex(17).PT(2).set_Values(4.75693, 9.51386, -0.032808)
 
-                    ArrayVertex(18).PT(0).Values(10.6368, 0) = -0.032807
-                    ArrayVertex(18).PT(1).Values(4.75693, -7.69688) = -5.62491
-                    ArrayVertex(18).PT(2).Values(4.75693, 2.93994) = -9.08102
+                    ArrayVertex(18).PT(0).set_Values(10.6368, 0, -0.032807)
+                    ArrayVertex(18).PT(1).set_Values(4.75693, -7.69688, -5.62491)
+                    ArrayVertex(18).PT(2).set_Values(4.75693, 2.93994, -9.08102)
 
-                    ArrayVertex(19).PT(0).Values(10.6368, 0) = -0.032807
-                    ArrayVertex(19).PT(1).Values(4.75693, -7.69687) = 5.5593
-                    ArrayVertex(19).PT(2).Values(4.75693, -7.69688) = -5.62491
+                    ArrayVertex(19).PT(0).set_Values(10.6368, 0, -0.032807)
+                    ArrayVertex(19).PT(1).set_Values(4.75693, -7.69687, 5.5593)
+                    ArrayVertex(19).PT(2).set_Values(4.75693, -7.69688, -5.62491)
 
                     Call SetPolyNumber(ArrayObject.Poly, 19)
 
