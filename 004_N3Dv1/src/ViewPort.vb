@@ -225,9 +225,16 @@ Partial Public NotInheritable Class ViewPort
         End Property
     End Class
 
+    ''' <summary>
+    ''' NormalTracing and Default_ shade at the vertices, as Gouraud does; LightMapOnly shades every
+    ''' pixel, as Phong does.
+    ''' </summary>
     Public Enum RenderScanLineType
         Gouraud = 1
         Phong
+        NormalTracing = Gouraud
+        LightMapOnly = Phong
+        Default_ = Gouraud
     End Enum
 
     ''' <summary>
@@ -255,7 +262,7 @@ Partial Public NotInheritable Class ViewPort
         m_ABufferAA = False
         m_bGetBuffer = True
         m_byteBackGround = 255
-        m_sWeightABuffer = 1.0F
+        m_sWeightABuffer = 1.0F / cstABufferPasses
         m_sOffSet2D = New PointF2D(0.0F, 0.0F)
         Gouraud2DTrianglesBuffer = New Gouraud2DTriangle() {}
     End Sub
@@ -928,6 +935,91 @@ Partial Public NotInheritable Class ViewPort
     ''' </summary>
     Friend Sub ReDimDXBuffer(ByVal iTrianglesUbound As Integer)
         ReDim Preserve Gouraud2DTrianglesBuffer(iTrianglesUbound)
+    End Sub
+
+    ''' <summary>
+    ''' Sub-pixel offsets of the A-buffer passes; each pass adds a quarter of its colours.
+    ''' </summary>
+    Private Const cstABufferPasses As Integer = 4
+    Private ReadOnly m_arABufferOffsets() As PointF2D = {New PointF2D(0.0F, 0.0F), New PointF2D(0.5F, 0.0F), New PointF2D(0.0F, 0.5F), New PointF2D(0.5F, 0.5F)}
+
+    ''' <summary>
+    ''' Renders the scene through the scanline engine. Lights that cast shadows render their depth
+    ''' first, then every instance is transformed for the camera and drawn into Image. With
+    ''' bUseExternalEngine nothing is drawn: the shaded triangles are left, sorted, in
+    ''' Gouraud2DTrianglesBuffer for another engine. AntiAliasing draws at twice the size and scales
+    ''' down; ABufferAA adds four passes, each shifted by half a pixel, in the A-buffer.
+    ''' bAlsoWireFrame outlines the instances the scanline pass does not draw.
+    ''' </summary>
+    Public Sub RenderScanLine(ByVal objScene As Scene, ByVal ScanLineType As RenderScanLineType, ByVal bOnlyScanLineInstances As Boolean, _
+                              ByVal bUseExternalEngine As Boolean, ByVal bUseExternalEngineZBuffer As Boolean, ByVal bSimpleMaterial As Boolean, _
+                              ByVal bFastShade As Boolean, ByVal bFlatColor As Boolean, ByVal bAlsoWireFrame As Boolean)
+        Try
+            If Me.Image Is Nothing Then
+                Throw New N3DException.ScreenBufferNothingException
+            End If
+            If m_Camera Is Nothing Then
+                Throw New N3DException.CameraNothingException
+            End If
+
+            m_ScanLineType = ScanLineType
+            m_bUseExternalEngine = bUseExternalEngine
+            m_bUseExternalEngineZBuffer = bUseExternalEngineZBuffer
+            m_bSimpleMaterial = bSimpleMaterial
+            m_bFastShade = bFastShade
+            m_bFlatColor = bFlatColor
+
+            objScene.PrecalcScanlineShadows(ScanLineType, bOnlyScanLineInstances)
+
+            Dim bAntiAliasing As Boolean = m_AntiAliasing And Not bUseExternalEngine
+            If bAntiAliasing Then SetScreen(CType(Nothing, Graphics), Width * 2, Height * 2, False)
+            m_Camera.RefreshProjectionMatrix(Me.ScreenSize)
+            For Each objInstance As N3DInstance.BaseInstance In objScene.AllInstances
+                If objInstance.Visible AndAlso objInstance.CanRender Then objInstance.Transform(m_Camera)
+            Next
+
+            If bUseExternalEngine Then
+                Gouraud2DTrianglesBuffer = New Gouraud2DTriangle() {}
+                MinZ = Single.MaxValue
+                MaxZ = Single.MinValue
+                RenderViewportScanLine(objScene, ScanLineType, bAlsoWireFrame)
+            Else
+                RefreshSize()
+                If m_ABufferAA Then
+                    Dim sWeight As Single = 1.0F
+                    Init_ABuffer(True)
+                    Dim arSum() As UShort = ABuffer
+                    For Each Offset As PointF2D In m_arABufferOffsets
+                        m_sOffSet2D = Offset
+                        Init_ABuffer(False)
+                        RenderViewportScanLine(objScene, ScanLineType, bAlsoWireFrame)
+                        Dim arPass() As UShort = ABuffer
+                        ABuffer = arSum
+                        Accumulate(arPass, sWeight)
+                    Next
+                    m_sOffSet2D = New PointF2D(0.0F, 0.0F)
+                    Get_ABuffer()
+                Else
+                    RenderViewportScanLine(objScene, ScanLineType, bAlsoWireFrame)
+                    Get_ImageBuffer()
+                End If
+                If bAntiAliasing Then
+                    ' The scaled frame lies in the top-left quarter; Image becomes that quarter.
+                    GenerateAntialiasing().Dispose()
+                    Dim bmpFrame As New Bitmap(Width, Height, Imaging.PixelFormat.Format24bppRgb)
+                    Using gFrame As Graphics = Graphics.FromImage(bmpFrame)
+                        gFrame.DrawImageUnscaled(m_Image, 0, 0)
+                    End Using
+                    m_Image.Dispose()
+                    m_Image = bmpFrame
+                End If
+                If bAlsoWireFrame Then RenderWireframe(objScene, Color.Empty, True)
+            End If
+
+            RaiseEvent onRender()
+        Catch ex As Exception
+            Throw New N3DException.Exception(ex)
+        End Try
     End Sub
 
     Public Sub RenderWireframe(ByVal objScene As Scene, ByVal BackGroundColor As Drawing.Color, ByVal bOnlyWireFrameInstances As Boolean)

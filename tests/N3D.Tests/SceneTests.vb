@@ -7,7 +7,49 @@ Public Class SceneTests
     Public Sub NewSceneHoldsItsCamera()
         Dim objScene As New Scene()
         Assert.Equal(1, objScene.Cameras.Count)
-        Assert.IsAssignableFrom(Of N3DInstance.Camera)(objScene.Cameras("Camera"))
+        Assert.IsType(Of N3DInstance.Camera)(objScene.Cameras("Camera"))
+        Assert.Same(objScene.AllInstances, objScene.Cameras("Camera").Parent)
+    End Sub
+
+    <Fact>
+    Public Sub EachPrimitiveGivesTheCountsItsArgumentsImply()
+        Dim objScene As New Scene()
+        Dim objPrimitive As New Primitive()
+        Dim arExpected = {Tuple.Create(objPrimitive.Cube(), 8, 12),
+                          Tuple.Create(objPrimitive.Sphere(16), 1 + 7 * 16 + 1, 16 + 6 * 16 * 2 + 16),
+                          Tuple.Create(objPrimitive.Torus(8), 8 * 8, 8 * 8 * 2),
+                          Tuple.Create(objPrimitive.Cone(8), 8 + 2, 8 * 2),
+                          Tuple.Create(objPrimitive.Cylinder(8), 8 * 2 + 2, 8 * 4),
+                          Tuple.Create(objPrimitive.Disc(8), 8 + 1, 8),
+                          Tuple.Create(objPrimitive.GeoSphere(2, Primitive.N3DGeoType.Geo_Icosa), 42, 20 * 4)}
+        For Each Expected In arExpected
+            objScene.Objects.Add(Expected.Item1)
+            Dim objMesh = DirectCast(Expected.Item1.Shape, N3DShape.Mesh)
+            Assert.Equal(Expected.Item2, objMesh.VerticesCount)
+            Assert.Equal(Expected.Item3, objMesh.PoligonsCount)
+        Next
+
+        Dim objPerfect = objPrimitive.SpherePerfect()
+        objScene.Objects.Add(objPerfect)
+        Assert.Equal(1 + 15 * 32 + 1, DirectCast(DirectCast(objPerfect.Shape, N3DShape.Path).ShapeScanLine, N3DShape.Mesh).VerticesCount)
+        Dim objPlane = objPrimitive.PlaneNurbs(4)
+        objScene.Objects.Add(objPlane)
+        Assert.Equal(4, DirectCast(objPlane.Shape, N3DShape.Nurbs).Detail)
+        Assert.Equal(9, objScene.Objects.Count)
+    End Sub
+
+    <Fact>
+    Public Sub RemovingAnObjectTakesItOutOfObjectsAndAllInstances()
+        Dim objScene As New Scene()
+        Dim objCube = New Primitive().Cube()
+        objScene.Objects.Add(objCube, "Cube")
+        Dim iAll As Integer = objScene.AllInstances.Count
+
+        objScene.Objects.Remove("Cube")
+
+        Assert.Equal(0, objScene.Objects.Count)
+        Assert.Equal(iAll - 1, objScene.AllInstances.Count)
+        Assert.False(objScene.AllInstances.Contains(objCube))
     End Sub
 
 End Class

@@ -392,7 +392,9 @@ Partial Public MustInherit Class BaseCamera
             Dim idx As Integer = -1
             For Each InstanceHitted In arHitTest
                 idx += 1
-                arDistance(idx) = InstanceHitted.Distance
+                ' The distance is the nearest camera Z of the hit, negative and growing toward the
+                ' camera, so it is negated to sort the nearest first.
+                arDistance(idx) = -InstanceHitted.Distance
             Next
 
             ' The first key is distance, nearest first.
@@ -442,7 +444,7 @@ Partial Public MustInherit Class BaseCamera
             End If
 
             ' Hit Test
-            If Not objInstance.Shape Is Nothing AndAlso objInstance.CanFireEventsMouse Then
+            If Not objInstance.Shape Is Nothing AndAlso objInstance.Visible AndAlso objInstance.CanFireEventsMouse Then
                 iHitTest = objInstance.Shape.HitTest(X, Y, objInstance, Me)
                 ' A result at or below -2147483647 counts as a miss. Any greater value is kept as
                 ' the hit distance.

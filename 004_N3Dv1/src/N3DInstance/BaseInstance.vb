@@ -1295,7 +1295,7 @@ Partial Public MustInherit Class BaseInstance
             If m_objCameraRender Is Nothing Then Throw New N3DException.ScreenBufferNothingException()
             ' get perspective Center
             Dim RetP As Point3D
-            RetP = m_TransformMatrix.VertexMultiply(Position)
+            RetP = m_TransformMatrix.VertexMultiply(Point3D.Zero)
             Return m_objCameraRender.Get_Perspective(RetP)
 
 

@@ -487,7 +487,7 @@ Namespace N3DMaterial
 #End Region
 
 #Region " Public Method "
-        Public Overloads Function Add(ByRef objMaterial As BaseMaterial, Optional ByRef sKey As String = "") As BaseMaterial
+        Public Shadows Function Add(ByRef objMaterial As BaseMaterial, Optional ByRef sKey As String = "") As BaseMaterial
             Try
                 ' An empty or blank key becomes "Material". The key is then passed through
                 ' Enumerate, and because sKey is ByRef the caller sees the final key.

@@ -2039,12 +2039,12 @@ Public Class Mesh
 
                 Else ' rendering on current photo
                     ReDim arRenderVertices2D(2)
-                    arRenderVertices2D(0).X = CInt(arRenderVertices(0).X)
-                    arRenderVertices2D(1).X = CInt(arRenderVertices(1).X)
-                    arRenderVertices2D(2).X = CInt(arRenderVertices(2).X)
-                    arRenderVertices2D(0).Y = CInt(arRenderVertices(0).Y)
-                    arRenderVertices2D(1).Y = CInt(arRenderVertices(1).Y)
-                    arRenderVertices2D(2).Y = CInt(arRenderVertices(2).Y)
+                    arRenderVertices2D(0).X = CInt(arRenderVertices(0).X + m_sOffSet2D.X)
+                    arRenderVertices2D(1).X = CInt(arRenderVertices(1).X + m_sOffSet2D.X)
+                    arRenderVertices2D(2).X = CInt(arRenderVertices(2).X + m_sOffSet2D.X)
+                    arRenderVertices2D(0).Y = CInt(arRenderVertices(0).Y + m_sOffSet2D.Y)
+                    arRenderVertices2D(1).Y = CInt(arRenderVertices(1).Y + m_sOffSet2D.Y)
+                    arRenderVertices2D(2).Y = CInt(arRenderVertices(2).Y + m_sOffSet2D.Y)
 
                     ' renderizza il poligono
                     Call RenderPoly_Gouraud2(arRenderVertices2D, arColor, bTransparent)
@@ -3655,9 +3655,13 @@ Public Class Mesh
             ' Colour bytes are written in B, G, R order.
             lI = (X * 3) + YOffset
 
-            m_Buffer(lI + 2) = R
-            m_Buffer(lI + 1) = G
-            m_Buffer(lI) = B
+            If m_ABufferAA Then
+                Call New N3DColor.ColorF(R * 0.003921568F, G * 0.003921568F, B * 0.003921568F).ToABuffer(m_ABuffer, m_sWeightABuffer, lI)
+            Else
+                m_Buffer(lI + 2) = R
+                m_Buffer(lI + 1) = G
+                m_Buffer(lI) = B
+            End If
 
         End If       'end controlla se il vettore è interesecabile piazzando il pixel
     End Sub
