@@ -22,6 +22,7 @@ Public Class Form1
     Public Const DisplayList As Integer = 1
 
     Dim WithEvents m_Scene As N3Dv1.Scene
+    Dim m_ViewPort As N3Dv1.ViewPort
     Dim WithEvents m_objCubo1 As N3DInterface
     Dim WithEvents m_objCubo2 As N3DInterface
     Dim WithEvents m_objCubo3 As N3DInterface
@@ -68,8 +69,8 @@ Public Class Form1
 
             'light
             m_Scene.Lights.Add(New N3Dv1.N3DInstance.Light, "Luce")
-            m_Scene.Lights("Luce").PosZ = -5000.0F
-            m_Scene.Lights("Luce").Value = 0.5F
+            m_Scene.Lights("Luce").Position = New N3Dv1.Point3D(0, 0, -5000.0F)
+            CType(m_Scene.Lights("Luce"), N3Dv1.N3DInstance.Light).Value = 0.5F
             m_Scene.Lights("Luce").CanRender = False
             m_Scene.Lights("Luce").CanSelect = False
             m_Scene.Lights("Luce").CanFireEventsMouse = False
@@ -79,10 +80,11 @@ Public Class Form1
             'e attiva il motore di disegno 
             'della scena in base 
             'allo stato del mouse sull'oggetto
-            m_Scene.Cameras(1).EventControl = Me
+            m_ViewPort = New N3Dv1.ViewPort(m_Scene.Cameras(1))
+            m_ViewPort.EventControl = Me
 
             'viewport
-            m_Scene.Cameras(1).ViewPort.SetScreen(Me.CreateGraphics, Me.ClientSize.Width, Me.ClientSize.Height)
+            m_ViewPort.SetScreen(Me.CreateGraphics, Me.ClientSize.Width, Me.ClientSize.Height, False)
 
             Randomize()
 
@@ -97,18 +99,16 @@ Public Class Form1
 
                 ' i Mod 3 gives columns 1,2,0. For example, i=1 gets X 0, i=2 gets X -6000 and i=3
                 ' gets X 6000.
-                m_Scene.Objects("Cubo" & i).PosX = -6000 * (i Mod 3) + 6000
                 ' Rows hold three cubes each. i=1..3 get Y 6000, i=4..6 get Y 0 and i=7..9 get Y
                 ' -6000.
-                m_Scene.Objects("Cubo" & i).PosY = -6000.0 * Fix((i - 1) / 3) + 6000.0
-                m_Scene.Objects("Cubo" & i).PosZ = -30000
+                m_Scene.Objects("Cubo" & i).Position = New N3Dv1.Point3D(-6000 * (i Mod 3) + 6000, -6000.0 * Fix((i - 1) / 3) + 6000.0, -30000)
 
                 ' Rnd is in [0,1), so each channel converts to an integer from 0 to 255, within
                 ' FromArgb's range.
-                m_Scene.Objects("Cubo" & i).Color = Color.FromArgb(255 * Rnd(), 255 * Rnd(), 255 * Rnd())
+                m_Scene.Objects("Cubo" & i).Color = New N3Dv1.N3DColor.ColorF(Color.FromArgb(255 * Rnd(), 255 * Rnd(), 255 * Rnd()))
                 ' MouseLeave restores from OldColor, so this has to be set after the random
                 ' colour.
-                objCubo.OldColor = m_Scene.Objects("Cubo" & i).Color
+                objCubo.OldColor = m_Scene.Objects("Cubo" & i).Color.ToColor(True)
             Next i
 
             ' The WithEvents fields must point at the scene's instances so the shared mouse
@@ -157,7 +157,7 @@ Public Class Form1
 
         If Not m_Scene Is Nothing Then
             If Not m_Scene.Cameras(1) Is Nothing Then
-                If Not m_Scene.Cameras(1).ViewPort Is Nothing Then
+                If Not m_ViewPort Is Nothing Then
                     If m_bDirectX = True Then
 
                         RenderDirectX()
@@ -165,8 +165,8 @@ Public Class Form1
 
                     Else
 
-                        If Not m_Scene.Cameras(1).ViewPort.Image Is Nothing Then
-                            e.Graphics.DrawImage(m_Scene.Cameras(1).ViewPort.Image, 0, 0)
+                        If Not m_ViewPort.Image Is Nothing Then
+                            e.Graphics.DrawImage(m_ViewPort.Image, 0, 0)
                         End If
                     End If
                 End If
@@ -182,9 +182,9 @@ Public Class Form1
         Try
             If Not m_Scene Is Nothing Then
                 If Not m_Scene.Cameras(1) Is Nothing Then
-                    If Not m_Scene.Cameras(1).ViewPort Is Nothing Then
+                    If Not m_ViewPort Is Nothing Then
                         ' The viewport is rebuilt at the new client size and redrawn at once.
-                        m_Scene.Cameras(1).ViewPort.SetScreen(Me.CreateGraphics, Me.ClientSize.Width, Me.ClientSize.Height)
+                        m_ViewPort.SetScreen(Me.CreateGraphics, Me.ClientSize.Width, Me.ClientSize.Height, False)
 
                         Render()
                     End If
@@ -211,7 +211,7 @@ Public Class Form1
 
                 ' Each component is drawn from [-1, 1) and the vector is then scaled to unit
                 ' length to form the rotation axis.
-                objCubo.Direction.Values(Rnd() * 2.0F - 1.0F, Rnd() * 2.0F - 1.0F) = Rnd() * 2.0F - 1.0F
+                objCubo.Direction.set_Values(Rnd() * 2.0F - 1.0F, Rnd() * 2.0F - 1.0F, Rnd() * 2.0F - 1.0F)
                 objCubo.Direction.Normalize()
                 ' The spin starts from the current orientation, so clicking a cube mid-spin
                 ' restarts it from where it is without a jump.
@@ -236,8 +236,8 @@ Public Class Form1
 
             Me.Cursor = Cursors.Hand
 
-            m_oldColor = sender.color
-            sender.color = Color.DarkGoldenrod
+            m_oldColor = sender.color.ToColor(True)
+            sender.color = New N3Dv1.N3DColor.ColorF(Color.DarkGoldenrod)
 
             Render()
 
@@ -254,7 +254,7 @@ Public Class Form1
             Me.Cursor = Cursors.Default
 
             ' This restores the colour saved at load time, not m_oldColor.
-            sender.color = sender.OldColor
+            sender.color = New N3Dv1.N3DColor.ColorF(CType(sender.OldColor, Color))
 
             Render()
 
@@ -286,7 +286,7 @@ Public Class Form1
 
         objDirection = New N3Dv1.Point3D
 
-        objDirection.Values(Rnd() * 2.0F - 1.0F, Rnd() * 2.0F - 1.0F) = Rnd() * 2.0F - 1.0F
+        objDirection.set_Values(Rnd() * 2.0F - 1.0F, Rnd() * 2.0F - 1.0F, Rnd() * 2.0F - 1.0F)
         objDirection.Normalize()
 
         objQuaternionFisso = objInstance.QuaternionTransform
@@ -317,7 +317,7 @@ Public Class Form1
 
         If m_bDirectX Then
 
-            m_Scene.Cameras(1).ViewPort.RenderScanLine(m_Scene, m_Scene.Cameras(1), N3Dv1.ViewPort.RenderScanLineType.Default_, False, True)
+            m_ViewPort.RenderScanLine(m_Scene, N3Dv1.ViewPort.RenderScanLineType.Default_, False, True, False, False, False, False, False)
 
             ' OnlyRender still renders the scene but skips presenting it, so the counter measures
             ' engine time only.
@@ -328,12 +328,12 @@ Public Class Form1
         Else
 
             If m_bWireFrame Then
-                m_Scene.Cameras(1).ViewPort.RenderWireframe(m_Scene, m_Scene.Cameras(1), Color.White)
+                m_ViewPort.RenderWireframe(m_Scene, Color.White, False)
             Else
-                m_Scene.Cameras(1).ViewPort.RenderScanLine(m_Scene, m_Scene.Cameras(1), N3Dv1.ViewPort.RenderScanLineType.Default_)
+                m_ViewPort.RenderScanLine(m_Scene, N3Dv1.ViewPort.RenderScanLineType.Default_, False, False, False, False, False, False, False)
             End If
             If Not CheckBox3.Checked Then
-                Me.CreateGraphics.DrawImage(m_Scene.Cameras(1).ViewPort.Image, 0, 0)
+                Me.CreateGraphics.DrawImage(m_ViewPort.Image, 0, 0)
             End If
 
         End If
@@ -509,6 +509,25 @@ Public Class Form1
     End Sub
 
 
+    ''' <summary>
+    ''' One TransformedColored vertex for each corner of the triangles that the scanline render left
+    ''' in the viewport for an external engine, in their drawing order, copied into a vertex buffer.
+    ''' </summary>
+    Protected Sub InitDataDirectX()
+        Dim arTriangles() As N3Dv1.Gouraud2DTriangle = m_ViewPort.Gouraud2DTrianglesBuffer
+        ReDim m_list(arTriangles.Length * 3 - 1)
+        For i As Integer = 0 To arTriangles.Length - 1
+            With arTriangles(i)
+                m_list(i * 3) = New CustomVertex.TransformedColored(.V1X, .V1Y, .Z1, 1.0F, .C1)
+                m_list(i * 3 + 1) = New CustomVertex.TransformedColored(.V2X, .V2Y, .Z2, 1.0F, .C2)
+                m_list(i * 3 + 2) = New CustomVertex.TransformedColored(.V3X, .V3Y, .Z3, 1.0F, .C3)
+            End With
+        Next
+        If Not m_vb Is Nothing Then m_vb.Dispose()
+        m_vb = New VertexBuffer(GetType(CustomVertex.TransformedColored), m_list.Length, m_device, Usage.WriteOnly, CustomVertex.TransformedColored.Format, Pool.Default)
+        m_vb.SetData(m_list, 0, LockFlags.None)
+    End Sub
+
     Protected Sub CancelResize(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
         e.Cancel = True
 
@@ -558,8 +577,8 @@ Public Class Form1
         ' The ring count is 2^(index+3), so index 0..6 gives 8..512, matching the item text. For
         ' example, index 2 gives 32.
         m_Scene.Objects.Add(objPrimitive.Torus(2 ^ (ComboBox1.SelectedIndex + 3), 2000, 2000), "Cubo1")
-        m_Scene.Objects("Cubo1").PosZ = -30000
-        m_Scene.Objects("Cubo1").Scale = 3.0F
+        m_Scene.Objects("Cubo1").Position = New N3Dv1.Point3D(0, 0, -30000)
+        m_Scene.Objects("Cubo1").Scale = New N3Dv1.Point3D(3.0F, 3.0F, 3.0F)
 
 
         ' The torus replaces the old object under the same key. Rebinding the field moves the
