@@ -29,6 +29,39 @@ Public MustInherit Class N3DAction
         RaiseEvent onAction()
     End Sub
 
+    ''' <summary>
+    ''' The handle the drag of StartAction(EventArgs, Camera) started on.
+    ''' </summary>
+    Private m_ActionSource As N3DElement.BaseElement
+
+    ''' <summary>
+    ''' Starts a drag on the camera's viewport, as a program does from its viewer: on the nearest
+    ''' of this editor's handles under the mouse, or on the editor itself when none is.
+    ''' </summary>
+    Public Sub StartAction(ByVal EventArgs As System.EventArgs, ByVal objCamera As N3DInstance.BaseCamera)
+        Dim e As MouseEventArgs = EventArgs
+        m_ActionSource = Me
+        For Each objHit As InstanceHitted In objCamera.HitTest(e.X, e.Y, objCamera.ViewPort.ScreenSize)
+            If objHit.Instance.Equals(Me) OrElse Children.Contains(objHit.Instance) Then
+                m_ActionSource = objHit.Instance
+                Exit For
+            End If
+        Next
+        InitializeAction(EventArgs, objCamera.ViewPort, m_ActionSource)
+    End Sub
+
+    ''' <summary>
+    ''' Moves the drag started by StartAction(EventArgs, Camera).
+    ''' </summary>
+    Public Sub Action(ByVal EventArgs As System.EventArgs)
+        If m_ActionSource Is Nothing Then Exit Sub
+        Action(EventArgs, m_ActionSource)
+    End Sub
+
+    Public Overloads Sub RescaleToScreen(ByVal objCamera As N3DInstance.BaseCamera)
+        RescaleToScreen(objCamera.ViewPort)
+    End Sub
+
 End Class
 
 Public Class N3DQuaternion
@@ -142,7 +175,7 @@ Public Class N3DQuaternion
 
             ' Points are made relative to the projected perspective center, taken into the
             ' same -1..1 space.
-            ptCenter = PerspectiveCenter
+            ptCenter = get_PerspectiveCenter()
             ptCenter.X = RangeOfOneX(ptCenter.X)
             ptCenter.Y = RangeOfOneY(ptCenter.Y)
 
@@ -284,4 +317,14 @@ Public Class N3DRotationX
     Private Sub N3DRotationX_MouseLeave(ByVal sender As Object, ByVal e As ViewPort.ViewportEventArgs) Handles MyBase.MouseLeave
         Color = N3DColor.ColorF.BuildByColor(System.Drawing.Color.Red)
     End Sub
+End Class
+
+Public Class N3DSelection : Inherits N3Dv1.N3DEditing.N3DEditor
+    Protected Overrides Sub CreateMesh()
+        Dim objPrimitive As New Primitive
+        Shape = objPrimitive.CubeMesh
+        objPrimitive = Nothing
+        Color = N3DColor.ColorF.BuildByColor(Drawing.Color.Red)
+    End Sub
+
 End Class

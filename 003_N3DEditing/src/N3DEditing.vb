@@ -121,13 +121,3 @@ Public MustInherit Class N3DEditor : Inherits N3DInstance.BaseInstance
     End Sub
     Protected MustOverride Sub CreateMesh()
 End Class
-
-Public Class N3DSelection : Inherits N3DEditor
-    Protected Overrides Sub CreateMesh()
-        Dim objPrimitive As New Primitive
-        Shape = objPrimitive.CubeMesh
-        objPrimitive = Nothing
-        Color = Drawing.Color.Red
-    End Sub
-
-End Class

@@ -12,7 +12,10 @@ Partial Public NotInheritable Class ViewPort
         Set(ByVal Value As N3DInstance.BaseCamera)
             m_Camera = Value
             ' The projection matrix depends on the current screen size.
-            If Not m_Camera Is Nothing Then m_Camera.RefreshProjectionMatrix(ScreenSize)
+            If Not m_Camera Is Nothing Then
+                m_Camera.ViewPort = Me
+                m_Camera.RefreshProjectionMatrix(ScreenSize)
+            End If
         End Set
     End Property
 
@@ -242,6 +245,7 @@ Partial Public NotInheritable Class ViewPort
     ''' </summary>
     Public Sub New(ByVal v_Camera As N3DInstance.BaseCamera)
         m_Camera = v_Camera
+        If Not m_Camera Is Nothing Then m_Camera.ViewPort = Me
         modNow3D.Initialize()
 
         Initialize()

@@ -136,12 +136,12 @@ Public MustInherit Class N3DEditor
                 .AngY = CType(m_InstanceLinked.Rotation.Y, Single)
                 .AngZ = CType(m_InstanceLinked.Rotation.Z, Single)
 
-                ' Scale is forced to 1, so the editor follows the position and rotation of the
-                ' linked instance but not its size.
+                ' The editor follows the position and rotation of the linked instance but not its
+                ' size: its own scale is the one RescaleToScreen sets for the screen.
                 .ScaleX = CType(1.0, Single)
                 .ScaleY = CType(1.0, Single)
                 .ScaleZ = CType(1.0, Single)
-                .Scale = CType(1.0, Single)
+                .Scale = m_ScreenScale
 
                 ' UseRotation is False only when all three angles are exactly zero.
                 .UseRotation = (If((v_Tranform(v_Tranform.Length - 1).AngX = 0 And v_Tranform(v_Tranform.Length - 1).AngY = 0 And v_Tranform(v_Tranform.Length - 1).AngZ = 0), False, True))
@@ -156,9 +156,25 @@ Public MustInherit Class N3DEditor
 
     End Sub
 
+    ''' <summary>
+    ''' Sizes the editor, and the editors it holds, so that it keeps the same size on the
+    ''' viewport's screen wherever the linked instance stands: a unit scale at a depth where the
+    ''' view is cstScreenSpan units high, and in proportion to the view's height elsewhere.
+    ''' </summary>
     Public Sub RescaleToScreen(ByVal objViewPort As ViewPort)
+        If m_InstanceLinked Is Nothing OrElse objViewPort Is Nothing OrElse objViewPort.Camera Is Nothing Then Exit Sub
 
+        m_InstanceLinked.Transform(objViewPort.Camera)
+        Dim sViewHeight As Single = -m_InstanceLinked.TransformedPosition.Z * CSng(Math.Tan(Radians(objViewPort.Camera.Zoom) / 2))
+        m_ScreenScale = Math.Max(sViewHeight, 1.0F) / cstScreenSpan
+        Refresh_InstanceLinked_Attributes()
+
+        For Each objChild As N3DInstance.BaseInstance In Children
+            If TypeOf objChild Is N3DEditor Then CType(objChild, N3DEditor).RescaleToScreen(objViewPort)
+        Next
     End Sub
+
+    Private Const cstScreenSpan As Single = 8000.0F
 #End Region
 
 End Class

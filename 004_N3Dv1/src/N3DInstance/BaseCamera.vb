@@ -61,6 +61,7 @@ Partial Public MustInherit Class BaseCamera
 
     Protected m_HalfScreen As Point2D
     Protected m_ScreenSize As Point2D
+    Private m_ViewPort As ViewPort
 
     ''' <summary>
     ''' Only the Zoom setter applies this range, keeping zoom strictly between 0 and 180. For
@@ -198,6 +199,19 @@ Partial Public MustInherit Class BaseCamera
         End Get
         Set(ByVal Value As Boolean)
             m_HideBehindShapes = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The viewport that last took this camera: the screen the camera draws on.
+    ''' </summary>
+    <System.ComponentModel.Browsable(False)> _
+    Public Property ViewPort() As ViewPort
+        Get
+            Return m_ViewPort
+        End Get
+        Friend Set(ByVal Value As ViewPort)
+            m_ViewPort = Value
         End Set
     End Property
 
