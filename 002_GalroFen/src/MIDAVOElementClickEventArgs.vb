@@ -2,7 +2,7 @@
 ''' Carries the selected object, its kind and the triggering event arguments unchanged. Derived
 ''' classes narrow EventArgs with Shadows.
 ''' </summary>
-Public Class MIDAVOElementClickEventArgs(Of SelectionEnum)
+Public Class N3DElementClickEventArgs(Of SelectionEnum)
     Inherits EventArgs
 
     Private m_EventArgs As EventArgs

@@ -184,6 +184,7 @@ Partial Public Class N3DViewer
                     ' DelegateAddNewItem.
                     AddHandler Me.m_Scene.AllInstances.onAddNewItem, AddressOf Me.DelegateAddNewItem
                     Call LoadCameras()
+                    RaiseEvent CameraChanged()
                 Else
                     Me.m_ViewPort.Camera = Nothing
                     Me.cmbCameras.SelectedIndex = -1
@@ -384,6 +385,16 @@ Partial Public Class N3DViewer
         End Get
         Set(ByVal Value As Boolean)
             Me.chkAA.Visible = Value
+        End Set
+    End Property
+
+    Public Property SetVisible_CameraControls() As Boolean
+        Get
+            Return Me.cmbCameras.Visible
+        End Get
+        Set(ByVal Value As Boolean)
+            Me.cmbCameras.Visible = Value
+            Me.Label2.Visible = Value
         End Set
     End Property
 
@@ -600,6 +611,25 @@ Partial Public Class N3DViewer
     ''' are swallowed, but the specific Direct3D exceptions below are still thrown from inside
     ''' paint.
     ''' </summary>
+    ''' <summary>
+    ''' One TransformedColored vertex for each corner of the triangles that the scanline render left
+    ''' in the viewport for an external engine, in their drawing order, copied into a vertex buffer.
+    ''' </summary>
+    Private Sub InitDataDirectX()
+        Dim arTriangles() As N3Dv1.Gouraud2DTriangle = m_ViewPort.Gouraud2DTrianglesBuffer
+        ReDim m_list(arTriangles.Length * 3 - 1)
+        For i As Integer = 0 To arTriangles.Length - 1
+            With arTriangles(i)
+                m_list(i * 3) = New CustomVertex.TransformedColored(.V1X, .V1Y, .Z1, 1.0F, .C1)
+                m_list(i * 3 + 1) = New CustomVertex.TransformedColored(.V2X, .V2Y, .Z2, 1.0F, .C2)
+                m_list(i * 3 + 2) = New CustomVertex.TransformedColored(.V3X, .V3Y, .Z3, 1.0F, .C3)
+            End With
+        Next
+        If Not (m_vb Is Nothing) Then m_vb.Dispose()
+        m_vb = New VertexBuffer(GetType(CustomVertex.TransformedColored), m_list.Length, DirectCast(m_device, Device), Usage.WriteOnly, CustomVertex.TransformedColored.Format, Pool.Default)
+        m_vb.SetData(m_list, 0, LockFlags.None)
+    End Sub
+
     Private Sub RenderDirectX(Optional ByVal bLockMSGError As Boolean = False)
         Dim defaultBackColor As Color = Color.White
         Try
@@ -753,6 +783,17 @@ Partial Public Class N3DViewer
     Private Sub N3DViewer_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         PictureBox1_MouseUp(sender, e)
         Me.tbZoom.Focus()
+    End Sub
+
+    ''' <summary>
+    ''' While an instance picked by a press is dragged, each move with a button held is passed on
+    ''' as InstanceSelectedMove; the mouse up ends the drag.
+    ''' </summary>
+    Private Sub PictureBox1_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs)
+        If m_bAction AndAlso e.Button <> MouseButtons.None AndAlso e.Location <> m_OldMousePos Then
+            RaiseEvent InstanceSelectedMove(Me, e)
+        End If
+        m_OldMousePos = e.Location
     End Sub
 
     Private Sub N3DViewer_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
@@ -973,6 +1014,10 @@ Partial Public Class N3DViewer
         RaiseEvent InstanceUnSelected()
     End Sub
 
+
+    Private Sub m_Scene_onSelection(ByVal Item As N3Dv1.N3DInstance.BaseInstance) Handles m_Scene.onSelection
+        RaiseEvent onSelection()
+    End Sub
 
     Private Sub m_ViewPort_RefreshViewport() Handles m_ViewPort.RefreshViewport
         RaiseEvent SceneChanged()

@@ -133,12 +133,28 @@ Namespace Microsoft.DirectX.Direct3D
         End Function
     End Class
 
+    Public Class RasterCaps
+        Public ReadOnly Property SupportsMultisampleToggle As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+    End Class
+
     Public Class Caps
         Public ReadOnly Property MaxPrimitiveCount As Integer
             Get
                 Return 1048575
             End Get
         End Property
+
+        Public ReadOnly Property MaxStreams As Integer
+            Get
+                Return 1
+            End Get
+        End Property
+
+        Public ReadOnly Property RasterCaps As New RasterCaps
     End Class
 
     Public Class RenderStateManager

@@ -1,9 +1,9 @@
 Imports GalroFen.MIDAVOTree.ShaderTree
-Imports N3Dv1.MIDAVOMap.BaseMap
-Imports N3Dv1.MIDAVONode
-Imports N3Dv1.MIDAVONode.MIDAVOConnection
+Imports N3Dv1.N3DMap.BaseMap
+Imports N3Dv1.N3DNode
+Imports N3Dv1.N3DNode.N3DConnection
 Imports N3Dv1.MIDAVOFilter.GlobalFilters
-Imports N3Dv1.MIDAVOMaterial
+Imports N3Dv1.N3DMaterial
 
 
 Namespace MIDAVOTree
@@ -44,7 +44,7 @@ Public Class ShaderTree
 
         ' Copy the maps first, because m_arMaps is cleared below and refilled while this loop
         ' runs.
-        For Each myMap As N3Dv1.MIDAVOMap.BaseMap In m_arMaps
+        For Each myMap As N3Dv1.N3DMap.BaseMap In m_arMaps
             colMapStructure.Add(myMap)
         Next
 
@@ -58,7 +58,7 @@ Public Class ShaderTree
         m_arShaders.Clear()
         m_arNodes.Clear()
 
-        For Each myMap As N3Dv1.MIDAVOMap.BaseMap In colMapStructure
+        For Each myMap As N3Dv1.N3DMap.BaseMap In colMapStructure
             AggiornaRamoMappa(myMap)
         Next
         'rest
@@ -72,7 +72,7 @@ Public Class ShaderTree
     ''' <summary>
     ''' v_Material must not be Nothing. Its Maps order becomes the order of the tree roots.
     ''' </summary>
-    Public Sub BuildByMaterial(ByVal v_Material As N3Dv1.MIDAVOMaterial.BaseMaterial)
+    Public Sub BuildByMaterial(ByVal v_Material As N3Dv1.N3DMaterial.BaseMaterial)
 
         'pulisco la vista
         tvwEditor.Nodes.Clear()
@@ -82,7 +82,7 @@ Public Class ShaderTree
         m_arNodes.Clear()
 
         'carico
-        For Each myMap As N3Dv1.MIDAVOMap.BaseMap In v_Material.Maps
+        For Each myMap As N3Dv1.N3DMap.BaseMap In v_Material.Maps
 
             AggiornaRamoMappa(myMap)
 
@@ -95,7 +95,7 @@ Public Class ShaderTree
     ''' <summary>
     ''' This does not raise Changed. A Nothing map leaves the tree empty.
     ''' </summary>
-    Public Sub BuildByMap(ByVal v_Map As N3Dv1.MIDAVOMap.BaseMap)
+    Public Sub BuildByMap(ByVal v_Map As N3Dv1.N3DMap.BaseMap)
 
         'pulisco la vista
         tvwEditor.Nodes.Clear()
@@ -115,7 +115,7 @@ Public Class ShaderTree
 #Region " Private Methods "
 
     '
-    Private Sub AggiornaRamoMappa(ByVal myMap As N3Dv1.MIDAVOMap.BaseMap)
+    Private Sub AggiornaRamoMappa(ByVal myMap As N3Dv1.N3DMap.BaseMap)
 
         '-------------------------------------------------------------------------------
         '   Parametri
@@ -150,7 +150,7 @@ Public Class ShaderTree
 
     End Sub
     '
-    Private Sub CreaAlbero(ByVal v_TvwNode As TreeNode, ByVal v_Node As N3Dv1.MIDAVONode.BaseNode)
+    Private Sub CreaAlbero(ByVal v_TvwNode As TreeNode, ByVal v_Node As N3Dv1.N3DNode.BaseNode)
 
         ' The link graph must have no cycles, because recursion follows every visible linked input
         ' with no visited check. A node reached through two inputs gets the same "Node-" key, and
@@ -163,7 +163,7 @@ Public Class ShaderTree
         '
         Dim tvwShaderConnection As TreeNode
         ' A hidden input is skipped together with everything linked behind it.
-        For Each myConn As N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection In v_Node.InConnections
+        For Each myConn As N3Dv1.N3DNode.N3DConnection.BaseConnection In v_Node.InConnections
 
             'Connection
             If myConn.Hide = False Then
@@ -190,10 +190,10 @@ Public Class ShaderTree
         Dim strType As String = ""
         Dim strValue As String = ""
 
-        If TypeOf objType Is N3Dv1.MIDAVOMap.BaseMap Then
+        If TypeOf objType Is N3Dv1.N3DMap.BaseMap Then
 
             'Map
-            Dim myMap As N3Dv1.MIDAVOMap.BaseMap = CType(objType, N3Dv1.MIDAVOMap.BaseMap)
+            Dim myMap As N3Dv1.N3DMap.BaseMap = CType(objType, N3Dv1.N3DMap.BaseMap)
 
             strDes = myMap.Name
 
@@ -202,19 +202,19 @@ Public Class ShaderTree
             ' "0,5".
             If tsValue.Checked Then strValue = " {" & myMap.Intensity & "}"
 
-        ElseIf TypeOf objType Is N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection Then
+        ElseIf TypeOf objType Is N3Dv1.N3DNode.N3DConnection.BaseConnection Then
 
             'Connection
-            Dim myConn As N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection = CType(objType, N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection)
+            Dim myConn As N3Dv1.N3DNode.N3DConnection.BaseConnection = CType(objType, N3Dv1.N3DNode.N3DConnection.BaseConnection)
 
             If tsType.Checked Then strType = " (" & myConn.GetType.FullName & ")"
             ' A linked input yields an empty value, which leaves only a trailing space.
             If tsValue.Checked Then strValue = " " & GetStringValue(myConn)
 
-        ElseIf TypeOf objType Is N3Dv1.MIDAVONode.BaseNode Then
+        ElseIf TypeOf objType Is N3Dv1.N3DNode.BaseNode Then
 
             'Node
-            Dim myNode As N3Dv1.MIDAVONode.BaseNode = CType(objType, N3Dv1.MIDAVONode.BaseNode)
+            Dim myNode As N3Dv1.N3DNode.BaseNode = CType(objType, N3Dv1.N3DNode.BaseNode)
 
             ' Nodes never show a value, only a name and an optional type.
             strDes = myNode.Name
@@ -232,7 +232,7 @@ Public Class ShaderTree
 
     End Function
     '
-    Private Function GetStringValue(ByVal objConn As N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection) As String
+    Private Function GetStringValue(ByVal objConn As N3Dv1.N3DNode.N3DConnection.BaseConnection) As String
 
         '-------------------------------------------------------------------------------
         '   Metodo per la restituzione del valore
@@ -243,43 +243,43 @@ Public Class ShaderTree
 
         Select Case objConn.GetType.FullName
 
-            Case "N3Dv1.MIDAVONode.MIDAVOConnection.BaseCamera", _
-             "N3Dv1.MIDAVONode.MIDAVOConnection.BaseInstance", _
-             "N3Dv1.MIDAVONode.MIDAVOConnection.RenderSession"
+            Case "N3Dv1.N3DNode.N3DConnection.BaseCamera", _
+             "N3Dv1.N3DNode.N3DConnection.BaseInstance", _
+             "N3Dv1.N3DNode.N3DConnection.RenderSession"
 
                 Return "<object>"
 
-            Case "N3Dv1.MIDAVONode.MIDAVOConnection.Color"
+            Case "N3Dv1.N3DNode.N3DConnection.Color"
 
-                Dim val As N3Dv1.MIDAVOColor.ColorF = CType(objConn, N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection(Of N3Dv1.MIDAVOColor.ColorF)).GetValue
+                Dim val As N3Dv1.N3DColor.ColorF = CType(objConn, N3Dv1.N3DNode.N3DConnection.BaseConnection(Of N3Dv1.N3DColor.ColorF)).GetValue
                 If Not IsNothing(val) Then
                     ' The ";" separator stays distinct from a decimal comma in cultures that use
                     ' one.
                     Return "{" & val.R & ";" & val.G & ";" & val.B & "}"
                 End If
 
-            Case "N3Dv1.MIDAVONode.MIDAVOConnection.Point3D"
+            Case "N3Dv1.N3DNode.N3DConnection.Point3D"
 
-                Dim val As N3Dv1.Point3D = CType(objConn, N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection(Of N3Dv1.Point3D)).GetValue()
+                Dim val As N3Dv1.Point3D = CType(objConn, N3Dv1.N3DNode.N3DConnection.BaseConnection(Of N3Dv1.Point3D)).GetValue()
                 ' Unlike Color, this value has no Nothing check.
                 Return "{" & val.X & ";" & val.Y & ";" & val.Z & "}"
 
-            Case "N3Dv1.MIDAVONode.MIDAVOConnection.PointF2D"
+            Case "N3Dv1.N3DNode.N3DConnection.PointF2D"
 
-                Dim val As N3Dv1.PointF2D = CType(objConn, N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection(Of N3Dv1.PointF2D)).GetValue()
+                Dim val As N3Dv1.PointF2D = CType(objConn, N3Dv1.N3DNode.N3DConnection.BaseConnection(Of N3Dv1.PointF2D)).GetValue()
                 Return "{" & val.X & ";" & val.Y & "}"
 
-            Case "N3Dv1.MIDAVONode.MIDAVOConnection.Single"
+            Case "N3Dv1.N3DNode.N3DConnection.Single"
 
-                Return "{" & CType(objConn, N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection(Of Single)).GetValue() & "}"
+                Return "{" & CType(objConn, N3Dv1.N3DNode.N3DConnection.BaseConnection(Of Single)).GetValue() & "}"
 
-            Case "N3Dv1.MIDAVONode.MIDAVOConnection.String"
+            Case "N3Dv1.N3DNode.N3DConnection.String"
 
-                Return "{" & CType(objConn, N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection(Of String)).GetValue() & "}"
+                Return "{" & CType(objConn, N3Dv1.N3DNode.N3DConnection.BaseConnection(Of String)).GetValue() & "}"
 
-            Case "N3Dv1.MIDAVONode.MIDAVOConnection.Integer"
+            Case "N3Dv1.N3DNode.N3DConnection.Integer"
 
-                Return "{" & CType(objConn, N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection(Of Integer)).GetValue() & "}"
+                Return "{" & CType(objConn, N3Dv1.N3DNode.N3DConnection.BaseConnection(Of Integer)).GetValue() & "}"
 
             Case Else
 
@@ -292,7 +292,7 @@ Public Class ShaderTree
 
     End Function
     '
-    Private Function isConnectionLinked(ByVal objConn As N3Dv1.MIDAVONode.MIDAVOConnection.BaseConnection) As Boolean
+    Private Function isConnectionLinked(ByVal objConn As N3Dv1.N3DNode.N3DConnection.BaseConnection) As Boolean
         '
         Return Not objConn.LinkedConnection Is Nothing
         '
@@ -373,7 +373,7 @@ Public Class ShaderTree
 #Region " MIDAVOShaderTreeMouseClickEventArgs "
 
     Public Class ShaderTreeMouseClickEventArgs
-        Inherits MIDAVOElementClickEventArgs(Of SelectionEnum)
+        Inherits N3DElementClickEventArgs(Of SelectionEnum)
 
         Public Enum SelectionEnum
             inConnection = 0

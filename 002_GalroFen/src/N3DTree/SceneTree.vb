@@ -300,7 +300,7 @@ Namespace N3DTree
 					' Segment 3 is the literal "Constraints", so the constraint hash is read from
 					' segment 4.
 					Dim HashCode_Constraint As New HashCodeType(CInt(GetTreeElement(e.Node.Tag, 4)))
-					m_Selection = New SceneTreeMouseClickEventArgs(m_Scene.AllInstances(HashCode_Instance).Constraints(HashCode_Constraint), SceneTreeMouseClickEventArgs.SelectionEnum.Constraint, e)
+					m_Selection = New SceneTreeMouseClickEventArgs(CType(m_Scene.AllInstances(HashCode_Instance), N3Dv1.N3DInstance.BaseInstance).Constraints(HashCode_Constraint), SceneTreeMouseClickEventArgs.SelectionEnum.Constraint, e)
 			End Select
 
 			RaiseEvent SelectChanged(Me, m_Selection)
