@@ -264,7 +264,7 @@ Partial Public NotInheritable Class Scene
         Dim RTColor As N3DColor.RTColor
 
         Try
-            objCamera.RT_GetPerspectiveRay(X, Y, RTPoint, RTVector)
+            objCamera.RT_GetPerspectiveRay(X, Y, RTVector, RTPoint)
 
             RTVector.Normalize()
             ' ***********RAYTRACING CASTING**********

@@ -36,7 +36,6 @@ Partial Public Class HDR
             Next
 
             Me.m_strFileLoaded = strFileName
-            Me.Precalcule()
         Finally
             If v_File IsNot Nothing Then v_File.Dispose()
             Me.m_HDRLoading = False
