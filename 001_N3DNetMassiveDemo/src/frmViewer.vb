@@ -13,6 +13,7 @@ Public Class frmViewer
     Private m_RTParam As Scene.RT_Parameters = Nothing
 #End Region
     Dim m_Exit As Boolean
+    Dim m_bCloseAfterRender As Boolean
 
 #End Region
     Dim m_InitializingControls As Boolean = True
@@ -44,10 +45,10 @@ Public Class frmViewer
         m_InitializingControls = True
 
         Dim objInstance As N3DInstance.BaseInstance
-        For Each objInstance In m_Scene.Instances
+        For Each objInstance In m_Scene.AllInstances
 
             If objInstance.GetType.Namespace.ToString = "N3DEditing" Then
-                m_Scene.Instances.Remove(objInstance.Key)
+                m_Scene.AllInstances.Remove(objInstance.Key)
             End If
         Next
         m_InitializingControls = False
@@ -67,18 +68,18 @@ Public Class frmViewer
         m_MyAction = MyAction.none
         If Not Item Is Nothing Then
             If Item.GetType.Namespace <> "N3DEditing" Then
-                m_Scene.Instances.Remove("RotationXY")
+                m_Scene.AllInstances.Remove("RotationXY")
 
                 Select Case m_Action
                     Case ActionType.Rotate
 
                         m_RotationXY.InstanceLinked = Item
-                        m_Scene.Instances.Add(m_RotationXY, "RotationXY")
+                        m_Scene.AllInstances.Add(m_RotationXY, "RotationXY")
                         m_MyAction = MyAction.RotationXY
                 End Select
             End If
         Else
-            m_Scene.Instances.Remove("RotationXY")
+            m_Scene.AllInstances.Remove("RotationXY")
             m_RotationXY.InstanceLinked = Nothing
 
         End If
@@ -130,7 +131,7 @@ Public Class frmViewer
     ''' While m_Disposed is False, every dispose of the rotation editor is cancelled, so the same
     ''' m_RotationXY stays usable for later Add calls.
     ''' </summary>
-    Private Sub Editors_BeforeDispose(ByRef bCancel As Boolean) Handles m_RotationXY.BeforeDispose
+    Private Sub Editors_BeforeDispose(ByVal source As N3DDispose, ByRef bCancel As Boolean) Handles m_RotationXY.BeforeDispose
         If Not m_Disposed Then
             bCancel = True
         End If
@@ -180,6 +181,8 @@ Public Class frmViewer
 
         N3DViewer1.Parent = Me
         m_iInstancesCount = 0
+        ' The Resize raised inside InitializeComponent comes before the form scales its controls.
+        Form1_Resize(Me, EventArgs.Empty)
 
     End Sub
 
@@ -252,16 +255,16 @@ Public Class frmViewer
     Private Sub Animation()
         m_FPS = 0
         Application.DoEvents()
-        Dim ang As Single = m_Scene.Objects(1).AngX
+        Dim ang As Point3D = m_Scene.Objects(1).Rotation
         Dim DataStart As Date = Now
 
         For l As Integer = 1 To 1000 * m_sAnimRisoluzione
-            m_Scene.Objects(1).AngX = 360 / 1000 / m_sAnimRisoluzione * l
+            m_Scene.Objects(1).Rotation = New Point3D(360 / 1000 / m_sAnimRisoluzione * l, ang.Y, ang.Z)
             m_FPS += 1
             Render()
         Next
 
-        m_Scene.Objects(1).AngX = ang
+        m_Scene.Objects(1).Rotation = ang
         Render()
 
     End Sub
@@ -293,10 +296,10 @@ Public Class frmViewer
         ' The selected instance takes priority. Without a selection, the first scene object is
         ' used.
         Dim objInstance As N3DInstance.BaseInstance = Nothing
-        If m_Scene.Instances.SelectedItem Is Nothing Then
+        If m_Scene.AllInstances.SelectedItem Is Nothing Then
             If m_Scene.Objects.Count > 0 Then objInstance = m_Scene.Objects(1)
         Else
-            objInstance = m_Scene.Instances.SelectedItem
+            objInstance = m_Scene.AllInstances.SelectedItem
         End If
         If objInstance Is Nothing = False Then
             ' Indexes follow the order of cmbMaterial's items, so reordering the list needs a
@@ -332,10 +335,10 @@ Public Class frmViewer
             If m_Scene Is Nothing Then Exit Sub
 
             Dim objInstance As N3Dv1.N3DInstance.BaseInstance = Nothing
-            If m_Scene.Instances.SelectedItem Is Nothing Then
+            If m_Scene.AllInstances.SelectedItem Is Nothing Then
                 If m_Scene.Objects.Count > 0 Then objInstance = m_Scene.Objects(1)
             Else
-                objInstance = m_Scene.Instances.SelectedItem
+                objInstance = m_Scene.AllInstances.SelectedItem
             End If
             If objInstance Is Nothing = False Then
                 ' With a material, the color goes to the material's color map input. Otherwise it
@@ -344,7 +347,7 @@ Public Class frmViewer
 
                     objInstance.Material.ColorMap.InConnection.SetValue(N3DColor.ColorF.BuildByColor(Me.ColorDialog1.Color))
                 Else
-                    objInstance.Color = Me.ColorDialog1.Color
+                    objInstance.Color = N3DColor.ColorF.BuildByColor(Me.ColorDialog1.Color)
                 End If
 
             End If
@@ -361,6 +364,11 @@ Public Class frmViewer
 
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
         m_Exit = True
+        ' A running render still uses the viewer's buffers: the window closes once it has stopped.
+        If cmdRT.Text = "STOP" Then
+            m_bCloseAfterRender = True
+            e.Cancel = True
+        End If
 
     End Sub
 
@@ -406,16 +414,16 @@ Public Class frmViewer
             start = Now
             ' The heavy model takes the interactive model's current angles, so the raytraced image
             ' shows the same orientation as the viewer.
-            m_Scene.Objects(2).Set_Rotation(m_Scene.Objects(1).AngX, m_Scene.Objects(1).AngY, m_Scene.Objects(1).AngZ)
+            m_Scene.Objects(2).Rotation = m_Scene.Objects(1).Rotation
 
 
-            m_Scene.RTAntialiasing = Scene.RT_AntiAliasingModes.None
-            m_Scene.RTAntialiasThreshold = ThreeStates.Off
+            m_RTParam.Antialiasing = Scene.RTAntiAliasingEnum.None
+            m_RTParam.AntialiasThreshold = ThreeStates.Low
 
-            m_Scene.Cameras(1).ViewPort.SetScreen(picRT.CreateGraphics(), 0, 0)
+            CType(m_Scene.Cameras(1), N3DInstance.BaseCamera).ViewPort.SetScreen(picRT.CreateGraphics(), 0, 0, False)
             Application.DoEvents()
             m_bNoResize = False
-            m_Scene.RayTracing(m_RTParam)
+            m_Scene.RayTracing(CType(m_Scene.Cameras(1), N3DInstance.BaseCamera).ViewPort)
 
         End If
         cmdRT.Enabled = True
@@ -428,6 +436,7 @@ Public Class frmViewer
         Application.DoEvents()
         GC.Collect()
         GC.WaitForPendingFinalizers()
+        If m_bCloseAfterRender Then Me.Close()
     End Sub
 
     Private Sub cmdViewer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdViewer.Click
@@ -454,10 +463,10 @@ Public Class frmViewer
     Private Sub picRT_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles picRT.Paint
         If m_Scene Is Nothing Then Exit Sub
         If m_Scene.Cameras(1) Is Nothing Then Exit Sub
-        If m_Scene.Cameras(1).ViewPort Is Nothing Then Exit Sub
+        If CType(m_Scene.Cameras(1), N3DInstance.BaseCamera).ViewPort Is Nothing Then Exit Sub
 
-        If m_Scene.Cameras(1).ViewPort.Image Is Nothing = False Then
-            e.Graphics.DrawImage(m_Scene.Cameras(1).ViewPort.Image, 0, 0)
+        If CType(m_Scene.Cameras(1), N3DInstance.BaseCamera).ViewPort.Image Is Nothing = False Then
+            e.Graphics.DrawImage(CType(m_Scene.Cameras(1), N3DInstance.BaseCamera).ViewPort.Image, 0, 0)
         End If
 
     End Sub
@@ -475,7 +484,7 @@ Public Class frmViewer
 
         ' Each progress callback redraws the partial image straight onto picRT.
         Dim grf As Graphics = picRT.CreateGraphics()
-        grf.DrawImage(m_Scene.Cameras(1).ViewPort.Image, 0, 0)
+        grf.DrawImage(CType(m_Scene.Cameras(1), N3DInstance.BaseCamera).ViewPort.Image, 0, 0)
 
 
         lblStatus.Text = "Rendering..."

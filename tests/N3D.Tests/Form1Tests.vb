@@ -10,29 +10,6 @@ Imports Xunit
 ''' </summary>
 Public Class Form1Tests
 
-    ''' <summary>
-    ''' A private field of the form; a WithEvents field is read through its property.
-    ''' </summary>
-    Private Shared Function Member(ByVal objForm As Object, ByVal strName As String) As Object
-        Dim objField = objForm.GetType.GetField(strName, BindingFlags.NonPublic Or BindingFlags.Instance)
-        If objField IsNot Nothing Then Return objField.GetValue(objForm)
-        Return objForm.GetType.GetProperty(strName, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(objForm)
-    End Function
-
-    Private Shared Sub Invoke(ByVal objTarget As Object, ByVal objType As Type, ByVal strName As String, ByVal ParamArray arArgs() As Object)
-        objType.GetMethod(strName, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(objTarget, arArgs)
-    End Sub
-
-    ''' <summary>
-    ''' Lets the window system apply what the form asked of it.
-    ''' </summary>
-    Private Shared Sub Pump()
-        For i As Integer = 1 To 25
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        Next
-    End Sub
-
     Private Shared Function ShowForm() As N3DInterface.Form1
         Dim objForm As New N3DInterface.Form1
         objForm.Show()

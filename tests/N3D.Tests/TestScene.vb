@@ -61,3 +61,33 @@ Friend Class MouseControl
         OnMouseClick(e)
     End Sub
 End Class
+
+''' <summary>
+''' Reaches into a program's form as the window system and the user would.
+''' </summary>
+Friend Module FormAccess
+
+    ''' <summary>
+    ''' A private field of the form; a WithEvents field is read through its property.
+    ''' </summary>
+    Public Function Member(ByVal objForm As Object, ByVal strName As String) As Object
+        Dim objField = objForm.GetType.GetField(strName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        If objField IsNot Nothing Then Return objField.GetValue(objForm)
+        Return objForm.GetType.GetProperty(strName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(objForm)
+    End Function
+
+    Public Sub Invoke(ByVal objTarget As Object, ByVal objType As Type, ByVal strName As String, ByVal ParamArray arArgs() As Object)
+        objType.GetMethod(strName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(objTarget, arArgs)
+    End Sub
+
+    ''' <summary>
+    ''' Lets the window system apply what the form asked of it.
+    ''' </summary>
+    Public Sub Pump()
+        For i As Integer = 1 To 25
+            System.Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Next
+    End Sub
+
+End Module

@@ -7,6 +7,11 @@ Namespace N3DFilter
     ''' </summary>
     Public MustInherit Class BaseFilter : Inherits N3DNode.BaseNode 'BaseElement
 
+        ''' <summary>
+        ''' A map that reaches this filter through its links pushes each shading session here.
+        ''' </summary>
+        Private m_InRenderSession As N3DNode.N3DConnection.RenderSession
+
 #Region " Class Initialization and Termination "
 
         Public Sub New()
@@ -30,6 +35,9 @@ Namespace N3DFilter
                 MyBase.m_strKey = Me.m_Name
 
                 m_Index = -1
+
+                m_InRenderSession = New N3DNode.N3DConnection.RenderSession(Me)
+                Me.m_colInConnection.Add(m_InRenderSession, "RenderSession", False)
 
             Catch ex As Exception
 
@@ -59,6 +67,13 @@ Namespace N3DFilter
 #End Region
 
 #Region "Methods"
+
+        ''' <summary>
+        ''' Pulled through an output: the filter works on the session its map pushed in.
+        ''' </summary>
+        Public Overrides Sub GetElaboration()
+            If m_InRenderSession.GetValue IsNot Nothing Then Me.GetElaboration(m_InRenderSession.GetValue)
+        End Sub
 
         Public Overloads Sub GetElaboration(ByVal v_objParameter As Object)
 
