@@ -314,8 +314,9 @@ Module modFile
 #Region "RelativePath"
     ''' <summary>
     ''' Resolves strRelativeFile against the folder strFatherPath. Each leading ".." drops one
-    ''' folder of the father, never its root, and the result always uses "\". Example: "..\c\m.obj"
-    ''' against "C:\a\b\" gives "C:\a\c\m.obj".
+    ''' folder of the father, never its root, and the result uses the system's separator. Example:
+    ''' "..\c\m.obj" against "C:\a\b\" gives "C:\a\c\m.obj", and "../c/m.obj" against "/a/b" gives
+    ''' "/a/c/m.obj".
     ''' </summary>
     Public Function Get_AbsolutePath(ByVal strRelativeFile As String, ByVal strFatherPath As String) As String
 
@@ -334,7 +335,7 @@ Module modFile
             End If
 
             'If the file is absolutePath
-            If Mid(strRelativeFile, 2, 1) = ":" Then
+            If Mid(strRelativeFile, 2, 1) = ":" OrElse strRelativeFile.StartsWith("/") Then
                 Return strRelativeFile
             End If
 
@@ -417,15 +418,17 @@ Module modFile
 
 
             'Compose the FurterPath 
+            ' A father rooted at "/" keeps its root; parts are joined with the system's separator.
+            If strFatherPath.StartsWith("/") Then strPathAbsoluteFile = "/"
             For I = 0 To arrPartsFather.Length - 1
                 ' Empty parts from doubled separators are skipped.
-                If arrPartsFather(I) <> "" Then strPathAbsoluteFile = strPathAbsoluteFile + arrPartsFather(I) + "\"
+                If arrPartsFather(I) <> "" Then strPathAbsoluteFile = strPathAbsoluteFile + arrPartsFather(I) + IO.Path.DirectorySeparatorChar
             Next I
 
-            ' Every part but the last gets a trailing "\". The last part, the file name, is
+            ' Every part but the last gets a trailing separator. The last part, the file name, is
             ' appended below without one.
             For I = CountIndex To arrPartsFile.Length - 1 - 1
-                If arrPartsFile(I) <> "" Then strPathAbsoluteFile = strPathAbsoluteFile + arrPartsFile(I) + "\"
+                If arrPartsFile(I) <> "" Then strPathAbsoluteFile = strPathAbsoluteFile + arrPartsFile(I) + IO.Path.DirectorySeparatorChar
             Next I
 
             strPathAbsoluteFile = strPathAbsoluteFile + arrPartsFile(arrPartsFile.Length - 1)

@@ -6,6 +6,18 @@ Namespace N3DElement
 Public MustInherit Class BaseElement
     Inherits N3DXML
 
+    ''' <summary>
+    ''' Elements are told apart by their hash codes: collections look them up by it and N3D files
+    ''' link their nodes by it. Mono derives an object's default hash code from the address it has
+    ''' when first asked, and the collector reuses addresses, so each element numbers itself.
+    ''' </summary>
+    Private Shared m_LastHashCode As Integer
+    Private ReadOnly m_HashCode As Integer = Threading.Interlocked.Increment(m_LastHashCode)
+
+    Public Overrides Function GetHashCode() As Integer
+        Return m_HashCode
+    End Function
+
 #Region " Base Class Methods "
 
     Public Sub New()

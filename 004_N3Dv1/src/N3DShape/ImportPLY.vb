@@ -473,7 +473,7 @@ Namespace N3DShape
 					Next
 				End If
 
-				Do While file.ByteIndex < file.Length And g_bEnd = False And (intContFaces < m_lPoligonRow Or m_PlyMeshType = enumPlyMeshType.plyMesh_Tristrips)
+				Do While file.ByteIndex < file.Length And g_bEnd = False And (intContFaces <= m_lPoligonRow Or m_PlyMeshType = enumPlyMeshType.plyMesh_Tristrips)
 					If m_PlyMeshType = enumPlyMeshType.plyMesh_Tristrips Then
 						Dim cont As Integer = 0
 						Dim aTriangleTemp(0) As Integer
@@ -769,7 +769,7 @@ Namespace N3DShape
 					Add_Vertices(arVertex)
 				End If
 
-				Do While file.EndOfStream = False And g_bEnd = False And intContFaces < m_lPoligonRow
+				Do While file.EndOfStream = False And g_bEnd = False And intContFaces <= m_lPoligonRow
 					strLine = file.ReadLine
 					intContFaces += 1
 

@@ -23,7 +23,7 @@ Namespace N3DShape.Primitive
         Public Sub New()
             MyBase.New()
 
-            m_Name = "Disc"
+            m_Name = "Sphere"
             Details = 16
 
         End Sub
@@ -31,7 +31,7 @@ Namespace N3DShape.Primitive
         Public Sub New(ByVal v_Details As Int32)
             MyBase.New()
 
-            m_Name = "Disc"
+            m_Name = "Sphere"
             Details = v_Details
 
         End Sub

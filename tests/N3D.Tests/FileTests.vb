@@ -1,0 +1,200 @@
+Imports System.Diagnostics
+Imports System.Drawing
+Imports System.IO
+Imports System.Windows.Forms
+Imports System.Xml.Linq
+Imports N3Dv1
+Imports N3Dv1.N3DUndo
+Imports Xunit
+
+''' <summary>
+''' N3D XML files, imports, undo and the element dialogs. Load validates against the schemas that
+''' lie beside the program, so loading runs through the SceneFiles example, started as its README
+''' command starts it.
+''' </summary>
+Public Class FileTests
+
+    Private Shared ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "n3d-files")
+
+    Private Shared Function TempFile(ByVal strName As String) As String
+        Directory.CreateDirectory(Folder)
+        Return Path.Combine(Folder, strName)
+    End Function
+
+    ''' <summary>
+    ''' Runs the example on the arguments; returns its exit code and what it wrote to stderr.
+    ''' </summary>
+    Private Shared Function SceneFiles(ByVal ParamArray arArgs() As String) As Tuple(Of Integer, String)
+        Dim objStart As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SceneFiles.exe") & """ " & String.Join(" ", arArgs.Select(Function(s) """" & s & """"))) With {
+            .UseShellExecute = False, .RedirectStandardError = True}
+        Using objProcess = Process.Start(objStart)
+            Dim strError As String = objProcess.StandardError.ReadToEnd
+            objProcess.WaitForExit()
+            Return Tuple.Create(objProcess.ExitCode, strError)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Each node of a file, by its class, name and attributes; connection ids are left out.
+    ''' </summary>
+    Private Shared Function Nodes(ByVal strFile As String) As List(Of String)
+        Return XDocument.Load(strFile).Descendants.Where(Function(e) e.Attribute("class") IsNot Nothing AndAlso e.Name.LocalName <> "class").
+            Select(Function(e) String.Join(" ", e.Attributes.Where(Function(a) Not a.IsNamespaceDeclaration).Select(Function(a) a.Name.LocalName & "=" & a.Value))).ToList
+    End Function
+
+    Private Shared Function SavedScene() As String
+        Dim t As New TestScene()
+        t.Cube.Position = New Point3D(100, 200, -9000)
+        t.Cube.Color = New N3DColor.ColorF(Color.Orange)
+        Dim objPhong As New N3DMaterial.Phong
+        t.Scene.Materials.Add(objPhong, "Phong")
+        t.Cube.Material = objPhong
+        objPhong.ColorMap.InConnection.LinkedConnection = New N3DShader.SurfaceNoise3D().Out_Color
+        t.Scene.Objects.Add(New N3DInstance.N3DObject.Torus(12), "Torus").Position = New Point3D(3000, 0, -12000)
+        t.Camera.Zoom = 50
+        t.Light.Name = "Light"
+        Dim strFile As String = TempFile("scene.xml")
+        t.Scene.Save(strFile)
+        Return strFile
+    End Function
+
+    <Fact>
+    Public Sub ASavedSceneLoadsBackWithItsObjectsMaterialsLightsAndCamera()
+        Dim strFile As String = SavedScene()
+        Dim strAgain As String = TempFile("again.xml")
+        Dim objResult = SceneFiles(strFile, TempFile("scene.png"), strAgain)
+        Assert.Equal(0, objResult.Item1)
+
+        Dim colAgain = Nodes(strAgain)
+        For Each strNode In Nodes(strFile)
+            Assert.Contains(strNode, colAgain)
+        Next
+        Assert.Contains(colAgain, Function(s) s.Contains("N3Dv1.N3DShader.SurfaceNoise3D"))
+        Assert.True(New Bitmap(TempFile("scene.png")).Width = 320)
+    End Sub
+
+    <Fact>
+    Public Sub AFileThatBreaksItsSchemaIsRefusedWithTheReason()
+        Dim strFile As String = SavedScene()
+        File.WriteAllText(strFile, File.ReadAllText(strFile).Replace("visible=""true""", "visible=""maybe"""))
+        Dim objResult = SceneFiles(strFile, TempFile("refused.png"))
+        Assert.Equal(1, objResult.Item1)
+        Assert.Contains("'visible' attribute is invalid", objResult.Item2)
+        Assert.False(File.Exists(TempFile("refused.png")))
+    End Sub
+
+    Private Shared Sub WritePly(ByVal strFile As String, ByVal strFormat As String, ByVal Body As Action(Of BinaryWriter))
+        Using objWriter As New BinaryWriter(File.Create(strFile))
+            objWriter.Write(System.Text.Encoding.ASCII.GetBytes("ply" & vbLf & "format " & strFormat & " 1.0" & vbLf & "element vertex 4" & vbLf &
+                "property float x" & vbLf & "property float y" & vbLf & "property float z" & vbLf &
+                "element face 2" & vbLf & "property list uchar int vertex_indices" & vbLf & "end_header" & vbLf))
+            Body(objWriter)
+        End Using
+    End Sub
+
+    Private Shared Function Counts(ByVal objInstance As N3DInstance.BaseInstance) As Tuple(Of Integer, Integer)
+        Dim objMesh = DirectCast(objInstance.Shape, N3DShape.IMeshAttributes)
+        Return Tuple.Create(objMesh.VerticesCount, objMesh.PoligonsCount)
+    End Function
+
+    <Fact>
+    Public Sub PlyMeshesImportWithTheirVerticesAndFacesAsciiAndBinary()
+        Dim strAscii As String = TempFile("square.ply")
+        WritePly(strAscii, "ascii", Sub(w) w.Write(System.Text.Encoding.ASCII.GetBytes("0 0 0" & vbLf & "1 0 0" & vbLf & "1 1 0" & vbLf & "0 1 0" & vbLf & "3 0 1 2" & vbLf & "4 0 1 2 3" & vbLf)))
+        Dim strBinary As String = TempFile("square-binary.ply")
+        WritePly(strBinary, "binary_little_endian", Sub(w)
+                                                         For Each sValue In {0.0F, 0, 0, 1, 0, 0, 1, 1, 0, 0, 1, 0}
+                                                             w.Write(sValue)
+                                                         Next
+                                                         w.Write(CByte(3)) : w.Write(0) : w.Write(1) : w.Write(2)
+                                                         w.Write(CByte(4)) : w.Write(0) : w.Write(1) : w.Write(2) : w.Write(3)
+                                                     End Sub)
+        Assert.Equal(Tuple.Create(4, 3), Counts(New N3DInstance.N3DObject.ImportPLY(strAscii)))
+        Assert.Equal(Tuple.Create(4, 3), Counts(New N3DInstance.N3DObject.ImportPLY(strBinary)))
+    End Sub
+
+    <Fact>
+    Public Sub PtsAndNo2FilesImportWithTheirPatchesAndPolygons()
+        Dim strPts As String = TempFile("patch.pts")
+        File.WriteAllLines(strPts, Enumerable.Range(0, 16).Select(Function(i) (i Mod 4) & " " & (i \ 4) & " " & (i Mod 2)))
+        Assert.Equal(Tuple.Create(4 * 4, 3 * 3 * 2), Counts(New N3DInstance.N3DObject.ImportNurbs(strPts, 4)))
+        Assert.Equal(4, DirectCast(New Primitive().LoadNurbs(strPts, 4).Shape, N3DShape.Nurbs).Detail)
+
+        Dim strNo2 As String = TempFile("square.NO2")
+        File.WriteAllLines(strNo2, {"<OBJECTS>", "<OBJECT>", "<VERTEX>", "V 0 0 0", "V 1 0 0", "V 1 1 0", "V 0 1 0", "</VERTEX>",
+                                    "<POLIGON>", "P3 0 1 2", "P4 0 1 2 3", "</POLIGON>", "</OBJECT>", "</OBJECTS>"})
+        Assert.Equal(Tuple.Create(4, 3), Counts(New N3DInstance.N3DObject.ImportCompatibility(strNo2)))
+    End Sub
+
+    <Fact>
+    Public Sub TheExampleRendersAnImportedMeshToPng()
+        Dim strPly As String = TempFile("pyramid.ply")
+        WritePly(strPly, "ascii", Sub(w) w.Write(System.Text.Encoding.ASCII.GetBytes("0 0 0" & vbLf & "1 0 0" & vbLf & "0 1 0" & vbLf & "0 0 1" & vbLf & "3 0 1 2" & vbLf & "3 0 1 3" & vbLf)))
+        Dim strPicture As String = TempFile("pyramid.png")
+        Assert.Equal(0, SceneFiles(strPly, strPicture).Item1)
+        Using objPicture As New Bitmap(strPicture)
+            Assert.Contains(Enumerable.Range(0, 320 * 240), Function(i) objPicture.GetPixel(i Mod 320, i \ 320).ToArgb <> Color.White.ToArgb)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UndoAndRedoStepThroughInstanceCameraAndMaterialEdits()
+        Dim t As New TestScene()
+        g_UndoManager.Clear()
+        Dim pStart As Point3D = t.Cube.Rotation
+        t.Cube.Rotation = New Point3D(10, 20, 30)
+        t.Camera.Zoom = 60
+        t.Scene.Materials.Add(New N3DMaterial.Phong, "Phong")
+
+        g_UndoManager.Undo()
+        Assert.False(t.Scene.Materials.Contains("Phong"))
+        g_UndoManager.Undo()
+        Assert.Equal(45.0F, t.Camera.Zoom)
+        g_UndoManager.Undo()
+        Assert.Equal(pStart, t.Cube.Rotation)
+
+        g_UndoManager.Redo()
+        Assert.Equal(New Point3D(10, 20, 30), t.Cube.Rotation)
+    End Sub
+
+    ''' <summary>
+    ''' Shows the dialog, lets its list fill, picks the item and presses OK.
+    ''' </summary>
+    Private Shared Function Choose(ByVal objDialog As N3DElementDialog, ByVal strItem As String) As N3DElement.BaseElement
+        objDialog.Show()
+        Pump()
+        Dim objList = DirectCast(Member(objDialog, "lvwLibraries"), ListView)
+        Dim objItem = objList.Items.Cast(Of ListViewItem).Single(Function(i) i.Text = strItem)
+        objItem.Selected = True
+        DirectCast(Member(objDialog, "cmdOk"), Button).PerformClick()
+        objDialog.Dispose()
+        Return objDialog.ReturnElement
+    End Function
+
+    <Fact>
+    Public Sub TheElementDialogListsTheDerivedTypesAndReturnsTheOneChosen()
+        Dim objDialog As New N3DElementDialog("Material", GetType(N3DMaterial.Surface), GetType(N3DMaterial.Surface), Nothing, False)
+        objDialog.Show()
+        Pump()
+        Dim colTypes = DirectCast(Member(objDialog, "lvwLibraries"), ListView).Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+        Assert.Contains("N3Dv1.N3DMaterial.Phong", colTypes)
+        Assert.Contains("N3Dv1.N3DMaterial.Glass", colTypes)
+        Assert.DoesNotContain("N3Dv1.N3DMaterial.Simple", colTypes)
+        Assert.IsType(Of N3DMaterial.Glass)(Choose(objDialog, "N3Dv1.N3DMaterial.Glass"))
+    End Sub
+
+    <Fact>
+    Public Sub TheNodeDialogOffersTheNodesThatFitTheMapAndReturnsTheirOutput()
+        Dim objMap = New N3DMaterial.Phong().ColorMap
+        Dim objDialog As New N3DNode.N3DNodeDialog("Shader", GetType(N3DNode.BaseNode), Nothing, objMap.InConnection.GetType)
+        objDialog.Show()
+        Pump()
+        Dim colTypes = DirectCast(Member(objDialog, "lvwLibraries"), ListView).Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+        Assert.Contains("N3Dv1.N3DNode.SingleToColor", colTypes)
+        Assert.DoesNotContain("N3Dv1.N3DNode.RayPoint", colTypes)
+        Dim objOutput = Choose(objDialog, "N3Dv1.N3DShader.SurfaceNoise3D")
+        Assert.IsType(objMap.InConnection.GetType, objOutput)
+        Assert.IsType(Of N3DShader.SurfaceNoise3D)(DirectCast(objOutput, N3DNode.N3DConnection.BaseConnection).Node)
+    End Sub
+
+End Class
