@@ -247,14 +247,15 @@ Partial Public Class N3DElementDialog
         Cursor = Cursors.Default
         Application.DoEvents()
         Enabled = True
-        ' Hidden, not closed, so the caller can still read ReturnElement.
-        Me.Hide()
+        ' Closing ends ShowDialog without disposing the dialog, so the caller can still read
+        ' ReturnElement; under Mono a modal dialog that is only hidden leaves its owner disabled.
+        Me.Close()
     End Sub
 
     Private Sub cmdKO_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdKO.Click
         m_Exit = True
         Application.DoEvents()
-        Me.Hide()
+        Me.Close()
     End Sub
 
     Protected Overridable Function GetReturnElement(ByVal LoadedElement As N3DElement.BaseElement) As N3DElement.BaseElement

@@ -20,7 +20,7 @@ Public Class ExampleForm
     Private WithEvents m_SceneTree As New GalroFen.N3DTree.SceneTree With {.Dock = DockStyle.Fill}
     Private WithEvents m_MaterialList As New GalroFen.N3DList.MaterialList With {.Dock = DockStyle.Fill, .View = View.List}
     Private WithEvents m_ShaderTree As New GalroFen.MIDAVOTree.ShaderTree With {.Dock = DockStyle.Fill}
-    Private ReadOnly m_Grid As New PropertyGrid With {.Dock = DockStyle.Right, .Width = 240}
+    Private WithEvents m_Grid As New PropertyGrid With {.Dock = DockStyle.Right, .Width = 240}
     Private WithEvents m_GizmoChoice As New ComboBox With {.Dock = DockStyle.Top, .DropDownStyle = ComboBoxStyle.DropDownList}
     Private WithEvents m_Gizmo As N3DEditing.N3DAction
 
@@ -103,7 +103,7 @@ Public Class ExampleForm
         If m_Gizmo IsNot Nothing Then m_Gizmo.Action(e)
     End Sub
 
-    Private Sub Redraw() Handles m_Gizmo.onAction, m_Viewer.SceneChanged
+    Private Sub Redraw() Handles m_Gizmo.onAction, m_Viewer.SceneChanged, m_Grid.PropertyValueChanged
         m_Viewer.Render()
         m_Grid.Refresh()
     End Sub
