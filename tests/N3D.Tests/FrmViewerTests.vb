@@ -68,15 +68,6 @@ Public Class FrmViewerTests
         f = Fixture
     End Sub
 
-    Private Shared Function Pixels(ByVal objImage As Image) As Integer()
-        Dim objBitmap = DirectCast(objImage, Bitmap)
-        Dim arPixels(objBitmap.Width * objBitmap.Height - 1) As Integer
-        For i As Integer = 0 To arPixels.Length - 1
-            arPixels(i) = objBitmap.GetPixel(i Mod objBitmap.Width, i \ objBitmap.Width).ToArgb
-        Next
-        Return arPixels
-    End Function
-
     Private ReadOnly Property Viewer As GalroFen.N3DViewer
         Get
             Return f.Control(Of GalroFen.N3DViewer)("N3DViewer1")
@@ -98,11 +89,11 @@ Public Class FrmViewerTests
 
     <Fact>
     Public Sub TheDetailComboChangesThePolygonCountAndThePicture()
-        Dim arBefore = Pixels(Viewer.ViewPort.Image)
+        Dim arBefore = TestScene.Pixels(Viewer.ViewPort.Image)
         f.Control(Of ComboBox)("cmbDefinition").SelectedItem = "32"
         Assert.Equal(32, DirectCast(f.Model.Shape, N3DShape.Nurbs).Detail)
         Assert.Equal("Poligons: 1,922", f.Control(Of ToolStripStatusLabel)("lblPoligons").Text)
-        Assert.NotEqual(arBefore, Pixels(Viewer.ViewPort.Image))
+        Assert.NotEqual(arBefore, TestScene.Pixels(Viewer.ViewPort.Image))
         f.Control(Of ComboBox)("cmbDefinition").SelectedItem = "16"
     End Sub
 
@@ -113,7 +104,7 @@ Public Class FrmViewerTests
         For i As Integer = 0 To 3
             f.Control(Of ComboBox)("cmbMaterial").SelectedIndex = i
             Assert.Same(f.Scene.Materials({"Phong", "Ashikhmin", "BlinnOrenNayar", "PhongNoise"}(i)), f.Model.Material)
-            colPictures.Add(Pixels(Viewer.ViewPort.Image))
+            colPictures.Add(TestScene.Pixels(Viewer.ViewPort.Image))
         Next
         Viewer.RenderType = GalroFen.N3DViewer.Type_RenderType.Wireframe
         Assert.Equal(4, colPictures.Select(Function(ar) String.Join(",", ar)).Distinct.Count)
@@ -168,7 +159,7 @@ Public Class FrmViewerTests
         f.Render()
         Dim szPicture As Size = f.PictureSize
         Assert.Equal(szPicture.Width * szPicture.Height, CInt(Ray.TotalCount))
-        Assert.Contains(Pixels(Viewer.ViewPort.Image), Function(c) c <> Color.White.ToArgb)
+        Assert.Contains(TestScene.Pixels(Viewer.ViewPort.Image), Function(c) c <> Color.White.ToArgb)
         Assert.StartsWith("Time: ", f.Control(Of ToolStripStatusLabel)("lblStatus").Text)
         Assert.Equal(f.Model.Rotation, f.Scene.Objects(2).Rotation)
 

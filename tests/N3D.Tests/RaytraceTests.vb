@@ -12,16 +12,8 @@ Public Class RaytraceTests
         Return DirectCast(t.ViewPort.Image, Bitmap)
     End Function
 
-    Private Shared Function Colours(ByVal objBitmap As Bitmap) As Integer()
-        Dim arColours(objBitmap.Width * objBitmap.Height - 1) As Integer
-        For i As Integer = 0 To arColours.Length - 1
-            arColours(i) = objBitmap.GetPixel(i Mod objBitmap.Width, i \ objBitmap.Width).ToArgb
-        Next
-        Return arColours
-    End Function
-
     Private Shared Function TotalBrightness(ByVal objBitmap As Bitmap) As Long
-        For Each iColour In Colours(objBitmap)
+        For Each iColour In TestScene.Pixels(objBitmap)
             TotalBrightness += TestScene.Brightness(Color.FromArgb(iColour))
         Next
     End Function
@@ -42,9 +34,9 @@ Public Class RaytraceTests
         Dim objSphere = New Primitive().Sphere(16)
         t.Scene.Objects.Add(objSphere)
         objSphere.Position = New Point3D(2000, 1000, -12000)
-        Dim arOn = Colours(Trace(t))
+        Dim arOn = TestScene.Pixels(Trace(t))
         t.Scene.RTParameters.Octree = False
-        Assert.Equal(arOn, Colours(Trace(t)))
+        Assert.Equal(arOn, TestScene.Pixels(Trace(t)))
     End Sub
 
     <Fact>
@@ -98,9 +90,9 @@ Public Class RaytraceTests
     Public Sub ChannelsSplitDiffuseFromSpecular()
         Dim t As New TestScene(40, 30)
         t.Scene.RTParameters.RTChannels = Scene.RTChannels.Diffuse
-        Dim arDiffuse = Colours(Trace(t))
+        Dim arDiffuse = TestScene.Pixels(Trace(t))
         t.Scene.RTParameters.RTChannels = Scene.RTChannels.Specular
-        Assert.NotEqual(arDiffuse, Colours(Trace(t)))
+        Assert.NotEqual(arDiffuse, TestScene.Pixels(Trace(t)))
     End Sub
 
     <Theory>
@@ -110,9 +102,9 @@ Public Class RaytraceTests
     Public Sub AntialiasingSoftensTheEdges(ByVal Antialiasing As Scene.RTAntiAliasingEnum)
         Dim t As New TestScene(40, 30)
         t.Scene.RTParameters.AntialiasThreshold = ThreeStates.Low
-        Dim iHard As Integer = Colours(Trace(t)).Distinct.Count
+        Dim iHard As Integer = TestScene.Pixels(Trace(t)).Distinct.Count
         t.Scene.RTParameters.Antialiasing = Antialiasing
-        Assert.True(Colours(Trace(t)).Distinct.Count > iHard)
+        Assert.True(TestScene.Pixels(Trace(t)).Distinct.Count > iHard)
     End Sub
 
     <Fact>

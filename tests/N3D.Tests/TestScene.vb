@@ -39,6 +39,18 @@ Friend Class TestScene
         Return Pixel(ViewPort.Width \ 2, ViewPort.Height \ 2)
     End Function
 
+    ''' <summary>
+    ''' The colours of a picture, row by row.
+    ''' </summary>
+    Public Shared Function Pixels(ByVal objImage As Image) As Integer()
+        Dim objBitmap = DirectCast(objImage, Bitmap)
+        Dim arPixels(objBitmap.Width * objBitmap.Height - 1) As Integer
+        For i As Integer = 0 To arPixels.Length - 1
+            arPixels(i) = objBitmap.GetPixel(i Mod objBitmap.Width, i \ objBitmap.Width).ToArgb
+        Next
+        Return arPixels
+    End Function
+
     Public Shared Function Brightness(ByVal c As Color) As Integer
         Return CInt(c.R) + c.G + c.B
     End Function
