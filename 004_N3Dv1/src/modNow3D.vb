@@ -1,4 +1,4 @@
-﻿Imports System.Drawing
+Imports System.Drawing
 Imports System.ComponentModel
 
 #Region "PointF2DConverter"
