@@ -158,11 +158,18 @@ Public Class FileTests
     End Sub
 
     ''' <summary>
-    ''' Shows the dialog, lets its list fill, picks the item and presses OK.
+    ''' Shows the dialog and lets its list of types fill.
     ''' </summary>
-    Private Shared Function Choose(ByVal objDialog As N3DElementDialog, ByVal strItem As String) As N3DElement.BaseElement
+    Private Shared Function Libraries(ByVal objDialog As N3DElementDialog) As List(Of String)
         objDialog.Show()
         Pump()
+        Return DirectCast(Member(objDialog, "lvwLibraries"), ListView).Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+    End Function
+
+    ''' <summary>
+    ''' Picks the item in the shown dialog and presses OK.
+    ''' </summary>
+    Private Shared Function Choose(ByVal objDialog As N3DElementDialog, ByVal strItem As String) As N3DElement.BaseElement
         Dim objList = DirectCast(Member(objDialog, "lvwLibraries"), ListView)
         Dim objItem = objList.Items.Cast(Of ListViewItem).Single(Function(i) i.Text = strItem)
         objItem.Selected = True
@@ -174,9 +181,7 @@ Public Class FileTests
     <Fact>
     Public Sub TheElementDialogListsTheDerivedTypesAndReturnsTheOneChosen()
         Dim objDialog As New N3DElementDialog("Material", GetType(N3DMaterial.Surface), GetType(N3DMaterial.Surface), Nothing, False)
-        objDialog.Show()
-        Pump()
-        Dim colTypes = DirectCast(Member(objDialog, "lvwLibraries"), ListView).Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+        Dim colTypes = Libraries(objDialog)
         Assert.Contains("N3Dv1.N3DMaterial.Phong", colTypes)
         Assert.Contains("N3Dv1.N3DMaterial.Glass", colTypes)
         Assert.DoesNotContain("N3Dv1.N3DMaterial.Simple", colTypes)
@@ -187,9 +192,7 @@ Public Class FileTests
     Public Sub TheNodeDialogOffersTheNodesThatFitTheMapAndReturnsTheirOutput()
         Dim objMap = New N3DMaterial.Phong().ColorMap
         Dim objDialog As New N3DNode.N3DNodeDialog("Shader", GetType(N3DNode.BaseNode), Nothing, objMap.InConnection.GetType)
-        objDialog.Show()
-        Pump()
-        Dim colTypes = DirectCast(Member(objDialog, "lvwLibraries"), ListView).Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+        Dim colTypes = Libraries(objDialog)
         Assert.Contains("N3Dv1.N3DNode.SingleToColor", colTypes)
         Assert.DoesNotContain("N3Dv1.N3DNode.RayPoint", colTypes)
         Dim objOutput = Choose(objDialog, "N3Dv1.N3DShader.SurfaceNoise3D")
