@@ -11,15 +11,12 @@ Namespace Microsoft.DirectX.Direct3D
 
     Public Enum DeviceType
         Hardware = 1
-        Reference = 2
-        Software = 3
     End Enum
 
     <Flags>
     Public Enum CreateFlags
         FpuPreserve = &H2
         SoftwareVertexProcessing = &H20
-        HardwareVertexProcessing = &H40
     End Enum
 
     Public Enum PresentInterval
@@ -29,8 +26,6 @@ Namespace Microsoft.DirectX.Direct3D
 
     Public Enum SwapEffect
         Discard = 1
-        Flip = 2
-        Copy = 3
     End Enum
 
     Public Enum Format
@@ -39,7 +34,6 @@ Namespace Microsoft.DirectX.Direct3D
     End Enum
 
     Public Enum DepthFormat
-        Unknown = 0
         D32 = 71
         D24S8 = 75
         D24X8 = 77
@@ -47,7 +41,6 @@ Namespace Microsoft.DirectX.Direct3D
     End Enum
 
     Public Enum Usage
-        None = 0
         DepthStencil = 2
         [WriteOnly] = 8
     End Enum
@@ -58,7 +51,6 @@ Namespace Microsoft.DirectX.Direct3D
 
     Public Enum Pool
         [Default] = 0
-        Managed = 1
     End Enum
 
     <Flags>
@@ -74,7 +66,6 @@ Namespace Microsoft.DirectX.Direct3D
 
     <Flags>
     Public Enum VertexFormats
-        None = 0
         Transformed = 4
         Diffuse = &H40
     End Enum
@@ -84,13 +75,11 @@ Namespace Microsoft.DirectX.Direct3D
     End Enum
 
     Public Enum FillMode
-        Point = 1
         WireFrame = 2
         Solid = 3
     End Enum
 
     Public Enum Compare
-        Never = 1
         Less = 2
     End Enum
 

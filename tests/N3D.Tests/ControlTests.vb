@@ -1,6 +1,4 @@
-Imports System.Drawing
 Imports System.Reflection
-Imports System.Windows.Forms
 Imports N3Dv1
 Imports Xunit
 

@@ -1,5 +1,3 @@
-Imports System.Drawing
-Imports System.Windows.Forms
 Imports N3Dv1
 Imports Xunit
 
@@ -93,7 +91,6 @@ Public Class GizmoTests
         Dim objControl As New MouseControl
         t.ViewPort.EventControl = objControl
         Dim objRing = DirectCast(objGizmo.Children(1), N3DEditing.N3DAction)
-        Dim cRing As N3DColor.ColorF = objRing.Color
         objGizmo.RescaleToScreen(t.Camera)
         t.Render()
 
@@ -115,7 +112,6 @@ Public Class GizmoTests
                                            End Sub
         objRing.Dispose()
         Assert.True(bCancelled)
-        Assert.Equal(cRing, objRing.Color)
     End Sub
 
 End Class

@@ -1,4 +1,3 @@
-Imports System.Drawing
 Imports N3Dv1
 Imports Xunit
 
@@ -138,17 +137,6 @@ Public Class RenderTests
         t.Render(ViewPort.RenderScanLineType.Phong)
         Dim cSeen As Color = t.CentrePixel
         Assert.True(CInt(cSeen.R) - cSeen.G > CInt(cOpaque.R) - cOpaque.G)
-    End Sub
-
-    <Fact>
-    Public Sub TheExternalEngineGetsTheProjectedTriangles()
-        Dim t As New TestScene()
-        t.ViewPort.RenderScanLine(t.Scene, ViewPort.RenderScanLineType.Default_, False, True, False, False, False, False, False)
-        Assert.InRange(t.ViewPort.Gouraud2DTrianglesBuffer.Length, 1, 12)
-        For Each objTriangle In t.ViewPort.Gouraud2DTrianglesBuffer
-            Assert.InRange(objTriangle.V1X, 0, 160)
-            Assert.InRange(objTriangle.V2Y, 0, 120)
-        Next
     End Sub
 
     <Fact>

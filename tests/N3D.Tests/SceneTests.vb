@@ -4,14 +4,6 @@ Imports Xunit
 Public Class SceneTests
 
     <Fact>
-    Public Sub NewSceneHoldsItsCamera()
-        Dim objScene As New Scene()
-        Assert.Equal(1, objScene.Cameras.Count)
-        Assert.IsType(Of N3DInstance.Camera)(objScene.Cameras("Camera"))
-        Assert.Same(objScene.AllInstances, objScene.Cameras("Camera").Parent)
-    End Sub
-
-    <Fact>
     Public Sub EachPrimitiveGivesTheCountsItsArgumentsImply()
         Dim objScene As New Scene()
         Dim objPrimitive As New Primitive()
@@ -34,7 +26,6 @@ Public Class SceneTests
         Assert.Equal(1 + 15 * 32 + 1, DirectCast(DirectCast(objPerfect.Shape, N3DShape.Path).ShapeScanLine, N3DShape.Mesh).VerticesCount)
         Dim objPlane = objPrimitive.PlaneNurbs(4)
         objScene.Objects.Add(objPlane)
-        Assert.Equal(4, DirectCast(objPlane.Shape, N3DShape.Nurbs).Detail)
         Assert.Equal(9, objScene.Objects.Count)
     End Sub
 

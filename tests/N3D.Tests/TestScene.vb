@@ -1,4 +1,3 @@
-Imports System.Drawing
 Imports N3Dv1
 
 ''' <summary>

@@ -99,12 +99,6 @@ Namespace N3DInstance
 #End Region
 
 #Region "Properties"
-        Public Overrides ReadOnly Property InstanceType() As BaseInstance.N3DInstanceType
-            Get
-                Return BaseInstance.N3DInstanceType.N3DITCamera
-            End Get
-        End Property
-
         ''' <param name="vntIndexKey">Rappresenta Il nome dell'elemento</param>
         ''' <value>
         ''' Restistuisce il riferimento all'elemento all'interno della collection

@@ -50,12 +50,6 @@ Namespace N3DInstance
 
 #Region "Properties"
 
-        Public Overrides ReadOnly Property InstanceType() As BaseInstance.N3DInstanceType
-            Get
-                Return BaseInstance.N3DInstanceType.N3DITLight
-            End Get
-        End Property
-
         Default Public Overloads ReadOnly Property Item(ByVal vntIndexKey As Object) As Light
             Get
                 ' Takes a key or a 1-based index; the element must be a Light or the cast fails.

@@ -8,6 +8,12 @@ Namespace N3DMap
 
     Public Class Rough : Inherits BaseMap(Of Single)
 
+        Public Sub New()
+            MyBase.New(New N3DConnection.Single(Nothing))
+            modNow3D.Initialize()
+            Initialize()
+        End Sub
+
 
         Private Sub Initialize()
 
@@ -18,7 +24,7 @@ Namespace N3DMap
 
                 ' Default input of 1.0; multiplied by m_Intensity it yields the intensity itself,
                 ' so 0.4 stays 0.4.
-                m_InConnection.SetValue(1.0F)
+                InConnection.SetValue(1.0F)
 
             Catch ex As Exception
 
@@ -44,7 +50,7 @@ Namespace N3DMap
 
         End Sub
 
-        Protected Overrides Function ApplyMapAttributes(ByVal myValue As Single) As Single
+        Public Overrides Function ApplyMapAttributes(ByVal myValue As Single) As Single
 
             Return myValue * Me.m_Intensity
 

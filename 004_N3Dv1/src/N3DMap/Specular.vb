@@ -8,6 +8,12 @@ Namespace N3DMap
 
     Public Class Specular : Inherits BaseMap(Of Single)
 
+        Public Sub New()
+            MyBase.New(New N3DConnection.Single(Nothing))
+            modNow3D.Initialize()
+            Initialize()
+        End Sub
+
 
         Private Sub Initialize()
 
@@ -17,7 +23,7 @@ Namespace N3DMap
                 MyBase.m_Name = "Specular"
 
                 'Intensità luminosa della componete di riflessione speculare del colore
-                m_InConnection.SetValue(1.0F)
+                InConnection.SetValue(1.0F)
 
             Catch ex As Exception
 
@@ -43,7 +49,7 @@ Namespace N3DMap
 
         End Sub
 
-        Protected Overrides Function ApplyMapAttributes(ByVal myValue As Single) As Single
+        Public Overrides Function ApplyMapAttributes(ByVal myValue As Single) As Single
 
             ' Linear with no clamp: 0.8 with intensity 2 gives 1.6.
             Return myValue * Me.m_Intensity
