@@ -49,8 +49,12 @@ Module Program
         Return objScene
     End Function
 
+    ''' <summary>
+    ''' A new scene holds its default camera first, so the last camera is the one a loaded file
+    ''' brings, where it brings one.
+    ''' </summary>
     Private Function Render(ByVal objScene As Scene, ByVal iWidth As Integer, ByVal iHeight As Integer) As Bitmap
-        Dim objViewPort As New ViewPort(DirectCast(objScene.Cameras(1), N3DInstance.BaseCamera))
+        Dim objViewPort As New ViewPort(DirectCast(objScene.Cameras(objScene.Cameras.Count), N3DInstance.BaseCamera))
         Using objBitmap As New Bitmap(iWidth, iHeight), objGraphics As Graphics = Graphics.FromImage(objBitmap)
             objViewPort.SetScreen(objGraphics, iWidth, iHeight, False)
         End Using

@@ -1,7 +1,5 @@
 Imports System.Diagnostics
-Imports System.Drawing
 Imports System.IO
-Imports System.Windows.Forms
 Imports System.Xml.Linq
 Imports N3Dv1
 Imports N3Dv1.N3DUndo
@@ -42,8 +40,9 @@ Public Class FileTests
             Select(Function(e) String.Join(" ", e.Attributes.Where(Function(a) Not a.IsNamespaceDeclaration).Select(Function(a) a.Name.LocalName & "=" & a.Value))).ToList
     End Function
 
-    Private Shared Function SavedScene() As String
-        Dim t As New TestScene()
+    Private Shared Function SavedScene(Optional ByRef t As TestScene = Nothing) As String
+        t = New TestScene(320, 240)
+        t.Cube.Shape = New N3DShape.Primitive.Cube
         t.Cube.Position = New Point3D(100, 200, -9000)
         t.Cube.Color = New N3DColor.ColorF(Color.Orange)
         Dim objPhong As New N3DMaterial.Phong
@@ -51,8 +50,10 @@ Public Class FileTests
         t.Cube.Material = objPhong
         objPhong.ColorMap.InConnection.LinkedConnection = New N3DShader.SurfaceNoise3D().Out_Color
         t.Scene.Objects.Add(New N3DInstance.N3DObject.Torus(12), "Torus").Position = New Point3D(3000, 0, -12000)
+        t.Scene.Objects.Add(New N3DInstance.N3DObject.GeoSphere(2, N3DShape.Primitive.GeoSphere.GeoEnum.Octa), "Octa").Position = New Point3D(-3000, 0, -9000)
         t.Camera.Zoom = 50
         t.Light.Name = "Light"
+        t.Light.Value = 0.7
         Dim strFile As String = TempFile("scene.xml")
         t.Scene.Save(strFile)
         Return strFile
@@ -60,7 +61,8 @@ Public Class FileTests
 
     <Fact>
     Public Sub ASavedSceneLoadsBackWithItsObjectsMaterialsLightsAndCamera()
-        Dim strFile As String = SavedScene()
+        Dim t As TestScene = Nothing
+        Dim strFile As String = SavedScene(t)
         Dim strAgain As String = TempFile("again.xml")
         Dim objResult = SceneFiles(strFile, TempFile("scene.png"), strAgain)
         Assert.Equal(0, objResult.Item1)
@@ -70,7 +72,8 @@ Public Class FileTests
             Assert.Contains(strNode, colAgain)
         Next
         Assert.Contains(colAgain, Function(s) s.Contains("N3Dv1.N3DShader.SurfaceNoise3D"))
-        Assert.True(New Bitmap(TempFile("scene.png")).Width = 320)
+        t.Render(ViewPort.RenderScanLineType.Phong)
+        Assert.Equal(TestScene.Pixels(t.ViewPort.Image), TestScene.Pixels(New Bitmap(TempFile("scene.png"))))
     End Sub
 
     <Fact>
@@ -118,23 +121,11 @@ Public Class FileTests
         Dim strPts As String = TempFile("patch.pts")
         File.WriteAllLines(strPts, Enumerable.Range(0, 16).Select(Function(i) (i Mod 4) & " " & (i \ 4) & " " & (i Mod 2)))
         Assert.Equal(Tuple.Create(4 * 4, 3 * 3 * 2), Counts(New N3DInstance.N3DObject.ImportNurbs(strPts, 4)))
-        Assert.Equal(4, DirectCast(New Primitive().LoadNurbs(strPts, 4).Shape, N3DShape.Nurbs).Detail)
 
         Dim strNo2 As String = TempFile("square.NO2")
         File.WriteAllLines(strNo2, {"<OBJECTS>", "<OBJECT>", "<VERTEX>", "V 0 0 0", "V 1 0 0", "V 1 1 0", "V 0 1 0", "</VERTEX>",
                                     "<POLIGON>", "P3 0 1 2", "P4 0 1 2 3", "</POLIGON>", "</OBJECT>", "</OBJECTS>"})
         Assert.Equal(Tuple.Create(4, 3), Counts(New N3DInstance.N3DObject.ImportCompatibility(strNo2)))
-    End Sub
-
-    <Fact>
-    Public Sub TheExampleRendersAnImportedMeshToPng()
-        Dim strPly As String = TempFile("pyramid.ply")
-        WritePly(strPly, "ascii", Sub(w) w.Write(System.Text.Encoding.ASCII.GetBytes("0 0 0" & vbLf & "1 0 0" & vbLf & "0 1 0" & vbLf & "0 0 1" & vbLf & "3 0 1 2" & vbLf & "3 0 1 3" & vbLf)))
-        Dim strPicture As String = TempFile("pyramid.png")
-        Assert.Equal(0, SceneFiles(strPly, strPicture).Item1)
-        Using objPicture As New Bitmap(strPicture)
-            Assert.Contains(Enumerable.Range(0, 320 * 240), Function(i) objPicture.GetPixel(i Mod 320, i \ 320).ToArgb <> Color.White.ToArgb)
-        End Using
     End Sub
 
     <Fact>

@@ -3,8 +3,8 @@ Partial Public Class HDR
 
     ''' <summary>
     ''' Reads a Radiance RGBE picture: the "#?" signature, header lines up to an empty one, the
-    ''' resolution line, then one run-length scanline per row through ScanLine_Reader. A "+Y"
-    ''' resolution stores the bottom row first and a "-X" one stores each row right to left; both
+    ''' resolution line, then one run-length scanline per row through ScanLine_Reader. A "-Y"
+    ''' resolution stores the top row first and a "-X" one stores each row right to left; both
     ''' become the flips that GetValue applies.
     ''' </summary>
     Private Sub LoadPicturePriv(ByVal strFileName As String)
@@ -25,7 +25,7 @@ Partial Public Class HDR
             If arResolution.Length <> 4 OrElse Array.IndexOf(Me.m_arTest, arResolution(0)) > 1 OrElse Array.IndexOf(Me.m_arTest, arResolution(2)) < 2 Then
                 Throw New Exception("Resolution line not supported.")
             End If
-            Me.m_Flip = New Flip3D(arResolution(2) = "-X", arResolution(0) = "+Y", False)
+            Me.m_Flip = New Flip3D(arResolution(2) = "-X", arResolution(0) = "-Y", False)
             Me.m_PicSize = New Size(CInt(arResolution(3)), CInt(arResolution(1)))
             RaiseEvent OnHeaderLoaded(Me.m_PicSize)
 

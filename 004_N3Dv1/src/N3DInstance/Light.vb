@@ -490,8 +490,10 @@ Public Class Light
             End If
         End If
 
-        ' The base attributes are read after the light-specific ones.
+        ' The base attributes are read after the light-specific ones. The base stores the value in
+        ' m_Value, so it goes through Value again to set the intensity that lighting uses.
         MyBase.ReadAttributes(Attributes)
+        Me.Value = Me.m_Value
     End Sub
 #End Region
 

@@ -719,14 +719,14 @@ Namespace N3DShape.Primitive
 
         Friend Overrides Sub ReadAttributes(ByRef Attributes As N3DXMLAttributes)
             Dim V As String
+            V = Attributes.Read("geotype", False)
+            ' Enum.Parse accepts the member name written by WriteAttributes and throws on an
+            ' unknown one. It is read first, so that Details builds the mesh of this type.
+            If V IsNot Nothing Then Me.m_GeoType = [Enum].Parse(GetType(GeoEnum), V)
             V = Attributes.Read("details", False)
             ' A malformed value throws. An out-of-range one is clamped by Details, which also
             ' rebuilds the mesh.
             If V IsNot Nothing Then Me.Details = Integer.Parse(V, g_EngCultureInfo)
-            V = Attributes.Read("geotype", False)
-            ' Enum.Parse accepts the member name written by WriteAttributes and throws on an
-            ' unknown one.
-            If V IsNot Nothing Then Me.m_GeoType = [Enum].Parse(GetType(GeoEnum), V)
             MyBase.ReadAttributes(Attributes)
         End Sub
 #End Region
