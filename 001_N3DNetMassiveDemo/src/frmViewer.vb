@@ -377,6 +377,10 @@ Public Class frmViewer
     ''' m_Exit, which m_Scene_onRaytracing turns into Cancel at its next callback.
     ''' </summary>
     Private Sub cmdRT_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdRT.Click
+        If Me.cmdRT.Text = "STOP" Then
+            m_Exit = True
+            Exit Sub
+        End If
         ' Resize handling is suspended while the layout switches to the raytrace view. It is
         ' restored just before RayTracing starts.
         m_bNoResize = True

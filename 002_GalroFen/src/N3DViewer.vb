@@ -465,7 +465,9 @@ Partial Public Class N3DViewer
                         End Select
                         If m_ZBuffer Then m_ViewPort.Get_ZBuffer()
                     End If
-                    PictureBox1.CreateGraphics.DrawImage(m_ViewPort.Image, 0, 0)
+                    Using g As Graphics = PictureBox1.CreateGraphics
+                        g.DrawImage(m_ViewPort.Image, 0, 0)
+                    End Using
                 End If
 
             End If
@@ -607,11 +609,6 @@ Partial Public Class N3DViewer
     End Sub
 
     ''' <summary>
-    ''' Paint handlers pass True. Then a lost device is not recreated and unclassified exceptions
-    ''' are swallowed, but the specific Direct3D exceptions below are still thrown from inside
-    ''' paint.
-    ''' </summary>
-    ''' <summary>
     ''' One TransformedColored vertex for each corner of the triangles that the scanline render left
     ''' in the viewport for an external engine, in their drawing order, copied into a vertex buffer.
     ''' </summary>
@@ -630,6 +627,11 @@ Partial Public Class N3DViewer
         m_vb.SetData(m_list, 0, LockFlags.None)
     End Sub
 
+    ''' <summary>
+    ''' Paint handlers pass True. Then a lost device is not recreated and unclassified exceptions
+    ''' are swallowed, but the specific Direct3D exceptions below are still thrown from inside
+    ''' paint.
+    ''' </summary>
     Private Sub RenderDirectX(Optional ByVal bLockMSGError As Boolean = False)
         Dim defaultBackColor As Color = Color.White
         Try

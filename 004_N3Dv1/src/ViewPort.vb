@@ -953,7 +953,8 @@ Partial Public NotInheritable Class ViewPort
     ''' bUseExternalEngine nothing is drawn: the shaded triangles are left, sorted, in
     ''' Gouraud2DTrianglesBuffer for another engine. AntiAliasing draws at twice the size and scales
     ''' down; ABufferAA adds four passes, each shifted by half a pixel, in the A-buffer.
-    ''' bAlsoWireFrame outlines the instances the scanline pass does not draw.
+    ''' Unless bOnlyScanLineInstances, the instances that render only as wireframe (the editors) are
+    ''' outlined over the picture; bAlsoWireFrame outlines them too.
     ''' </summary>
     Public Sub RenderScanLine(ByVal objScene As Scene, ByVal ScanLineType As RenderScanLineType, ByVal bOnlyScanLineInstances As Boolean, _
                               ByVal bUseExternalEngine As Boolean, ByVal bUseExternalEngineZBuffer As Boolean, ByVal bSimpleMaterial As Boolean, _
@@ -1009,7 +1010,14 @@ Partial Public NotInheritable Class ViewPort
                 End If
                 If bAntiAliasing Then
                     ' The scaled frame lies in the top-left quarter; Image becomes that quarter.
+                    ' SetScreen zeroes the buffers at the new size; for Get_ZBuffer they are
+                    ' cleared again and ZBuffer takes every other depth of the double-size one.
+                    Dim arZBuffer() As Single = ZBuffer, iDoubleWidth As Integer = Width
                     GenerateAntialiasing().Dispose()
+                    Init_Buffer()
+                    For i As Integer = 0 To ZBuffer.Length - 1
+                        ZBuffer(i) = arZBuffer((i \ Width) * 2 * iDoubleWidth + (i Mod Width) * 2)
+                    Next
                     Dim bmpFrame As New Bitmap(Width, Height, Imaging.PixelFormat.Format24bppRgb)
                     Using gFrame As Graphics = Graphics.FromImage(bmpFrame)
                         gFrame.DrawImageUnscaled(m_Image, 0, 0)
@@ -1017,7 +1025,7 @@ Partial Public NotInheritable Class ViewPort
                     m_Image.Dispose()
                     m_Image = bmpFrame
                 End If
-                If bAlsoWireFrame Then RenderWireframe(objScene, Color.Empty, True)
+                If bAlsoWireFrame Or Not bOnlyScanLineInstances Then RenderWireframe(objScene, Color.Empty, True)
             End If
 
             RaiseEvent onRender()

@@ -36,6 +36,10 @@ Public Class ExampleForm
         m_Scene.Objects.Add(objPrimitive.Sphere(24), "Sphere").Position = New Point3D(2500, 0, -14000)
         m_Scene.Objects("Sphere").Material = objMaterial
         m_Scene.Lights.Add(New N3DInstance.Light, "Light").Position = New Point3D(0, 4000, -4000)
+        ' A camera in view, for the Zoom gizmo: select it in the scene tree, drag the gizmo's cube,
+        ' and choose it on the viewer's options panel to see its view.
+        m_Scene.Cameras.Add(New N3DInstance.Camera With {.Name = "Side"}, "Side").Position = New Point3D(-4800, -1500, -12000)
+        m_Scene.Cameras("Side").Rotation = New Point3D(0, 60, 0)
 
         Dim objLeft As New TableLayoutPanel With {.Dock = DockStyle.Left, .Width = 220, .RowCount = 3}
         For i As Integer = 1 To 3
@@ -43,34 +47,37 @@ Public Class ExampleForm
         Next
         objLeft.Controls.AddRange({m_SceneTree, m_MaterialList, m_ShaderTree})
         Controls.AddRange({m_Viewer, m_Grid, objLeft, m_GizmoChoice})
-        m_GizmoChoice.Items.AddRange({"RotationXY", "Quaternion", "TranslationXY", "Selection"})
+        m_GizmoChoice.Items.AddRange({"RotationXY", "Quaternion", "TranslationXY", "Zoom", "Selection"})
         m_GizmoChoice.SelectedIndex = 0
 
         m_Viewer.Camera = DirectCast(m_Scene.Cameras("Camera"), N3DInstance.BaseCamera)
         m_Viewer.HitTest = True
         m_SceneTree.BuildByScene(m_Scene)
         m_MaterialList.BuildByMaterials(m_Scene.Materials)
+        m_Viewer.Render()
     End Sub
 
     ''' <summary>
-    ''' The chosen gizmo follows the object selected in the scene.
+    ''' The chosen gizmo follows the object selected in the scene; Zoom follows a selected camera.
     ''' </summary>
     Private Sub Attach(ByVal objInstance As N3DInstance.BaseInstance)
-        If m_Gizmo IsNot Nothing Then m_Scene.Editors.Remove(m_Gizmo)
+        ' The viewer raises onSelection on every click, so the gizmo or box of the last one goes.
+        m_Scene.Editors.Remove("Gizmo")
         m_Gizmo = Nothing
-        If TypeOf objInstance Is N3DInstance.Object Then
+        If TypeOf objInstance Is N3DInstance.BaseCamera AndAlso m_GizmoChoice.SelectedItem = "Zoom" Then
+            m_Gizmo = New N3DEditing.N3DZoom
+        ElseIf TypeOf objInstance Is N3DInstance.Object Then
             Select Case m_GizmoChoice.SelectedItem
                 Case "RotationXY" : m_Gizmo = New N3DEditing.N3DRotationXY
                 Case "Quaternion" : m_Gizmo = New N3DEditing.N3DQuaternion
                 Case "TranslationXY" : m_Gizmo = New N3DEditing.N3DTranslationXY
+                Case "Selection" : m_Scene.Editors.Add(New N3DEditing.N3DSelection With {.InstanceLinked = objInstance}, "Gizmo")
             End Select
-            If m_Gizmo IsNot Nothing Then
-                m_Gizmo.InstanceLinked = objInstance
-                m_Scene.Editors.Add(m_Gizmo, "Gizmo")
-                m_Gizmo.RescaleToScreen(m_Viewer.Camera)
-            ElseIf m_GizmoChoice.SelectedItem = "Selection" Then
-                m_Scene.Editors.Add(New N3DEditing.N3DSelection With {.InstanceLinked = objInstance}, "Gizmo")
-            End If
+        End If
+        If m_Gizmo IsNot Nothing Then
+            m_Gizmo.InstanceLinked = objInstance
+            m_Scene.Editors.Add(m_Gizmo, "Gizmo")
+            m_Gizmo.RescaleToScreen(m_Viewer.Camera)
         End If
         m_Viewer.Render()
     End Sub

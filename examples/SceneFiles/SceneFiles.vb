@@ -51,14 +51,15 @@ Module Program
 
     ''' <summary>
     ''' A new scene holds its default camera first, so the last camera is the one a loaded file
-    ''' brings, where it brings one.
+    ''' brings, where it brings one. Only the instances that render in scanline are drawn, so the
+    ''' other cameras leave no outline on the picture.
     ''' </summary>
     Private Function Render(ByVal objScene As Scene, ByVal iWidth As Integer, ByVal iHeight As Integer) As Bitmap
         Dim objViewPort As New ViewPort(DirectCast(objScene.Cameras(objScene.Cameras.Count), N3DInstance.BaseCamera))
         Using objBitmap As New Bitmap(iWidth, iHeight), objGraphics As Graphics = Graphics.FromImage(objBitmap)
             objViewPort.SetScreen(objGraphics, iWidth, iHeight, False)
         End Using
-        objViewPort.RenderScanLine(objScene, ViewPort.RenderScanLineType.Phong, False, False, False, False, False, False, False)
+        objViewPort.RenderScanLine(objScene, ViewPort.RenderScanLineType.Phong, True, False, False, False, False, False, False)
         Return DirectCast(objViewPort.Image, Bitmap)
     End Function
 

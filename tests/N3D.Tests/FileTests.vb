@@ -191,4 +191,50 @@ Public Class FileTests
         Assert.IsType(Of N3DShader.SurfaceNoise3D)(DirectCast(objOutput, N3DNode.N3DConnection.BaseConnection).Node)
     End Sub
 
+    ''' <summary>
+    ''' What a PropertyGrid hands an editor: the object whose property is edited, and the service
+    ''' that shows the editor's dialog.
+    ''' </summary>
+    Private Class EditorContext
+        Implements ComponentModel.ITypeDescriptorContext, Design.IWindowsFormsEditorService
+        Public Sub New(ByVal objInstance As Object)
+            Instance = objInstance
+        End Sub
+        Public ReadOnly Property Instance As Object Implements ComponentModel.ITypeDescriptorContext.Instance
+        Public ReadOnly Property Container As ComponentModel.IContainer Implements ComponentModel.ITypeDescriptorContext.Container
+        Public ReadOnly Property PropertyDescriptor As ComponentModel.PropertyDescriptor Implements ComponentModel.ITypeDescriptorContext.PropertyDescriptor
+        Public Function OnComponentChanging() As Boolean Implements ComponentModel.ITypeDescriptorContext.OnComponentChanging
+            Return True
+        End Function
+        Public Sub OnComponentChanged() Implements ComponentModel.ITypeDescriptorContext.OnComponentChanged
+        End Sub
+        Public Function GetService(ByVal serviceType As Type) As Object Implements IServiceProvider.GetService
+            Return Me
+        End Function
+        Public Sub CloseDropDown() Implements Design.IWindowsFormsEditorService.CloseDropDown
+        End Sub
+        Public Sub DropDownControl(ByVal control As Control) Implements Design.IWindowsFormsEditorService.DropDownControl
+        End Sub
+        Public Function ShowDialog(ByVal dialog As Form) As DialogResult Implements Design.IWindowsFormsEditorService.ShowDialog
+            Return dialog.ShowDialog()
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub CancelInTheShapeAndShaderBrowsersKeepsTheValue()
+        Dim objTimer As New Timer With {.Interval = 100}
+        AddHandler objTimer.Tick, Sub()
+                                      For Each objDialog In Application.OpenForms.OfType(Of N3DElementDialog).ToList
+                                          DirectCast(Member(objDialog, "cmdKO"), Button).PerformClick()
+                                      Next
+                                  End Sub
+        objTimer.Start()
+        Dim objCube = New Primitive().Cube()
+        Assert.Same(objCube.Shape, New N3DShape.ShapeEditor().EditValue(New EditorContext(objCube), New EditorContext(objCube), objCube.Shape))
+        Dim objMap = New N3DMaterial.Phong().ColorMap
+        objMap.InConnectionLinked = New N3DShader.SurfaceNoise3D().Out_Color
+        Assert.Same(objMap.InConnectionLinked, New N3DNode.N3DConnection.ConnectionEditor().EditValue(New EditorContext(objMap), New EditorContext(objMap), objMap.InConnectionLinked))
+        objTimer.Dispose()
+    End Sub
+
 End Class

@@ -174,6 +174,11 @@ Public Class FrmViewerTests
         Dim szPicture As Size = f.PictureSize
         Assert.InRange(CInt(Ray.TotalCount), 1, szPicture.Width * szPicture.Height - 1)
         f.Control(Of Button)("cmdViewer").PerformClick()
+        f.Form.ClientSize = New Size(250, 300)
+        Pump()
+        Assert.Equal(250, Viewer.Width)
+        f.Form.ClientSize = New Size(240, 300)
+        Pump()
     End Sub
 
     <Fact>

@@ -20,6 +20,15 @@ Public Class GizmoTests
     End Function
 
     <Fact>
+    Public Sub AShadedRenderDrawsTheGizmoOverThePicture()
+        Dim t As New TestScene()
+        t.Render()
+        Dim arPlain() As Integer = TestScene.Pixels(t.ViewPort.Image)
+        Add(t, New N3DEditing.N3DRotationXY, t.Cube, New List(Of String))
+        Assert.NotEqual(arPlain, TestScene.Pixels(t.ViewPort.Image))
+    End Sub
+
+    <Fact>
     Public Sub DraggingTheRotationSphereTurnsTheLinkedObject()
         Dim t As New TestScene()
         Dim colActions As New List(Of String)

@@ -73,9 +73,13 @@ Public Class RenderTests
         objFar.Position = New Point3D(15000, 0, -30000)
         t.ViewPort.GetBuffer = False
         t.Render()
-        t.ViewPort.Get_ZBuffer()
         Dim pFar As PointF2D = objFar.get_PerspectiveCenter()
-        Assert.True(TestScene.Brightness(t.CentrePixel) < TestScene.Brightness(t.Pixel(CInt(pFar.pX), CInt(pFar.pY))))
+        For Each bAntiAliasing In {False, True}
+            t.ViewPort.AntiAliasing = bAntiAliasing
+            t.Render()
+            t.ViewPort.Get_ZBuffer()
+            Assert.True(TestScene.Brightness(t.CentrePixel) < TestScene.Brightness(t.Pixel(CInt(pFar.pX), CInt(pFar.pY))))
+        Next
     End Sub
 
     <Fact>

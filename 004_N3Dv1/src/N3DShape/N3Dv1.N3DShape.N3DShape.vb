@@ -230,10 +230,11 @@ Namespace N3DShape
 			If editorService IsNot Nothing Then
 				' Display the form as a modal dialog box.
 				Dim EditorDialog As New N3DElementDialog("Shape", GetType(BaseShape), GetType(BaseShape), Nothing, False)
-				' Whatever the dialog's ReturnElement holds after it closes becomes the new value.
+				' The shape chosen becomes the new value; after Cancel ReturnElement is Nothing and
+				' the value is kept.
 				EditorDialog.ShowDialog()
 				Dim editedValue As BaseShape = EditorDialog.ReturnElement
-				Return editedValue
+				Return If(editedValue, value)
 			End If
 			Return value
 		End Function

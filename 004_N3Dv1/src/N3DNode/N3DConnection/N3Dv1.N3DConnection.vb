@@ -104,9 +104,9 @@ Namespace N3DNode.N3DConnection
                 Dim r_Map As N3Dv1.N3DMap.BaseMap = context.Instance()
                 Dim v_Dialog As New N3DNodeDialog("Shader", GetType(N3DNode.BaseNode), Nothing, r_Map.InConnection.GetType)
                 v_Dialog.ShowDialog()
-                ' Once the dialog has been shown, its ReturnElement becomes the property value in
-                ' place of the incoming value.
-                Return v_Dialog.ReturnElement
+                ' The output chosen becomes the property value; after Cancel ReturnElement is
+                ' Nothing and the incoming value is kept.
+                Return If(v_Dialog.ReturnElement, value)
             Else
                 ' Without a Windows Forms editor service, no dialog is shown and the value is
                 ' returned unchanged.
