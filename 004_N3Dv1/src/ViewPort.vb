@@ -953,8 +953,8 @@ Partial Public NotInheritable Class ViewPort
     ''' bUseExternalEngine nothing is drawn: the shaded triangles are left, sorted, in
     ''' Gouraud2DTrianglesBuffer for another engine. AntiAliasing draws at twice the size and scales
     ''' down; ABufferAA adds four passes, each shifted by half a pixel, in the A-buffer.
-    ''' Unless bOnlyScanLineInstances, the instances that render only as wireframe (the editors) are
-    ''' outlined over the picture; bAlsoWireFrame outlines them too.
+    ''' Unless bOnlyScanLineInstances, the instances that render only as wireframe (editors, other
+    ''' cameras) are outlined over the picture; bAlsoWireFrame outlines them too.
     ''' </summary>
     Public Sub RenderScanLine(ByVal objScene As Scene, ByVal ScanLineType As RenderScanLineType, ByVal bOnlyScanLineInstances As Boolean, _
                               ByVal bUseExternalEngine As Boolean, ByVal bUseExternalEngineZBuffer As Boolean, ByVal bSimpleMaterial As Boolean, _
