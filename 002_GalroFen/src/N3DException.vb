@@ -14,9 +14,15 @@ Public Class N3DException
         Dim objSw As StreamWriter
         ' The relative path resolves against the current directory; True appends instead of
         ' overwriting.
-        objSw = New StreamWriter("ErrorLog.txt", True)
-        objSw.Write(Now.ToString & " " & objException.Message & " " & objException.StackTrace & vbNewLine)
-        objSw.Close()
+        Try
+            objSw = New StreamWriter("ErrorLog.txt", True)
+            objSw.Write(Now.ToString & " " & objException.Message & " " & objException.StackTrace & vbNewLine)
+            objSw.Close()
+        Catch ex As IOException
+            ' The log line is optional; the exception is still constructed.
+        Catch ex As UnauthorizedAccessException
+            ' The log line is optional; the exception is still constructed.
+        End Try
     End Sub
 End Class
 
