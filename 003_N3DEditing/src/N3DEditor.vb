@@ -351,6 +351,8 @@ Inherits N3DAction
         m_objViewPort = objViewPort
         If Source.Equals(m_ZoomSelector) Then
             Me.m_ZoomSelector.StartAction(EventArgs, objViewPort, Source)
+            ' Se Non posso gestire lo zoom
+            If Not TypeOf Me.m_InstanceLinked Is N3Dv1.N3DInstance.BaseCamera Then Exit Sub
             ' The selector has already been moved when this runs, so the outline is redrawn at
             ' the marker's new depth.
             CType(MyBase.m_Shape, ZoomShape).RefreshZoomControl(Me.m_ZoomSelector.Position.Z, m_objViewPort.ScreenSize, Me.m_InstanceLinked)
@@ -365,6 +367,7 @@ Inherits N3DAction
     Friend Overrides Sub SetAction(ByVal EventArgs As System.EventArgs, ByVal Source As N3Dv1.N3DElement.BaseElement)
         If Source.Equals(m_ZoomSelector) Then
             Me.m_ZoomSelector.SetAction(EventArgs, Source)
+            If Not TypeOf Me.m_InstanceLinked Is N3Dv1.N3DInstance.BaseCamera Then Exit Sub
             CType(MyBase.m_Shape, ZoomShape).RefreshZoomControl(Me.m_ZoomSelector.Position.Z, m_objViewPort.ScreenSize, Me.m_InstanceLinked)
 
             Exit Sub
@@ -575,6 +578,9 @@ Inherits N3DAction
         ' The marker is first placed from the current zoom, in case the zoom was changed
         ' elsewhere, so the drag starts from where the camera really is.
         SetZPositionByZoom()
+
+        ' Se Non posso gestire lo zoom
+        If Not TypeOf Me.m_InstanceLinked Is N3Dv1.N3DInstance.BaseCamera Then Exit Sub
 
         m_sZoom = CType(Me.m_InstanceLinked, N3Dv1.N3DInstance.BaseCamera).Zoom
         m_sPosX = Me.Position.X

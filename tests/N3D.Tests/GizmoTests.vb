@@ -90,6 +90,14 @@ Public Class GizmoTests
 
         Assert.NotEqual(sStart, objWatched.Zoom)
         Assert.Equal({"Zoom"}, colActions)
+
+        ' Linked to an instance that is no camera, a press and drag on the selector are ignored.
+        Dim t2 As New TestScene()
+        Dim objCubeGizmo = Add(t2, New N3DEditing.N3DZoom, t2.Cube, New List(Of String))
+        Assert.Null(Record.Exception(Sub()
+                                         objCubeGizmo.InitializeAction(Mouse(80, 60), t2.ViewPort, objCubeGizmo.Children(1))
+                                         objCubeGizmo.Action(Mouse(60, 60), objCubeGizmo.Children(1))
+                                     End Sub))
     End Sub
 
     <Fact>
