@@ -33,10 +33,10 @@ Public Class N3DRotationY
         If fdy < 0 Then fdy = 360 + fdy
         fdx = modCommons.ModSingle2(dx, 360)
         If fdx < 0 Then fdx = 360 + fdx
-        ' Both drag directions add to the first rotation component, so a drag 10 pixels right and
+        ' Both drag directions add to the second rotation component, so a drag 10 pixels right and
         ' 5 pixels up adds 15 degrees. The other two components stay at their drag-start values.
-        fdy = modCommons.ModSingle2(fdy + fdx + Me.m_sAngX, 360)
-        Me.m_InstanceLinked.Rotation = New N3Dv1.Point3D(fdy, Me.m_sAngY, Me.m_sAngZ)
+        fdy = modCommons.ModSingle2(fdy + fdx + Me.m_sAngY, 360)
+        Me.m_InstanceLinked.Rotation = New N3Dv1.Point3D(Me.m_sAngX, fdy, Me.m_sAngZ)
     End Sub
     Protected Overrides Sub Refresh_InstanceLinked_Attributes()
     End Sub
