@@ -210,7 +210,7 @@ Friend Class BRDFConverter
         Return MyBase.ConvertTo(context, culture, value, destinationType)
     End Function
     Public Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
-        Return MyBase.CanConvertFrom(context, destinationType)
+        Return MyBase.CanConvertTo(context, destinationType)
     End Function
 End Class
 
