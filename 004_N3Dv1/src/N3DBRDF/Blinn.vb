@@ -125,9 +125,9 @@ Namespace N3DBRDF
                 FS = 1.0F
             End If
 
-            ' Fr stays 1, so no Fresnel falloff enters the result. A view exactly on the horizon
-            ' returns zero.
-            If NdotWi <> 0.0F Then
+            ' Fr stays 1, so no Fresnel falloff enters the result. A light or view exactly on the
+            ' horizon returns zero.
+            If NdotWi <> 0.0F AndAlso NdotWo <> 0.0F Then
                 BRDFappr = CSng(Rspecn * Fr * FS / (4.0F * NdotWo * NdotWi))
             Else
                 BRDFappr = 0.0F
