@@ -153,8 +153,8 @@ Namespace N3DBRDF
             Dim R1 As Double = (cosThetar * (A + (CPP * B_dash * Math.Tan(min_theta)) _
                                       + ((1.0 - Math.Abs(CPP)) * D * Math.Tan((max_theta + min_theta) * 0.5F))))
 
-            ' This second term scales with the square of N·L and vanishes when sigma is zero.
-            Dim R1a As Double = 0.17 * SQ(cosThetar) * SQ(sigma) / (SQ(sigma) + 0.13) * (1.0 - CPP * SQ(2.0F * min_theta / 3.14159265358979))
+            ' This second term scales with N·L and vanishes when sigma is zero.
+            Dim R1a As Double = 0.17 * cosThetar * SQ(sigma) / (SQ(sigma) + 0.13) * (1.0 - CPP * SQ(2.0F * min_theta / 3.14159265358979))
 
             diffuse = CType((R1 + R1a), Single)
 
