@@ -452,6 +452,7 @@ Namespace N3DColor
         ''' form that ColorF.ToString writes.
         ''' </summary>
         Public Overrides Function ConvertFrom(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
+            If TypeOf value Is Color Then Return ColorF.BuildByColor(CType(value, Color))
             Dim v_CC As Color = CType(MyBase.ConvertFrom(context, culture, value), Color)
             Return ColorF.BuildByColor(v_CC)
         End Function
@@ -469,7 +470,7 @@ Namespace N3DColor
 
         Public Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
             If destinationType Is GetType(ColorF) Then Return True
-            Return MyBase.CanConvertFrom(context, destinationType)
+            Return MyBase.CanConvertTo(context, destinationType)
         End Function
     End Class
 #End Region
@@ -593,8 +594,8 @@ Namespace N3DColor
             Return v_Result
         End Function
         ''' <summary>
-        ''' Hue is overwritten in place (360 becomes 0, then the value is divided by 60), so the
-        ''' structure keeps the sector value and a second call gives a different result. A hue
+        ''' Hue is read into a local copy (360 becomes 0, then the value is divided by 60), so the
+        ''' structure is not changed and repeated calls give the same result. A hue
         ''' outside 0..360 gives a sector outside 0..5, no case matches, and the result is black.
         ''' Example: (108, 1, 0.4) gives sector 1, fraction 0.8 and result (0.08, 0.4, 0).
         ''' </summary>
@@ -612,10 +613,11 @@ Namespace N3DColor
                     n_G = .Value
                     n_B = .Value
                 Else
-                    If (.Hue = 360.0F) Then .Hue = 0.0F
-                    .Hue = .Hue / 60
-                    n_i = CType(System.Math.Floor(.Hue), Single)
-                    n_a = .Hue - n_i
+                    Dim n_h As Single = .Hue
+                    If (n_h = 360.0F) Then n_h = 0.0F
+                    n_h = n_h / 60
+                    n_i = CType(System.Math.Floor(n_h), Single)
+                    n_a = n_h - n_i
                     n_Vmin = .Value * (1.0F - .Saturation)
                     n_Vinc = .Value * (1.0F - (.Saturation * n_a))
                     n_Vdec = .Value * (1.0F - (.Saturation * (1.0F - n_a)))
@@ -692,6 +694,7 @@ Namespace N3DColor
 
         Public Shared Operator +(ByVal A As Spectrum, ByVal B As Spectrum) As Spectrum
             Dim r As Spectrum = A
+            r.c = CType(A.c.Clone(), Single())
             For i As Integer = 0 To cstCOLOR_SAMPLES - 1
                 r.c(i) += B.c(i)
             Next
@@ -699,6 +702,7 @@ Namespace N3DColor
         End Operator
         Public Shared Operator *(ByVal A As Single, ByVal B As Spectrum) As Spectrum
             Dim r As Spectrum = B
+            r.c = CType(B.c.Clone(), Single())
             For i As Integer = 0 To cstCOLOR_SAMPLES - 1
                 r.c(i) *= A
             Next
@@ -706,6 +710,7 @@ Namespace N3DColor
         End Operator
         Public Shared Operator *(ByVal B As Spectrum, ByVal A As Single) As Spectrum
             Dim r As Spectrum = B
+            r.c = CType(B.c.Clone(), Single())
             For i As Integer = 0 To cstCOLOR_SAMPLES - 1
                 r.c(i) *= A
             Next
