@@ -135,7 +135,7 @@ Namespace N3DConstraint.Instance
 
         Default Public Shadows ReadOnly Property Item(ByVal iIndex As Integer) As BaseConstraint
             Get
-                If iIndex >= 0 And iIndex <= m_colElement.Count Then
+                If iIndex >= 1 And iIndex <= m_colElement.Count Then
                     Return CType(m_colElement(iIndex), BaseConstraint)
                 Else
                     Return Nothing
