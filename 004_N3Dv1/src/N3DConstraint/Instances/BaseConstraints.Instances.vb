@@ -99,7 +99,7 @@ Namespace N3DConstraint.Instances
 
         Default Public Shadows ReadOnly Property Item(ByVal iIndex As Integer) As N3DConstraint.Instance.BaseConstraint
             Get
-                If iIndex >= 0 And iIndex <= m_colElement.Count Then
+                If iIndex >= 1 And iIndex <= m_colElement.Count Then
                     Return CType(m_colElement(iIndex), N3DConstraint.Instance.BaseConstraint)
                 Else
                     Return Nothing
@@ -110,7 +110,14 @@ Namespace N3DConstraint.Instances
         Public Overloads Function Add(ByRef objConstraint As BaseConstraint, Optional ByRef sKey As String = "") As BaseConstraint
             Try
                 ' sKey is ByRef, so the caller's variable receives this default.
-                If sKey = "" Then sKey = "InstancesConstraint"
+                If sKey = "" Then
+                    sKey = "InstancesConstraint"
+                    Dim n As Integer = 1
+                    Do While m_colElement.Contains(sKey)
+                        n += 1
+                        sKey = "InstancesConstraint" & n
+                    Loop
+                End If
                 objConstraint.Parent = m_Parent
                 Return CType(MyBase.Add(CType(objConstraint, N3DElement.BaseElement), sKey), BaseConstraint)
 
@@ -143,6 +150,8 @@ Namespace N3DConstraint.Instances
                         Cancel = False
                         Throw New Exception("The instance must be connected with previous instance!")
                     End If
+                Else
+                    Throw New Exception("The instance must be connected with previous instance!")
                 End If
                 ' Transforms are reset and the offset from the father is laid along local X with
                 ' its length kept. For example, (3,4,0) becomes (5,0,0). From then on only
@@ -212,12 +221,13 @@ Namespace N3DConstraint.Instances
         Private Sub Elaboration(ByVal EFFECTOR_POS As Integer, ByVal endPos As Point3D)
             Dim cosAngle As Single
             Dim crossResult, curEnd, curVector, targetPos As Point3D
-            Dim link As Integer = EFFECTOR_POS - 2
+            If EFFECTOR_POS < 2 Then Exit Sub
+            Dim link As Integer = EFFECTOR_POS - 1
             Dim rootPos, targetVector As Point3D
             Dim tries As Integer = 0
             Do
                 rootPos = CType(m_colElement(link), BaseInstance).Get_AbsolutePosition()
-                curEnd = CType(m_colElement(EFFECTOR_POS - 1), BaseInstance).Get_AbsolutePosition()
+                curEnd = CType(m_colElement(EFFECTOR_POS), BaseInstance).Get_AbsolutePosition()
                 targetPos = endPos
                 If Point3D.Distance(curEnd, targetPos) > 1 Then
                     curVector = curEnd - rootPos
@@ -255,7 +265,7 @@ Namespace N3DConstraint.Instances
                     ' When the joints before this one are used up, the next pass starts again at
                     ' the link nearest the end.
                     If link <= 0 Then
-                        link = EFFECTOR_POS - 2
+                        link = EFFECTOR_POS - 1
                     End If
                 End If
                 tries += 1
