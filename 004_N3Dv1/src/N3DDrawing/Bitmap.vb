@@ -91,6 +91,8 @@ Public Class Bitmap : Inherits ImageBase
                 ' Row stride is Width * 3 rounded up to a multiple of 4. For example, width 5
                 ' gives 15 + 3 = 18, masked down to 16.
                 .XBuffer = .m_PicSize.Width * 3 + 3 And &HFFFFFC
+                ' The stride may have changed, so the cached row offset must not be reused.
+                .m_OldTY = -1
 
                 '
                 ' We need to force the pixel format to a known value
