@@ -17,8 +17,8 @@ Public MustInherit Class ImageBase : Inherits N3DDispose
     Protected m_strFileName As String
 
     ''' <summary>
-    ''' Precomputed forms of Exposure and Gamma, read by subclasses. Initialize does not set them,
-    ''' so both stay 0 until their setters run.
+    ''' Precomputed forms of Exposure and Gamma, read by subclasses. Initialize sets them to match
+    ''' the default Exposure and Gamma.
     ''' </summary>
     Friend GammaPrecalc As Single
     Friend ExposurePrecalc As Single
@@ -66,6 +66,8 @@ Public MustInherit Class ImageBase : Inherits N3DDispose
             Me.m_bBifilter = True
             Me.m_Exposure = 0
             Me.m_Gamma = 1
+            Me.ExposurePrecalc = 2 ^ Me.m_Exposure
+            Me.GammaPrecalc = 1 / Me.m_Gamma
             Me.m_strFileName = ""
 
         Catch ex As Exception
