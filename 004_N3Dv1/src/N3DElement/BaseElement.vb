@@ -194,7 +194,8 @@ Public MustInherit Class BaseElement
     Private Sub SetLastLoadingLinks()
         Dim v_LoadingLink As LoadingLink
 
-        For Each v_LoadingLink In m_LoadingLinks
+        For Each v_LoadingLink In m_LoadingLinks.ToArray()
+            If Not m_LoadingLinks.Contains(v_LoadingLink) Then Continue For
             If IsNothing(v_LoadingLink) = False Then CheckLoadingLinkByID(v_LoadingLink)
             If IsNothing(v_LoadingLink) = False Then
                 CheckLoadingLinkByLink(v_LoadingLink)
@@ -807,6 +808,8 @@ Public Class BaseElements
 
             m_colElement.Remove(Key)
 
+            RemoveHandler objElement.onKeyChange, AddressOf DelegateElementKeyChange
+
             'Disalloco la memoria
             FireEvent_Remove(objElement)
 
@@ -828,6 +831,8 @@ Public Class BaseElements
 
             m_colElement.Remove(lIndex)
 
+            RemoveHandler objElement.onKeyChange, AddressOf DelegateElementKeyChange
+
             'Disalloco la memoria
             FireEvent_Remove(objElement)
 
@@ -840,6 +845,7 @@ Public Class BaseElements
 
     Public Overrides Sub Remove(ByRef objElement As BaseElement)
         MyBase.Remove(objElement)
+        RemoveHandler objElement.onKeyChange, AddressOf DelegateElementKeyChange
         Call RefreshArrays()
     End Sub
 
