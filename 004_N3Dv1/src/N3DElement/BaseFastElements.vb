@@ -31,6 +31,7 @@ Namespace N3DElement
 
                 If Me.m_colElement Is Nothing Then
                     Me.m_colElement = New Collection
+                    Me.RefreshArrays()
                     Exit Sub
                 End If
 
@@ -39,6 +40,7 @@ Namespace N3DElement
                 While Me.m_colElement.Count > 0
                     Me.Remove(1)
                 End While
+                Me.RefreshArrays()
 
             Catch ex As Exception
 
