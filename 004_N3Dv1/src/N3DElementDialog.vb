@@ -107,8 +107,9 @@ Partial Public Class N3DElementDialog
         If FolderBrowserDialog1.SelectedPath <> "" And FolderBrowserDialog1.SelectedPath <> txtDir.Text Then
             txtDir.Text = FolderBrowserDialog1.SelectedPath
             ' One value per base type name, read back in TimerLoad_Tick.
-            Dim TmpKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("ObneVio").CreateSubKey("N3DNET").CreateSubKey("N3DElementDialog")
-            TmpKey.SetValue(m_BaseType.Name & "_Path", txtDir.Text)
+            Using TmpKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\ObneVio\N3DNET\N3DElementDialog")
+                TmpKey.SetValue(m_BaseType.Name & "_Path", txtDir.Text)
+            End Using
             TimerLoad.Enabled = True
         Else
             m_Exit = False
@@ -191,6 +192,7 @@ Partial Public Class N3DElementDialog
 
         If lvwFiles.SelectedItems.Count = 0 And lvwLibraries.SelectedItems.Count = 0 Then
             MsgBox("Select a " & m_LabelDialog)
+            m_Exit = False
             Exit Sub
         End If
         Cursor = Cursors.WaitCursor
@@ -300,10 +302,11 @@ Partial Public Class N3DElementDialog
         m_Exit = False
         ReturnElement = Nothing
 
-        Dim TmpKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("ObneVio").CreateSubKey("N3DNET").CreateSubKey("N3DElementDialog")
-        ' CreateSubKey also creates the key when missing; without a stored value the
-        ' application folder is used.
-        txtDir.Text = CStr(TmpKey.GetValue(m_BaseType.Name & "_Path", Application.StartupPath))
+        Using TmpKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\ObneVio\N3DNET\N3DElementDialog")
+            ' CreateSubKey also creates the key when missing; without a stored value the
+            ' application folder is used.
+            txtDir.Text = CStr(TmpKey.GetValue(m_BaseType.Name & "_Path", Application.StartupPath))
+        End Using
         BuildLibraries()
         Application.DoEvents()
         If m_Exit Then Exit Sub
