@@ -36,9 +36,9 @@ Friend Class EngineConverter : Inherits ComponentModel.ExpandableObjectConverter
     Public Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, _
                                            ByVal destinationType As System.Type) As Boolean
 
-        ' Reports every destination type as convertible; ConvertTo then defers to the base
+        ' Reports the destination types the base converter supports; ConvertTo then defers to the base
         ' converter.
-        Return True
+        Return MyBase.CanConvertTo(context, destinationType)
 
     End Function
 
