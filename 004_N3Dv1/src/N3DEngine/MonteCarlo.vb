@@ -128,7 +128,7 @@ Public Class MonteCarlo : Inherits Standard
       With r_RenderSession.Scene.RTParameters
 
          '* Indirect parameters
-         If m_ReflectionSamples.Length >= r_RenderSession.Depth + 1 _
+         If m_ReflectionSamples.Length > r_RenderSession.Depth + 1 _
          Then ntmpDepth = m_ReflectionSamples(r_RenderSession.Depth + 1)
       End With
 
@@ -172,6 +172,7 @@ Public Class MonteCarlo : Inherits Standard
 
       ' The sum is divided by every drawn sample, so a sample with zero PDF counts in the average
       ' but adds no color.
+      If ntmpDepth = 0 Then Return ctmpInd
       Return (ctmpInd) * (1 / ntmpDepth)
    End Function
 
@@ -209,6 +210,10 @@ Public Class MonteCarlo : Inherits Standard
       vTmpSampleLocal.X = 0
       vTmpSampleLocal.Y = 0
       vTmpSampleLocal.Z = 1
+      If vtmpNormal.X = 0 And vtmpNormal.Y = 0 Then
+         vTmpSampleLocal.X = 1
+         vTmpSampleLocal.Z = 0
+      End If
       vTmpH = (vTmpSampleLocal * vtmpNormal)
       vTmpH.Normalize()
       vTmpBinormal = vtmpNormal * vTmpH
