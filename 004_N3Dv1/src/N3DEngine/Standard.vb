@@ -232,7 +232,7 @@ Public Class Standard : Inherits BaseEngine
 
         ' Transparency mapping
 
-        If v_Material.OpacityMap.Intensity < 1 And r_RenderSession.Depth < Me.m_RefractionMaxDepth Then ' If is transparent
+        If v_Material.OpacityMap.Intensity < 1 And r_RenderSession.Depth < Me.m_RefractionMaxDepth AndAlso Not objMatSurf Is Nothing Then ' If is transparent
 
             ' Check for refraction
 
@@ -283,7 +283,8 @@ Public Class Standard : Inherits BaseEngine
         '------
         ' Specular Color
 
-        Dim SpecularMap As ColorF = objMatSurf.SpecularColorMap.Get_Value(r_RenderSession)
+        Dim SpecularMap As ColorF = ColorF.Zero
+        If Not objMatSurf Is Nothing Then SpecularMap = objMatSurf.SpecularColorMap.Get_Value(r_RenderSession)
 
         SpecularColor *= SpecularMap
 
