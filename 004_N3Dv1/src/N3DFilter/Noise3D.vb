@@ -403,9 +403,9 @@ Namespace N3DFilter
             Next
 
             'Permutation of predefined sequences
-            For i = Resol To 1 Step -2
+            For i = Resol - 1 To 1 Step -1
                 B0 = CInt(Me.N3DPermutation(i))
-                j = CInt(Rnd() * Resol)
+                j = CInt(Int(Rnd() * (i + 1)))
                 Me.N3DPermutation(i) = Me.N3DPermutation(j)
                 Me.N3DPermutation(j) = B0
             Next
