@@ -84,6 +84,7 @@ Public Class BaseInstances
             Dim objParent As BaseInstance
             Dim objInstance As BaseInstance
             Dim vStack As InstanceStack
+SearchNext:
             ' An empty stack means a fresh start, either after Reset or on the first call.
             If m_InstanceStack.Count = 0 Then
                 ' Enumerator di 1° livello
@@ -98,9 +99,9 @@ Public Class BaseInstances
                     If SearchBaseType(m_CurrentInstance.GetType, m_SearchType) Then
                         Return True
                     Else
-                        ' A non-matching instance is skipped by calling MoveNext again. Each
-                        ' skipped instance adds one nested call.
-                        Return MoveNext()
+                        ' A non-matching instance is skipped by searching again from the top,
+                        ' without nesting a call.
+                        GoTo SearchNext
                     End If
                 Else
                     ' Nullo
@@ -146,7 +147,7 @@ Public Class BaseInstances
                         If SearchBaseType(m_CurrentInstance.GetType, m_SearchType) Then
                             Return True
                         Else
-                            Return MoveNext()
+                            GoTo SearchNext
                         End If
                     Else
                         ' Se la pila è terminata allora ritorna falso.
@@ -184,7 +185,7 @@ Public Class BaseInstances
                     Else
                         ' Procedi in automatico con la verifica se l'istanza figlio possiede
                         ' a sua volta un figlio che soddisfi la ricerca.
-                        Return MoveNext()
+                        GoTo SearchNext
                     End If
                 Next
             End If
@@ -193,7 +194,7 @@ Public Class BaseInstances
             ' elimina la precedente variabile di pila e prosegui col successivo
             ' elemento in pila.
             m_InstanceStack.Pop()
-            Return MoveNext()
+            GoTo SearchNext
         End Function
 
         Public Sub Reset() Implements System.Collections.IEnumerator.Reset
@@ -543,7 +544,8 @@ Public Class BaseInstances
     End Sub
 
     Public Function ToArray(ByVal bOnlyVisible As Boolean) As Array
-        ' The array is sized from the flat count and then trimmed to the number of entries filled.
+        ' The array is sized from the flat count, grown when nested entries go past it, and then
+        ' trimmed to the number of entries filled.
         ' For example, 3 items with 1 visible gives length 1, and none visible gives ReDim to -1,
         ' which is an empty array.
         Dim ArrResult(m_colElement.Count - 1) As BaseInstance
@@ -552,6 +554,7 @@ Public Class BaseInstances
         For Each objInstance In Me
             If Not bOnlyVisible Or objInstance.Visible Then
                 I += 1
+                If I > ArrResult.GetUpperBound(0) Then ReDim Preserve ArrResult(I)
                 ArrResult(I) = objInstance
             End If
         Next
@@ -568,11 +571,15 @@ Public Class BaseInstances
                 I = 1
                 For Each objInstance In Me
                     If I = Index Then
-                        ' Verifica se è una proprietà del padre
-                        If TypeOf (Parent) Is Scene Then
-                            Parent.Children.Remove(CType(m_colElement.Item(I), N3DElement.BaseElement))
+                        Dim sKey As String = objInstance.Key
+                        If m_colElement.Contains(sKey) AndAlso m_colElement.Item(sKey) Is objInstance Then
+                            ' Verifica se è una proprietà del padre
+                            If TypeOf (Parent) Is Scene Then
+                                Parent.Children.Remove(CType(objInstance, N3DElement.BaseElement))
+                            End If
+                            MyBase.Remove(sKey)
                         End If
-                        MyBase.Remove(I)
+                        Exit For
                     End If
                     I += 1
                 Next
@@ -723,6 +730,7 @@ Public Class BaseInstancesEditor
                     With New N3DElementDialog("Instance", GetType(BaseInstance), GetType(BaseInstance), vTmpScene.AllInstances, False)
                         .ShowDialog()
                         objInstance = CType(.ReturnElement, BaseInstance)
+                        .Dispose()
                     End With
                     ' Add se ha un valore diverso da Nothing.
                     If objInstance IsNot Nothing Then
