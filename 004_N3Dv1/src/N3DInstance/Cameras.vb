@@ -77,13 +77,14 @@ Namespace N3DInstance
 
         Public Function ToArray(ByVal bOnlyVisible As Boolean) As System.Array
 
-            ' Sized for every camera, then trimmed to the visible ones in collection order. With
-            ' none visible, iCount stays -1 and ReDim Preserve (0 To -1) yields an empty array.
+            ' Sized for every camera, then trimmed to the visible ones (all of them when bOnlyVisible
+            ' is False) in collection order. With none taken, iCount stays -1 and ReDim Preserve
+            ' (0 To -1) yields an empty array.
             Dim arObjects(Me.m_colElement.Count - 1) As Camera
             Dim iCount As Integer = -1
 
             For Each oCamera As Camera In Me.m_colElement
-                If oCamera.Visible = True Then
+                If Not bOnlyVisible OrElse oCamera.Visible = True Then
 
                     iCount += 1
                     arObjects(iCount) = oCamera
