@@ -163,6 +163,7 @@ Public Class Instances
                         ' Selection(True) can refuse. In that case m_SelectedItem keeps its old
                         ' value.
                         If (objSelect.Selection(True)) Then
+                            If Not (m_SelectedItem Is Nothing) AndAlso Not (m_SelectedItem Is objSelect) Then m_SelectedItem.Selection(False)
                             m_SelectedItem = objSelect
                         End If
                     Else
