@@ -208,6 +208,10 @@ Public Class Light
             ' Any existing light camera is always disposed. When True, a new one is built, so
             ' setting True again rebuilds the camera at the current ShadowDetail.
             Me.m_CastShadow = Value
+            If Not (Me.m_LCViewPort Is Nothing) Then
+                Me.m_LCViewPort.Dispose()
+                Me.m_LCViewPort = Nothing
+            End If
             If Not (Me.m_LightCamera Is Nothing) Then
                 Me.m_LightCamera.Dispose()
                 Me.m_LightCamera = Nothing
