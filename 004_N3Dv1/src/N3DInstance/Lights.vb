@@ -30,12 +30,12 @@ Namespace N3DInstance
 
         Public Function ToArray(ByVal bOnlyVisible As Boolean) As System.Array
 
-            ' Returns visible lights in collection order, or an empty array when none are visible.
+            ' Returns the lights (only the visible ones when bOnlyVisible is True) in collection order, or an empty array when none match.
             Dim arObjects(Me.m_colElement.Count - 1) As Light
             Dim iCount As Integer = -1
 
             For Each oLight As Light In Me.m_colElement
-                If oLight.Visible = True Then
+                If Not bOnlyVisible OrElse oLight.Visible = True Then
                     iCount += 1
                     arObjects(iCount) = oLight
                 End If
