@@ -376,10 +376,13 @@ Namespace N3DInstance.N3DObject
                 ' The bar must exist before the load starts, because the onLoading handler
                 ' attached in Initialize writes to it during the load.
                 InitProgress()
-                CType(Shape, N3DShape.ImportPLY).FileName = value
-                Dim sngScale As Single = 4000 / Shape.BoundNative.Diagonal
-                Scale = New Point3D(sngScale, sngScale, sngScale)
-                DisposeProgress()
+                Try
+                    CType(Shape, N3DShape.ImportPLY).FileName = value
+                    Dim sngScale As Single = 4000 / Shape.BoundNative.Diagonal
+                    Scale = New Point3D(sngScale, sngScale, sngScale)
+                Finally
+                    DisposeProgress()
+                End Try
             End Set
         End Property
 
