@@ -20,13 +20,13 @@ Namespace N3DInstance
 
         Public Function ToArray(ByVal bOnlyVisible As Boolean) As System.Array
 
-            ' Returns visible objects in collection order; with none visible, ReDim Preserve (0 To
-            ' -1) yields an empty array.
+            ' Returns all objects, or only visible ones when bOnlyVisible is set, in collection order;
+            ' with none selected, ReDim Preserve (0 To -1) yields an empty array.
             Dim arObjects(Me.m_colElement.Count - 1) As [Object]
             Dim iCount As Integer = -1
 
             For Each oObject As [Object] In Me.m_colElement
-                If oObject.Visible = True Then
+                If bOnlyVisible = False OrElse oObject.Visible = True Then
                     iCount += 1
                     arObjects(iCount) = oObject
                 End If
@@ -72,6 +72,8 @@ Namespace N3DInstance
 
                     Dim filter As New System.Reflection.TypeFilter(AddressOf CheckInterfaceFilter)
 
+                    If oObject.Shape Is Nothing Then Continue For
+
                     ' Type.ToString gives the namespace-qualified name, so this string must match
                     ' the interface's full name exactly. Renaming or moving IMeshAttributes needs
                     ' this string changed too.
@@ -115,6 +117,8 @@ Namespace N3DInstance
 
 
                     Dim filter As New System.Reflection.TypeFilter(AddressOf CheckInterfaceFilter)
+
+                    If oObject.Shape Is Nothing Then Continue For
 
                     Dim myInterfaces As System.Type() = oObject.Shape.GetType.FindInterfaces(filter, "N3Dv1.N3DShape.IMeshAttributes")
                     If myInterfaces.Length > 0 Then
