@@ -369,7 +369,13 @@ Namespace N3DMaterial
                 If Not (ElementParent Is Nothing) AndAlso Not (ElementParent.Parent Is Nothing) Then
                     objScene = ElementParent.Parent
                 End If
-                Dim ElementDlg As New N3DElementDialog("Material", GetType(Surface), GetType(Surface), objScene.Materials, False)
+                Dim colMaterials As Materials
+                If objScene Is Nothing Then
+                    colMaterials = New Materials
+                Else
+                    colMaterials = objScene.Materials
+                End If
+                Dim ElementDlg As New N3DElementDialog("Material", GetType(Surface), GetType(Surface), colMaterials, False)
                 ElementDlg.ShowDialog()
 
                 Dim objmat As N3DMaterial.BaseMaterial = CType(ElementDlg.ReturnElement, N3DMaterial.BaseMaterial)
@@ -475,8 +481,8 @@ Namespace N3DMaterial
         ''' <remarks></remarks>
         Default Public ReadOnly Property Item(ByVal iIndex As Integer) As BaseMaterial
             Get
-                ' A negative index gives Nothing instead of throwing.
-                If iIndex >= 0 And iIndex <= Me.m_colElement.Count Then
+                ' An index below 1 gives Nothing instead of throwing.
+                If iIndex >= 1 And iIndex <= Me.m_colElement.Count Then
                     Return CType(Me.m_colElement(iIndex), N3DMaterial.BaseMaterial)
                 Else
                     Return Nothing
@@ -625,7 +631,7 @@ Namespace N3DMaterial
                         Dim objData As New System.IO.MemoryStream
                         objSurface.Save(objData)
                         objData.Flush()
-                        ReturnValue.Value = System.Text.Encoding.UTF8.GetString(objData.GetBuffer)
+                        ReturnValue.Value = System.Text.Encoding.UTF8.GetString(objData.ToArray)
                         objData.Close()
                         ReturnValue.UndoInstances.Add(New N3DUndo.UndoInstance(CType(objSurface, N3DUndo.Undo)), v_Key)
                     End If
