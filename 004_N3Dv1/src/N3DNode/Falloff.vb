@@ -89,7 +89,7 @@ Namespace N3DNode
         '/// <summary>
         '/// Clear node
         '/// </summary>
-        Public Sub Clear()
+        Public Overrides Sub Clear()
             Try
                 MyBase.Clear()
                 Initialize()
