@@ -54,8 +54,8 @@ Namespace N3DNode
                     Me.m_Clients.Clear()
                 End If
                 Me.m_Clients = New BaseCollection
-                Me.m_colOutConnection = New BaseConnections(Me)
-                Me.m_colInConnection = New BaseConnections(Me)
+                If (Me.m_colOutConnection Is Nothing) Then Me.m_colOutConnection = New BaseConnections(Me)
+                If (Me.m_colInConnection Is Nothing) Then Me.m_colInConnection = New BaseConnections(Me)
             Catch ex As Exception
                 Throw New N3DException.Exception(ex)
             End Try
