@@ -393,9 +393,9 @@ createN3DSphereLab:
             For i = 0 To j - 1
                 N3DPermutation(i) = i
             Next i
-            For i = j To 1 Step -2
+            For i = j - 1 To 1 Step -1
                 h = N3DPermutation(i)
-                k = Rnd() * j
+                k = CInt(Int(Rnd() * j))
                 N3DPermutation(i) = N3DPermutation(k)
                 N3DPermutation(k) = h
             Next i
