@@ -51,11 +51,14 @@ Namespace N3DNode
             End Try
         End Sub
         ''' <summary>
-        ''' This node disposes none of its connections itself. Only the base dispose does any work.
+        ''' This node disposes its own connections, then calls the base dispose.
         ''' </summary>
         Protected Overrides Sub Dispose(ByVal disposing As Boolean)
             If Me.m_Disposed = False Then
                 If disposing Then
+                    Me.Out_R.Dispose()
+                    Me.In_N.Dispose()
+                    Me.In_V.Dispose()
                 End If
             End If
 
