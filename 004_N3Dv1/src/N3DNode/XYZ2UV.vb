@@ -142,7 +142,7 @@ Namespace N3DNode
                 Case MappingEnum.Probe
                     Dim invLen, lenSquared As Single
                     lenSquared = vVector.X * vVector.X + vVector.Y * vVector.Y
-                    ' A direction with no X or Y part leaves the texel at (0, 0).
+                    ' A direction with no X or Y part maps to the probe centre (0.5, 0.5).
                     If lenSquared > 0 Then
                         ' 0.318309886183791 is 1/π. ArcCos needs Z in -1..1, so a unit direction
                         ' is expected. With ArcCos in radians, (1, 0, 0) gives invLen 0.5 and X =
@@ -150,6 +150,9 @@ Namespace N3DNode
                         invLen = CSng(0.318309886183791R * CDbl(ArcCos(vVector.Z)) / Math.Sqrt(lenSquared))
                         X = CSng(0.5 + vVector.X * invLen * 0.5F)
                         Y = CSng(0.5 + vVector.Y * invLen * 0.5F)
+                    Else
+                        X = 0.5F
+                        Y = 0.5F
                     End If
             End Select
             Get_EnvironmentTexel = New PointF2D(X, Y)
