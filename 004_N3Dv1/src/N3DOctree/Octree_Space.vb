@@ -387,6 +387,11 @@ Namespace N3DOctree
             octants(0) = octants(0) And dataBound.ZMin <= zmid : octants(2) = octants(2) And dataBound.ZMin <= zmid : octants(4) = octants(4) And dataBound.ZMin <= zmid : octants(6) = octants(6) And dataBound.ZMin <= zmid
             octants(1) = octants(1) And dataBound.ZMax > zmid : octants(3) = octants(3) And dataBound.ZMax > zmid : octants(5) = octants(5) And dataBound.ZMax > zmid : octants(7) = octants(7) And dataBound.ZMax > zmid
 
+            ' A collapsed cell has a zero-length array; give it its eight slots back.
+            If node.children.Length = 0 Then
+                ReDim node.children(7)
+            End If
+
             For i As Integer = 0 To 7
                 If octants(i) Then
                     ' if this child node doesn't exist, create a new one
@@ -706,11 +711,13 @@ Namespace N3DOctree
 
                 ' Add found objects in Node result collection
                 For Each element As N3DInstance.BaseInstance In Node.objects
-                    ' Duplicates are recognized by GetHashCode, so instances returning the same
-                    ' hash are reported once.
+                    ' Duplicates are looked up by GetHashCode; instances sharing a hash are
+                    ' told apart by a scan of the result list.
                     If Not colKey.ContainsKey(element.GetHashCode) Then
                         colFounds.Add(element)
                         colKey.Add(element.GetHashCode, element)
+                    ElseIf Not Object.ReferenceEquals(colKey(element.GetHashCode), element) AndAlso Not colFounds.Contains(element) Then
+                        colFounds.Add(element)
                     End If
                 Next
             End If
