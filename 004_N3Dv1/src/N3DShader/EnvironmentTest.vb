@@ -82,6 +82,7 @@ Public Class EnvironmentTest
             If disposing Then
                 Me.Out_Color.Dispose()
                 Me.NodeP3DToWorldSpace.Dispose()
+                Me.NodeRayDirection.Dispose()
                 Me.NodeXYZ2UV.Dispose()
                 Me.NodeTestEnvironment.Dispose()
                 Me.m_AppoColor.Dispose()
