@@ -145,14 +145,14 @@ Partial Public Class Noise3DCompiled
         Next
 
         'do un permutamento random
-        i1 = Px
+        i1 = Px - 1
         Do While i1 > 0
             Py = N3DPermutation(i1)
-            ' Assigning to Integer rounds, so Pz falls in 0..Px.
-            Pz = Rnd() * Px
+            ' Int truncates, so Pz falls in 0..Px-1.
+            Pz = Int(Rnd() * Px)
             N3DPermutation(i1) = N3DPermutation(Pz)
             N3DPermutation(Pz) = Py
-            i1 = i1 - 2
+            i1 = i1 - 1
         Loop
 
         'wrap around
@@ -187,8 +187,8 @@ Partial Public Class Noise3DCompiled
         'X
         fTx = PX / lPattern + 10000.0!
         If fTx < 0 Then fTx = -fTx
-        px0 = Fix(fTx) Mod (iPeriod - 1)
-        px1 = (px0 + 1) Mod (iPeriod - 1)
+        px0 = Fix(fTx) Mod iPeriod
+        px1 = (px0 + 1) Mod iPeriod
         qu = fTx - Fix(fTx)
         qnu = qu - 1.0!
 
@@ -196,15 +196,15 @@ Partial Public Class Noise3DCompiled
         fTy = PY / lPattern + 10000.0!
 
         If fTy < 0 Then fTy = -fTy
-        py0 = Fix(fTy) Mod (iPeriod - 1)
-        py1 = (py0 + 1) Mod (iPeriod - 1)
+        py0 = Fix(fTy) Mod iPeriod
+        py1 = (py0 + 1) Mod iPeriod
         rv = fTy - Fix(fTy)
         qnv = rv - 1.0!
 
         fTz = PZ / lPattern + 10000.0!
         If fTz < 0 Then fTz = -fTz
-        pz0 = Fix(fTz) Mod (iPeriod - 1)
-        pz1 = (pz0 + 1) Mod (iPeriod - 1)
+        pz0 = Fix(fTz) Mod iPeriod
+        pz1 = (pz0 + 1) Mod iPeriod
         rw = fTz - Fix(fTz)
         qnw = rw - 1.0!
 
