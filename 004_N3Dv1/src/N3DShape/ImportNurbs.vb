@@ -71,11 +71,11 @@ Public Class ImportNurbs
                 j = j + 1 'solo per il debug
                 StrAct = LTrim(RTrim(StrAct))
                 If StrAct <> "" Then
-                    i = i + 1
                     arrXYZ = Split(StrAct, " ")
                     ' Each non-empty line must split into exactly three parts on single spaces;
                     ' any other split does not store the point.
                     If arrXYZ.Length = 3 Then
+                        i = i + 1
                         ' Val reads '.' as the decimal point whatever the culture, and coordinates
                         ' are scaled by 500, so "0.25" becomes 125.
                         p(i).X = Val(arrXYZ(0)) * 500
@@ -97,7 +97,7 @@ Public Class ImportNurbs
                             i = 0
                         End If
                     Else
-                        Debugger.Break()
+                        If Debugger.IsAttached Then Debugger.Break()
                     End If
                 End If
             Next
