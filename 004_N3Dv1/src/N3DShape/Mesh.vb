@@ -574,6 +574,7 @@ Public Class Mesh
         m_CameraRender = objCamera
         m_TransformMatrix = objInstance.TransformMatrix
         m_NormalTransformMatrix = objInstance.NormalTransformMatrix
+        If Not m_WireFramePen Is Nothing Then m_WireFramePen.Dispose()
         m_WireFramePen = New Pen(objInstance.Color.ToColor(True))
 
         m_Camera_HideBehindShapes = m_CameraRender.HideBehindShapes
@@ -767,6 +768,7 @@ Public Class Mesh
         ' anche il boundingbox si sposta quindi bisogna rtceslarlo
         ' di conseguenza
         m_BoundNative.Translate(ShiftValue)
+        m_bRefreshPrecalc = True
         Me.Fire_UpdateEvent()
     End Sub
 
@@ -807,6 +809,7 @@ Public Class Mesh
         m_CameraRender = objCamera
         m_TransformMatrix = objInstance.TransformMatrix
         m_NormalTransformMatrix = objInstance.NormalTransformMatrix
+        If Not m_WireFramePen Is Nothing Then m_WireFramePen.Dispose()
         m_WireFramePen = New Pen(objInstance.Color.ToColor(True))
 
         m_Camera_HideBehindShapes = m_CameraRender.HideBehindShapes
@@ -909,8 +912,8 @@ Public Class Mesh
         ' restituisce un'array dei vettori trasformati
         m_CameraRender.Get_CameraPerspective(m_arP4VectorsTransformation, arP2D)
         For lI = 0 To 3
-            m_arP4VectorsPerspective(lI).X = CInt(arP2D(lI).X)
-            m_arP4VectorsPerspective(lI).Y = CInt(arP2D(lI).Y)
+            m_arP4VectorsPerspective(lI).X = CInt(arP2D(lI).X + m_sOffSet2D.X)
+            m_arP4VectorsPerspective(lI).Y = CInt(arP2D(lI).Y + m_sOffSet2D.Y)
 
             'boundbox2D
             m_Bound2D.AddPoint(m_arP4VectorsPerspective(lI).X, _
@@ -1312,7 +1315,7 @@ Public Class Mesh
         m_bFinishComputed = True
 
         'Nessun Coordinata
-        If (m_VerticesCount <= 0 Or m_PoligonCount <= 0) Then
+        If (m_VerticesCount <= 0 Or m_PoligonCount < 0) Then
             ' se non ci sono punti validi si settkppa la boundbox
             m_BoundNative = BoundingBox.Default
         End If
@@ -1417,6 +1420,7 @@ Public Class Mesh
         Dim pPolyVertices(2) As Point3D
         Dim nP() As Point3D
 
+        m_PolyListID.Clear()
         ' reserves polygon ---------------------------
         If m_PoligonCount + 1 > m_PolyListID.Capacity Then
             m_PolyListID.Capacity = m_PoligonCount + 1
@@ -1769,6 +1773,7 @@ Public Class Mesh
             ' the following code check for invisible
             ' polygons
             bVertOrder = True
+            bColorFill = False
             ' A face is kept only when all three vertices have Z < 0.
             If m_Camera_HideBehindShapes Then
                 If m_arP3VectorsTransformation(0).Z < 0 Then
@@ -3185,6 +3190,12 @@ Public Class Mesh
             For HLightIndex As Integer = CInt(ArrayScanLine(HIScreen, 0, 0)) To _
                                             CInt(ArrayScanLine(HIScreen, 0, 1))
 
+                f_PX = ArrayScanLine(HIScreen, 2, 0)
+                f_PY = ArrayScanLine(HIScreen, 3, 0)
+                f_PZ = ArrayScanLine(HIScreen, 4, 0)
+                f_NX = ArrayScanLine(HIScreen, 5, 0)
+                f_NY = ArrayScanLine(HIScreen, 6, 0)
+                f_NZ = ArrayScanLine(HIScreen, 7, 0)
                 'Astraction pixel on finestra
                 tmpIndex = HIScreen * m_ScreenSize.X + HLightIndex
 
@@ -3289,6 +3300,7 @@ Public Class Mesh
         Dim lAYIndex, lCYIndex As Integer
         Dim fMediumAbsOneUnit As Single
         Dim hf As Single
+        Dim arCur(iNumElements - 1) As Single
 
         ' ottiene le coordinate normalizzate
         ' delle vertici
@@ -3317,7 +3329,7 @@ Public Class Mesh
             'uniform color
 
             For lY = 0 To iNumElements - 1
-                SLVariables(lY, IndexB) = SLVariables(lY, IndexA) + SLVariables(lY, 3)
+                arCur(lY) = SLVariables(lY, IndexA) + SLVariables(lY, 3)
             Next
         End If
 
@@ -3326,11 +3338,11 @@ Public Class Mesh
             hf = Abs(SLVariables(1, IndexA) - lMinX)
 
             For lY = 0 To iNumElements - 1
-                SLVariables(lY, IndexB) = SLVariables(lY, IndexA) + SLVariables(lY, 3) * hf
+                arCur(lY) = SLVariables(lY, IndexA) + SLVariables(lY, 3) * hf
             Next
         Else
             For lY = 0 To iNumElements - 1
-                SLVariables(lY, IndexB) = SLVariables(lY, IndexA)
+                arCur(lY) = SLVariables(lY, IndexA)
             Next
 
             lMinX = SLVariables(1, IndexA)
@@ -3343,23 +3355,23 @@ Public Class Mesh
         End If
 
         For lY = lMinX To lCYIndex
-            If SLVariables(0, IndexB) < ScanPhong(lY).X1 Then
+            If arCur(0) < ScanLine(lY, 0, 0) Then
                 'viene impostalo il minimo colore della scansione triangoare
 
                 For lY1 = 0 To iNumElements - 1
-                    ScanLine(lY, lY1, 0) = SLVariables(lY1, IndexB)
+                    ScanLine(lY, lY1, 0) = arCur(lY1)
                 Next
             End If
 
-            If SLVariables(0, IndexB) > ScanPhong(lY).X2 Then
+            If arCur(0) > ScanLine(lY, 0, 1) Then
                 'viene impostalo il maximo colore della scansione triangoare
 
                 For lY1 = 0 To iNumElements - 1
-                    ScanLine(lY, lY1, 1) = SLVariables(lY1, IndexB)
+                    ScanLine(lY, lY1, 1) = arCur(lY1)
                 Next
             End If
             For lY1 = 0 To iNumElements - 1
-                SLVariables(lY1, IndexB) += SLVariables(lY1, 3)
+                arCur(lY1) += SLVariables(lY1, 3)
             Next
         Next lY
     End Sub
@@ -3392,6 +3404,7 @@ Public Class Mesh
             m_objMaterial = objInstance.Material
             m_TransformMatrix = objInstance.TransformMatrix
             m_NormalTransformMatrix = objInstance.NormalTransformMatrix
+            m_P3Transformed = -1
 
             'dim. ottiche della camera
             'le dimensioni della camera
