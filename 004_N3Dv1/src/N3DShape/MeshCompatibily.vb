@@ -33,7 +33,9 @@ Public Class MeshCompatibily
 
 				' Cerca la prima sezione dei primitivi
 				Do	' Recover file header	--> Cerco la struttura del file
-					GetRowFile(strHeader)
+					If GetRowFile(strHeader) Then
+						Exit Do
+					End If
 				Loop Until Not Tag_CheckOpen("CAMERA", strHeader) Or Not Tag_CheckOpen("LIGHT", strHeader) Or Not Tag_CheckOpen("MATERIAL", strHeader) Or Not Tag_CheckOpen("OBJECT", strHeader) Or Not Tag_CheckOpen("CAMERAS", strHeader) Or Not Tag_CheckOpen("LIGHTS", strHeader) Or Not Tag_CheckOpen("MATERIALS", strHeader) Or Not Tag_CheckOpen("OBJECTS", strHeader)
 
 				' STEP 1, identifico il file per la sua struttura
