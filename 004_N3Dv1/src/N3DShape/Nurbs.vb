@@ -51,6 +51,7 @@ Public Class Nurbs
             ' vertex count at 128 x 128 per patch.
             m_sDetail = Clamp(m_sDetail, 4, 128)
             m_iPatchCount = 0                                   'resetto il contatore dei Patch al valore 0
+            m_bFinishComputed = False
             m_BoundNative = Nothing                             'resetto il Boundin Box
             GetTable(m_sDetail)                                 'richiamo la sub che calcola la tabella dei pesi delle funzioni di Bernstein
             ' One patch slot stays allocated while the count is 0. AddShape writes index 0 before
@@ -214,6 +215,7 @@ Public Class Nurbs
             Next iI
         Next iP
         m_BoundNative.Translate(ShiftValue)
+        m_bFinishComputed = False
         Fire_UpdateEvent()
     End Sub
 
