@@ -38,6 +38,7 @@ Public Class NurbsLoadPts
 		' Apre il file
 		objStreamReader = New StreamReader(strFileName)
 		strIn = objStreamReader.ReadToEnd
+		objStreamReader.Close()
 
 		' Modifica il file per eliminare i carriage returns
 		strIn = Replace(strIn, Chr(10), Chr(9), 1, -1, CompareMethod.Binary)
@@ -76,7 +77,7 @@ Public Class NurbsLoadPts
 						lBound2 = 0
 					End If
 				Else
-					Stop    ' #Errore file malformato
+					Throw New InvalidDataException("File malformato")    ' #Errore file malformato
 				End If
 			End If
 		Next strRow
