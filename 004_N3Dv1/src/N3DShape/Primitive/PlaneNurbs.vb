@@ -73,8 +73,14 @@ Public Class PlaneNurbs
         a1 = cstStartDimension * 2
 
         ' A negative argument to Rnd restarts the sequence from that value, so a given negative
-        ' seed always yields the same heights; zero or a positive value does not reseed.
-        Rnd(m_Seed)
+        ' seed always yields the same heights; zero or a positive value is applied through
+        ' Randomize after restarting the sequence, so it yields the same heights as well.
+        If m_Seed < 0 Then
+            Rnd(m_Seed)
+        Else
+            Rnd(-1)
+            Randomize(m_Seed)
+        End If
 
         NumVertexInCurva = CType(Math.Sqrt(16), Int32)
         ' Spacing is 4000 / 3, about 1333.3. The conversion to Int64 rounds, so X and Z fall on
