@@ -58,7 +58,7 @@ Public Class Torus
         m_Name = "Torus"
         m_InnerRadius = v_InnerRadius
         m_SectionRadius = v_RadiusSection
-        m_DetailsV = v_DetailsV
+        m_DetailsV = Clamp(v_DetailsV, 3, 65536)
         DetailsH = v_DetailsH
     End Sub
 
