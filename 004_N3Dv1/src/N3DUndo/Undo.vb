@@ -346,6 +346,13 @@ Namespace N3DUndo
                 Else
                     'Decrease counter of next pushactionend
                     If Me.m_CountSubElement >= 0 Then Me.m_CountSubElement -= 1
+                    ' Skip sub-steps already closed so the counter points to the innermost open one.
+                    If Me.m_CountSubElement > 0 Then
+                        Dim objCurUS As UndoStep = CType(m_colUndoStep.Item(Me.m_Index), UndoStep)
+                        Do While Me.m_CountSubElement > 0 AndAlso objCurUS.SubSteps(Me.m_CountSubElement - 1).NextValue.UndoObject IsNot Nothing
+                            Me.m_CountSubElement -= 1
+                        Loop
+                    End If
                 End If
 
             End Try
