@@ -48,7 +48,7 @@ Namespace N3DUndo
         ''' </summary>
         Friend Sub New(ByVal v_UndoValue As UndoValue, ByVal v_UndoObject As Undo, ByVal v_ActionEnum As System.Enum)
             Me.ActionEnum = v_ActionEnum
-            Me.ActionName = v_UndoValue.ActionName
+            Me.ActionName = If(v_ActionEnum IsNot Nothing, v_ActionEnum.ToString(), v_UndoValue.ActionName)
             Me.Description = v_UndoValue.Description
             Me.Value = v_UndoValue.Value
             m_UndoInstances = v_UndoValue.UndoInstances
