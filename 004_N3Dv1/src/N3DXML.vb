@@ -517,7 +517,7 @@ Partial Public MustInherit Class N3DXML
 
         Dim v_Stream As IO.FileStream = Nothing
         Try
-            v_Stream = New FileStream(v_FilePath, FileMode.Open)
+            v_Stream = New FileStream(v_FilePath, FileMode.Open, FileAccess.Read)
             Return ValidateXml(Load(v_Stream), rootType)
         Catch ex As Exception
             Throw ex
@@ -691,7 +691,7 @@ Partial Public MustInherit Class N3DXML
         Dim v_Stream As IO.FileStream = Nothing
 
         Try
-            v_Stream = New FileStream(v_FileName, FileMode.Open)
+            v_Stream = New FileStream(v_FileName, FileMode.Open, FileAccess.Read)
             Return Load(v_Stream, v_CreateClass)
 
         Catch ex As Exception
