@@ -619,10 +619,10 @@ Class Point3DConverter
         Return MyBase.ConvertTo(context, culture, value, destinationType)
     End Function
     Public Overloads Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
-        If destinationType Is GetType(Point3D) Then
+        If destinationType Is GetType(String) Then
             Return True
         End If
-        Return MyBase.CanConvertFrom(context, destinationType)
+        Return MyBase.CanConvertTo(context, destinationType)
     End Function
 End Class
 
