@@ -180,7 +180,7 @@ Public NotInheritable Class Primitive
             Next 'lAng2
         Next 'sSection
         'CALCULATE COUNT OF PRIMITIVES (else direction)
-        lAng = lTmp
+        lAng = sSection - N        'continue one step after the last ring of the first loop
         N = 9000 - lTmp 'maximum section of polar angle
         For sSection = lAng To N Step lTmp
             m_NumFascia += 1
