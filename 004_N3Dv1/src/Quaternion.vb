@@ -49,7 +49,7 @@ Public Structure Quaternion
     Public Sub ConvertTo_Axis(ByRef RadiansAngle As Single, ByRef AX As Single, ByRef AY As Single, ByRef AZ As Single)
         Dim sinusex2 As Single
 
-        sinusex2 = X * X + Y * Y + Z * Z
+        sinusex2 = CSng(Math.Sqrt(X * X + Y * Y + Z * Z))
         AX = X / sinusex2 : AY = Y / sinusex2 : AZ = Z / sinusex2
         RadiansAngle = 2 * CSng(Math.Acos(W))
     End Sub
