@@ -216,7 +216,7 @@ Partial Public NotInheritable Class Scene
 
             End If
         End If
-        MyBase.Dispose(m_Disposed)
+        MyBase.Dispose(disposing)
         ' Marking the scene as disposed makes a second call skip the teardown of the
         ' collections.
         m_Disposed = True
