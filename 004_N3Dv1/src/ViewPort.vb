@@ -290,6 +290,7 @@ Partial Public NotInheritable Class ViewPort
                 If Not ZBuffer Is Nothing Then ZBuffer = Nothing
                 If Not ZBufferTransparent Is Nothing Then ZBufferTransparent = Nothing
                 If Not m_ImageAppo Is Nothing Then m_ImageAppo.Dispose()
+                If Not m_Image Is Nothing Then m_Image.Dispose()
                 If Not ABuffer Is Nothing Then ABuffer = Nothing
                 If Not ABuffer_Line Is Nothing Then ABuffer_Line = Nothing
                 If Not Gouraud2DTrianglesBuffer Is Nothing Then Gouraud2DTrianglesBuffer = Nothing
@@ -299,6 +300,7 @@ Partial Public NotInheritable Class ViewPort
             ZBuffer = Nothing
             ZBufferTransparent = Nothing
             m_ImageAppo = Nothing
+            m_Image = Nothing
             ABuffer = Nothing
             ABuffer_Line = Nothing
             Gouraud2DTrianglesBuffer = Nothing
@@ -1070,7 +1072,9 @@ Partial Public NotInheritable Class ViewPort
                                     .Transform(m_Camera)
                                     .Shape.WireFrame(objInstance, m_Camera, Me, gp)
                                     gp.CloseFigure()
-                                    gg.DrawPath(New System.Drawing.Pen(.Color.ToColor(True)), gp)
+                                    Using objPen As New System.Drawing.Pen(.Color.ToColor(True))
+                                        gg.DrawPath(objPen, gp)
+                                    End Using
                                     gp.Dispose()
                                     gp = Nothing
 
