@@ -244,7 +244,7 @@ Module modFile
     ''' Writes the tag at the current depth, then indents its contents one tab deeper.
     ''' </summary>
     Public Sub Tag_Open(ByVal strChunk As String)
-        Print(1, New String(vbTab, g_Indent) & "<" & strChunk & ">")
+        PrintLine(1, New String(vbTab, g_Indent) & "<" & strChunk & ">")
         g_Indent += 1
     End Sub
 
@@ -252,7 +252,7 @@ Module modFile
         ' Lowered before printing so the closing tag lines up with its opening tag. More closes
         ' than opens make g_Indent negative, and New String then throws.
         g_Indent -= 1
-        Print(1, New String(vbTab, g_Indent) & "</" & strChunk & ">")
+        PrintLine(1, New String(vbTab, g_Indent) & "</" & strChunk & ">")
     End Sub
 
 #End Region
@@ -583,7 +583,7 @@ Module modFile
             If intIndex = 0 Then
                 'the index to first two backslash is not present
                 'return the root standard C:\
-                strRootPath = Mid(v_strPath, 1, 3)
+                strRootPath = Mid(v_strPath, 1, InStr(1, v_strPath, "\"))
             Else
                 'the index to first two backslash is present
                 intIndex1 = InStr(intIndex + 1, v_strPath, "\")
@@ -695,6 +695,7 @@ Module modFile
                     bolReturnLine = strChar = vbLf Or strChar = Chr(13) Or EOF(1)
 
                     If bolReturnLine Then
+                        If EOF(1) And strChar <> vbLf And strChar <> Chr(13) Then strTempLine = strTempLine + strChar
                         GetLine = strTempLine
                         If strTempLine = "" And Not EOF(1) Then
                             strChar = ""
