@@ -67,11 +67,11 @@ Class Point2DConverter
     End Function
     Public Overrides Function CanConvertTo(ByVal context As ITypeDescriptorContext, _
       ByVal destinationType As Type) As Boolean
-        If destinationType Is GetType(Point2D) Then
+        If destinationType Is GetType(String) Then
             Return True
         End If
 
-        Return MyBase.CanConvertFrom(context, destinationType)
+        Return MyBase.CanConvertTo(context, destinationType)
     End Function
 
 End Class
@@ -187,7 +187,9 @@ Public Structure PointF2D
         End Try
     End Function
     Public Sub Parse(ByVal Value As String)
-        Me.Parse(Value, g_EngCultureInfo)
+        Dim p As PointF2D = Me.Parse(Value, g_EngCultureInfo)
+        Me.X = p.X
+        Me.Y = p.Y
     End Sub
 End Structure
 
@@ -249,11 +251,11 @@ Class PointF2DConverter
     End Function
     Public Overrides Function CanConvertTo(ByVal context As ITypeDescriptorContext, _
       ByVal destinationType As Type) As Boolean
-        If destinationType Is GetType(PointF2D) Then
+        If destinationType Is GetType(String) Then
             Return True
         End If
 
-        Return MyBase.CanConvertFrom(context, destinationType)
+        Return MyBase.CanConvertTo(context, destinationType)
     End Function
 
 End Class
@@ -919,7 +921,7 @@ Friend Module modNow3D
     Public Declare Function PolyPolygon Lib "gdi32" (ByVal hdc As IntPtr, ByVal lpPoint As IntPtr, ByVal INT As IntPtr, ByVal nCount As Integer) As Integer
     Public Declare Function BitBlt Lib "gdi32" (ByVal hdcDest As IntPtr, ByVal nXDest As Integer, ByVal nYDest As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hdcSrc As IntPtr, ByVal nXSrc As Integer, ByVal nYSrc As Integer, ByVal dwRop As Integer) As Integer
     Public Declare Function StretchDIBits Lib "gdi32" (ByVal hdc As IntPtr, ByVal X As Integer, ByVal Y As Integer, ByVal DX As Integer, ByVal DY As Integer, _
-ByVal SrcX As Integer, ByVal SrcY As Integer, ByVal wSrcWidth As Integer, ByVal wSrcHeight As Integer, ByRef lpBits As IntPtr, ByRef lpBitsInfo As IntPtr, ByVal wUsage As Integer, ByVal dwRop As Integer) As Integer
+ByVal SrcX As Integer, ByVal SrcY As Integer, ByVal wSrcWidth As Integer, ByVal wSrcHeight As Integer, ByVal lpBits As IntPtr, ByVal lpBitsInfo As IntPtr, ByVal wUsage As Integer, ByVal dwRop As Integer) As Integer
 
     ''' <summary>
     ''' Main sub for initialitizing module
