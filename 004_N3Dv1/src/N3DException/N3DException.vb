@@ -9,11 +9,17 @@ Namespace N3DException
             ' objException must not be Nothing, or this throws before anything is logged.
             MyBase.New(objException.Message)
             'Log the error
-            Dim w As New IO.StreamWriter("ErrorLog.txt", True)
-            w.Write(Now.ToString + " " + objException.Message + " " _
-            + objException.StackTrace + vbCrLf)
-            w.Close()
-            w.Dispose()
+            Try
+                Dim w As New IO.StreamWriter("ErrorLog.txt", True)
+                w.Write(Now.ToString + " " + objException.Message + " " _
+                + objException.StackTrace + vbCrLf)
+                w.Close()
+                w.Dispose()
+            Catch ex As IO.IOException
+                ' The log line is optional; the exception is still constructed.
+            Catch ex As UnauthorizedAccessException
+                ' The log line is optional; the exception is still constructed.
+            End Try
         End Sub
     End Class
     Public Class AddingOjectNullException
