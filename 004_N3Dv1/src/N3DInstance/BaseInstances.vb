@@ -685,9 +685,9 @@ Class BaseInstancesConverter
 
     ' Overrides the CanConvertTo method of TypeConverter.
     Public Overrides Function CanConvertTo(ByVal context As ITypeDescriptorContext, ByVal destinationType As Type) As Boolean
-        ' Accepts every target type. Anything other than String falls through to the base
-        ' conversion.
-        Return True
+        ' Accepts the target types of the base conversion, to which anything other than String
+        ' falls through.
+        Return MyBase.CanConvertTo(context, destinationType)
     End Function
 End Class
 

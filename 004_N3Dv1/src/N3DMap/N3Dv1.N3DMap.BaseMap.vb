@@ -475,9 +475,9 @@ Namespace N3DMap
         Public Overloads Overrides Function CanConvertTo( _
                    ByVal context As System.ComponentModel.ITypeDescriptorContext, _
                   ByVal destinationType As System.Type) As Boolean
-            ' Every target type is reported as convertible. Types other than String go to the base
-            ' converter.
-            Return True
+            ' The target types of the base converter are reported as convertible; types other than
+            ' String go to it.
+            Return MyBase.CanConvertTo(context, destinationType)
         End Function
     End Class
 #End Region

@@ -341,12 +341,12 @@ Namespace N3DMaterial
             Return MyBase.ConvertTo(context, culture, value, destinationType)
         End Function
         ''' <summary>
-        ''' This claims every destination type. Anything other than String is left to the base
-        ''' converter.
+        ''' Claims the destination types of the base converter, to which ConvertTo leaves anything
+        ''' other than String.
         ''' </summary>
         Public Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, _
                 ByVal destinationType As System.Type) As Boolean
-            Return True
+            Return MyBase.CanConvertTo(context, destinationType)
         End Function
 
     End Class

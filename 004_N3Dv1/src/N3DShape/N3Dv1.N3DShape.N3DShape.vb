@@ -214,7 +214,7 @@ Namespace N3DShape
 			Return MyBase.ConvertTo(context, culture, value, destinationType)
 		End Function
 		Public Overrides Function CanConvertTo(ByVal context As ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
-			Return True
+			Return MyBase.CanConvertTo(context, destinationType)
 		End Function
 	End Class
 	Public Class ShapeEditor
