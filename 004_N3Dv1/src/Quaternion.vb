@@ -47,10 +47,10 @@ Public Structure Quaternion
     ''' outside -1..1 by rounding gives a NaN angle.
     ''' </summary>
     Public Sub ConvertTo_Axis(ByRef RadiansAngle As Single, ByRef AX As Single, ByRef AY As Single, ByRef AZ As Single)
-        Dim sinusex2 As Single
+        Dim sinHalfAngle As Single
 
-        sinusex2 = CSng(Math.Sqrt(X * X + Y * Y + Z * Z))
-        AX = X / sinusex2 : AY = Y / sinusex2 : AZ = Z / sinusex2
+        sinHalfAngle = CSng(Math.Sqrt(X * X + Y * Y + Z * Z))
+        AX = X / sinHalfAngle : AY = Y / sinHalfAngle : AZ = Z / sinHalfAngle
         RadiansAngle = 2 * CSng(Math.Acos(W))
     End Sub
     ''' <summary>

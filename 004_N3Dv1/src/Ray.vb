@@ -173,7 +173,7 @@ Public NotInheritable Class Ray
         Dim Inc As Point3D
         Dim N As Point3D
         Dim ReflDir As Point3D
-        Dim ccccRay As Ray
+        Dim ReflRay As Ray
         Dim NewPoint As Point3D
 #End Region
 
@@ -212,14 +212,14 @@ Public NotInheritable Class Ray
 
         NewPoint += ReflDir
 
-        ccccRay = New Ray(NewPoint, ReflDir, RayType.Reflect)
+        ReflRay = New Ray(NewPoint, ReflDir, RayType.Reflect)
 
         ' Links back to the incoming ray and carries over its IOR count and array.
-        ccccRay.Previous = r_RenderSession.Ray
-        ccccRay.IorCount = r_RenderSession.Ray.IorCount
-        ccccRay.arIors = r_RenderSession.Ray.arIors
+        ReflRay.Previous = r_RenderSession.Ray
+        ReflRay.IorCount = r_RenderSession.Ray.IorCount
+        ReflRay.arIors = r_RenderSession.Ray.arIors
 
-        Return ccccRay
+        Return ReflRay
     End Function
 
     Public Overloads Shared Function GetRayByNewDirection(ByRef r_RenderSession As RenderSession, _
@@ -254,7 +254,7 @@ Public NotInheritable Class Ray
         Dim Tmp As Single
         Dim Len As Single
         Dim Inc As Point3D
-        Dim ccc As Point3D
+        Dim RefrDir As Point3D
         Dim N As Point3D
         Dim NewPoint As Point3D
 #End Region
@@ -290,32 +290,32 @@ Public NotInheritable Class Ray
         If Len > 0 Then
             Len = CSng(Math.Sqrt(Len))
         Else
-            Dim cccRay As Ray
-            cccRay = Reflection(r_RenderSession)
-            cccRay.Tir = True
-            Return cccRay
+            Dim TirRay As Ray
+            TirRay = Reflection(r_RenderSession)
+            TirRay.Tir = True
+            Return TirRay
         End If
 
         Len = Index * Tmp - Len
 
-        ccc.X = Len * N.X + Inc.X * Index
-        ccc.Y = Len * N.Y + Inc.Y * Index
-        ccc.Z = Len * N.Z + Inc.Z * Index
+        RefrDir.X = Len * N.X + Inc.X * Index
+        RefrDir.Y = Len * N.Y + Inc.Y * Index
+        RefrDir.Z = Len * N.Z + Inc.Z * Index
 
         ' Entering from outside, the result is inverted; inside, Inc was already flipped.
         If Not bInside Then
-            ccc.Invert()
+            RefrDir.Invert()
         End If
 
-        ccc.Normalize()
+        RefrDir.Normalize()
 
         NewPoint = r_RenderSession.P
 
-        NewPoint += ccc
+        NewPoint += RefrDir
 
         Dim NewRay As Ray
 
-        NewRay = New Ray(NewPoint, ccc, RayType.Refraction)
+        NewRay = New Ray(NewPoint, RefrDir, RayType.Refraction)
 
         NewRay.Previous = r_RenderSession.Ray
         NewRay.IorCount = r_RenderSession.Ray.IorCount
