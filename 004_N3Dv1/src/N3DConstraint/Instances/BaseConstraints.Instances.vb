@@ -110,14 +110,7 @@ Namespace N3DConstraint.Instances
         Public Overloads Function Add(ByRef objConstraint As BaseConstraint, Optional ByRef sKey As String = "") As BaseConstraint
             Try
                 ' sKey is ByRef, so the caller's variable receives this default.
-                If sKey = "" Then
-                    sKey = "InstancesConstraint"
-                    Dim n As Integer = 1
-                    Do While m_colElement.Contains(sKey)
-                        n += 1
-                        sKey = "InstancesConstraint" & n
-                    Loop
-                End If
+                If sKey = "" Then sKey = "InstancesConstraint"
                 objConstraint.Parent = m_Parent
                 Return CType(MyBase.Add(CType(objConstraint, N3DElement.BaseElement), sKey), BaseConstraint)
 
