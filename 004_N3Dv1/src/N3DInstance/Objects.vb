@@ -80,11 +80,7 @@ Namespace N3DInstance
                     Dim myInterfaces As System.Type() = oObject.Shape.GetType.FindInterfaces(filter, "N3Dv1.N3DShape.IMeshAttributes")
                     If myInterfaces.Length > 0 Then
 
-                        If Not (oObject.Shape Is Nothing) Then
-
-                            lTotal += CType(oObject.Shape, N3Dv1.N3DShape.IMeshAttributes).PoligonsCount
-
-                        End If
+                        lTotal += CType(oObject.Shape, N3Dv1.N3DShape.IMeshAttributes).PoligonsCount
 
                     End If
 
@@ -123,11 +119,7 @@ Namespace N3DInstance
                     Dim myInterfaces As System.Type() = oObject.Shape.GetType.FindInterfaces(filter, "N3Dv1.N3DShape.IMeshAttributes")
                     If myInterfaces.Length > 0 Then
 
-                        If Not (oObject.Shape Is Nothing) Then
-
-                            lTotal += CType(oObject.Shape, N3Dv1.N3DShape.IMeshAttributes).VerticesCount
-
-                        End If
+                        lTotal += CType(oObject.Shape, N3Dv1.N3DShape.IMeshAttributes).VerticesCount
 
                     End If
 
