@@ -147,7 +147,7 @@ Partial Public Class N3DViewer
     Public Overridable Sub Clear()
         Try
             Me.m_ViewPort.Camera = Nothing
-            Me.m_bDirectX = False
+            Me.DirectX = False
             Me.m_bDXZBuffer = True
         Catch ex As Exception
             Throw New N3Dv1.N3DException.Exception(ex)
@@ -528,11 +528,12 @@ Partial Public Class N3DViewer
 
     Private Sub InitDirectX()
         Try
-            ' Parameters are built once to reset an existing device, then built fresh for the new
-            ' device that is stored in m_device.
+            ' Parameters are built once to reset an existing device, which is then released, and
+            ' built fresh for the new device that is stored in m_device.
             InitPresentParams()
             If Not m_device Is Nothing Then
                 DirectCast(m_device, Device).Reset(New PresentParameters() {DirectCast(m_presentParameters, PresentParameters)})
+                DirectCast(m_device, Device).Dispose()
             End If
             InitPresentParams()
             Dim flags As CreateFlags = CreateFlags.SoftwareVertexProcessing
@@ -708,6 +709,9 @@ Partial Public Class N3DViewer
         Catch ex As Direct3D.DriverInvalidCallException
             Throw New N3DException(New Exception("D3D.DriverInvalidCallException"))
         Catch ex As Direct3D.InvalidCallException
+            If Not bLockMSGError Then
+                Throw New N3DException(New Exception("D3D.InvalidCallException"))
+            End If
         Catch ex As Direct3D.InvalidDeviceException
             Throw New N3DException(New Exception("D3D.InvalidDeviceException"))
         Catch ex As Direct3D.MoreDataException
@@ -738,6 +742,8 @@ Partial Public Class N3DViewer
     Private Sub N3DViewer_ParentChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ParentChanged
         If Not Me.ParentForm Is Nothing Then
             Me.ParentForm.KeyPreview = True
+            ' Load runs this again, so a handler already there is taken off first.
+            RemoveHandler Me.ParentForm.KeyUp, AddressOf Me.FireKeyUp
             AddHandler Me.ParentForm.KeyUp, AddressOf Me.FireKeyUp
         End If
     End Sub
@@ -748,7 +754,7 @@ Partial Public Class N3DViewer
 
     ''' <summary>
     ''' Arrow keys are handed to OnKeyDown and reported as handled, so they do not move focus
-    ''' between the child controls.
+    ''' between the child controls. Other keys go on to the base, so the form's shortcuts work.
     ''' </summary>
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
         Dim isInputKey As Boolean = False
@@ -766,7 +772,7 @@ Partial Public Class N3DViewer
                 Me.OnKeyDown(New System.Windows.Forms.KeyEventArgs(keyData))
                 isInputKey = True
         End Select
-        Return isInputKey
+        Return isInputKey OrElse MyBase.ProcessCmdKey(msg, keyData)
     End Function
 
     Private Sub PictureBox1_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox1.MouseDown

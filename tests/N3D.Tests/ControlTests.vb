@@ -65,6 +65,41 @@ Public Class ControlTests
     End Sub
 
     <Fact>
+    Public Sub KeysReachTheViewerOnceAndTheFormsShortcutsFromInsideIt()
+        Dim objViewer As New GalroFen.N3DViewer
+        Dim objMenu As New MenuStrip
+        Dim objSave As New ToolStripMenuItem("Save") With {.ShortcutKeys = Keys.Control Or Keys.S}
+        objMenu.Items.Add(objSave)
+        Using objForm = Host(objViewer)
+            objForm.Controls.Add(objMenu)
+            Dim iKeyUps As Integer = 0, bSaved As Boolean = False
+            AddHandler objViewer.KeyUp, Sub(s, e) iKeyUps += 1
+            AddHandler objSave.Click, Sub(s, e) bSaved = True
+            Raise(objForm, "OnKeyUp", New KeyEventArgs(Keys.A))
+            Assert.Equal(1, iKeyUps)
+
+            Dim objKey As New Message With {.Msg = &H100, .HWnd = objViewer.Handle, .WParam = New IntPtr(Keys.S)}
+            GetType(Control).GetMethod("ProcessCmdKey", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(objViewer, {objKey, Keys.Control Or Keys.S})
+            Assert.True(bSaved)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClearingTheViewerInDirectXModeShowsItsPictureAgain()
+        Dim t As New TestScene()
+        Dim objViewer As New GalroFen.N3DViewer
+        Using Host(objViewer)
+            objViewer.Camera = t.Camera
+            objViewer.DirectX = True
+            Dim objPicture As Control = objViewer.Controls.OfType(Of PictureBox).Single
+            Assert.False(objPicture.Visible)
+
+            objViewer.Clear()
+            Assert.True(objPicture.Visible)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheSceneTreeHoldsANodeForEachInstanceAndReportsTheOneSelected()
         Dim t As New TestScene()
         t.Light.CanFireEventsMouse = True
