@@ -126,6 +126,8 @@ Public Class FileTests
         File.WriteAllLines(strNo2, {"<OBJECTS>", "<OBJECT>", "<VERTEX>", "V 0 0 0", "V 1 0 0", "V 1 1 0", "V 0 1 0", "</VERTEX>",
                                     "<POLIGON>", "P3 0 1 2", "P4 0 1 2 3", "</POLIGON>", "</OBJECT>", "</OBJECTS>"})
         Assert.Equal(Tuple.Create(4, 3), Counts(New N3DInstance.N3DObject.ImportCompatibility(strNo2)))
+        File.WriteAllLines(strNo2, {"V 0 0 0", "P3 0 1 2"})
+        Assert.ThrowsAny(Of Exception)(Function() New N3DInstance.N3DObject.ImportCompatibility(strNo2))
     End Sub
 
     <Fact>

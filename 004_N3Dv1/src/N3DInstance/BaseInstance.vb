@@ -1355,7 +1355,9 @@ Partial Public MustInherit Class BaseInstance
 
         With objInstance
             m_Position = .Position
-            ' Rotation is returned in degrees and stored here in hundredths, matching m_Rotation.
+            ' Rotation is returned in degrees and kept so for Rotation, undo and XML, and in
+            ' hundredths in m_Rotation for the matrices.
+            m_RotationAppo = .Rotation
             m_Rotation = .Rotation * 100
             m_MatrixTrasform = .MatrixTrasform
             m_Quaternion = .QuaternionTransform

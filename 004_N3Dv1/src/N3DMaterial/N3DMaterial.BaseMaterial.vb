@@ -613,7 +613,7 @@ Namespace N3DMaterial
                         ' can be reloaded later without holding on to the object.
                         objSurface.Save(objData)
                         objData.Flush()
-                        ReturnValue.Value = System.Text.Encoding.UTF8.GetString(objData.GetBuffer)
+                        ReturnValue.Value = System.Text.Encoding.UTF8.GetString(objData.ToArray)
                         objData.Close()
 
                         ReturnValue.UndoInstances.Add(New N3DUndo.UndoInstance(CType(objSurface, N3DUndo.Undo)), v_Key)

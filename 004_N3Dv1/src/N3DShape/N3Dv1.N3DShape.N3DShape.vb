@@ -419,10 +419,12 @@ Namespace N3DShape
 					Not Tag_CheckOpen("LIGHTS", strRow) Or _
 					Not Tag_CheckOpen("MATERIALS", strRow) Or _
 					Not Tag_CheckOpen("OBJECTS", strRow))
-				If Tag_CheckOpen("CAMERA", strRow) And Tag_CheckOpen("LIGHT", strRow) And _
-					Tag_CheckOpen("MATERIAL", strRow) And Tag_CheckOpen("OBJECT", strRow) And _
-					Tag_CheckOpen("CAMERAS", strRow) And Tag_CheckOpen("LIGHTS", strRow) And _
-					Tag_CheckOpen("MATERIALS", strRow) And Tag_CheckOpen("OBJECTS", strRow) Then
+				' Tag_CheckOpen is False at the end of the file, so the last row is compared itself:
+				' a file that ends without a section name is refused.
+				If strRow <> "<CAMERA>" And strRow <> "<LIGHT>" And _
+					strRow <> "<MATERIAL>" And strRow <> "<OBJECT>" And _
+					strRow <> "<CAMERAS>" And strRow <> "<LIGHTS>" And _
+					strRow <> "<MATERIALS>" And strRow <> "<OBJECTS>" Then
 					CloseFile()
 					Throw New System.Exception("File format error!")
 				End If

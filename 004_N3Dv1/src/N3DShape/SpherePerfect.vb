@@ -67,7 +67,7 @@ Public Class SpherePerfect
 
 		' The mesh built here serves both scan-line drawing and hit testing, while the three
 		' circles from SpherePerfectCompute form the path outline.
-		Dim SpherePrimitive As Primitive
+		Dim SpherePrimitive As N3Dv1.Primitive
 		Try
 
 			' Preconditions
@@ -77,7 +77,7 @@ Public Class SpherePerfect
 			Call Me.SpherePerfectCompute()
 
 			' Compute Sfera Perfetta
-			SpherePrimitive = New Primitive()
+			SpherePrimitive = New N3Dv1.Primitive()
 			Me.ShapeScanLine = SpherePrimitive.SphereMesh(Me.m_Dettaglio)
 			Me.ShapeHitTest = Me.ShapeScanLine
 			SpherePrimitive.Dispose()

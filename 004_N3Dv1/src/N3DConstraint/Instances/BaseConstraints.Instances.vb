@@ -164,6 +164,21 @@ Namespace N3DConstraint.Instances
         End Sub
 #End Region
 
+#Region "Public Methods"
+        ''' <summary>
+        ''' Clear removes every member through here too, so a member that leaves the chain is no
+        ''' longer blocked or re-solved by it.
+        ''' </summary>
+        Public Overrides Sub Remove(ByRef objElement As N3DElement.BaseElement)
+            Dim objInstance As BaseInstance = CType(objElement, BaseInstance)
+            RemoveHandler objInstance.PositionLink.onBeforeValueChange, AddressOf PositionLink_onBeforeValueChange
+            RemoveHandler objInstance.ScaleLink.onBeforeValueChange, AddressOf BlockAll_onBeforeValueChange
+            RemoveHandler objInstance.SizeLink.onBeforeValueChange, AddressOf BlockAll_onBeforeValueChange
+            RemoveHandler objInstance.PositionLink.onValueChanged, AddressOf Father_onValueChanged
+            MyBase.Remove(objElement)
+        End Sub
+#End Region
+
 #Region "Class Events"
         Private Sub PositionLink_onBeforeValueChange(ByVal Source As Object, ByVal OldValue As Point3D, ByRef NewValue As Point3D)
             Dim bFound As Boolean

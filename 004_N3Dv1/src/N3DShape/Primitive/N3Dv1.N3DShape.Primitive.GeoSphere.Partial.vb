@@ -68,8 +68,11 @@ Namespace N3DShape.Primitive
                 Return m_Details
             End Get
             Set(ByVal Value As Integer)
-                ' Values outside 2..16 are clamped, so at least one subdivision pass always runs.
-                m_Details = Clamp(Value, 2, 16)
+                ' Values outside 2..9 are clamped, so at least one subdivision pass always runs. Each
+                ' level holds four times the triangles of the one before. Level 9 is the last whose
+                ' edges are longer than the tolerance that merges vertices, and from 15 the count
+                ' leaves the Integer range.
+                m_Details = Clamp(Value, 2, 9)
                 Call BuildGeoSphere(m_Details, m_GeoType)
             End Set
         End Property

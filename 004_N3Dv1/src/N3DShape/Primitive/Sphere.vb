@@ -46,8 +46,9 @@ Namespace N3DShape.Primitive
 
             Set(ByVal value As Int32)
 
-                ' Detail is kept within 3..65536, and every set rebuilds the whole mesh.
-                m_Details = Clamp(value, 3, 65536)
+                ' Detail is kept within 4..65536, and every set rebuilds the whole mesh. At 3 the
+                ' angular step passes 90 degrees, so no band would fit between the poles.
+                m_Details = Clamp(value, 4, 65536)
 
                 BuildSphere(m_Details)
 
